@@ -79,7 +79,7 @@ Partial Public Class CLDLBMENU
                              " FROM artico " & _
                              " WHERE ar_codart = " & CLN__STD.CStrSQL(.Input.strCodart) & _
                              "   AND codditt = " & CLN__STD.CStrSQL(.Input.strDitta) & " "
-                    rs = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
+                    rs = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
 
                     If rs.Rows.Count <> 0 Then
                         If CLN__STD.NTSCStr(rs.Rows(0).Item("ar_gesvar")) = "S" Then
@@ -189,7 +189,7 @@ Partial Public Class CLDLBMENU
                          " FROM tabcage " & _
                          " WHERE codditt = " & CLN__STD.CStrSQL(.Input.strDitta) & _
                          "   AND tb_codcage IN (" & .Input.nCodage1 & ", " & .Input.nCodage2 & ")"
-                rs = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
+                rs = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
 
                 If rs.Rows.Count > 0 Then
                     If .Input.nCodage1 <> 0 Then
@@ -228,7 +228,7 @@ Partial Public Class CLDLBMENU
                          " FROM tabcage " & _
                          " WHERE tb_codcage IN (" & .Input.nCodage1 & ", " & .Input.nCodage2 & ")" & _
                          "    AND codditt = " & CLN__STD.CStrSQL(.Input.strDitta)
-                rs = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
+                rs = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
 
                 If rs.Rows.Count > 0 Then
                     If .Input.nCodage1 <> 0 Then

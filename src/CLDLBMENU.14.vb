@@ -107,7 +107,7 @@ Partial Public Class CLDLBMENU
             strStm = "SELECT tb_agetipodir FROM tabcage  WHERE codditt = " & CLN__STD.CStrSQL(strDitta) _
                      & " AND tb_codcage=" & nCodage
 
-            rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZI, "snaTmp", Nothing, Nothing).Tables(0)
+            rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZIENDA, "snaTmp", Nothing, Nothing).Tables(0)
             If rsItem.Rows.Count <> 0 Then
                 If CLN__STD.NTSCInt(rsItem.Rows(0)("tb_agetipodir")) > 0 Then
                     nCodage = CLN__STD.NTSCInt(rsItem.Rows(0)("tb_agetipodir"))
@@ -124,7 +124,7 @@ Partial Public Class CLDLBMENU
                          " where ar_codart = " & CLN__STD.CStrSQL(strCodart) & _
                          " AND codditt = " & CLN__STD.CStrSQL(strDitta) & " "
 
-                rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZI, "snaTmp", Nothing, Nothing).Tables(0)
+                rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZIENDA, "snaTmp", Nothing, Nothing).Tables(0)
                 If rsItem.Rows.Count <> 0 Then
                     strArtGesvar = rsItem.Rows(0)("ar_gesvar").ToString
                     strArtPrevar = rsItem.Rows(0)("ar_prevar").ToString
@@ -165,7 +165,7 @@ Partial Public Class CLDLBMENU
 
 
             'tb_tiptab, S= SEMPLICE,T=TABELLA, C=cascata
-            rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZI, "snaTmp", Nothing, Nothing).Tables(0)
+            rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZIENDA, "snaTmp", Nothing, Nothing).Tables(0)
             ' This is the only path that returns False: the agent, possibly replaced above, has no
             ' tabcage row.
             If rsItem.Rows.Count <> 0 Then
@@ -254,7 +254,7 @@ Partial Public Class CLDLBMENU
                         ' per_datagg wins. Both validity dates are inclusive.
                         strStm = strStm & " ORDER BY per_codcage DESC, per_codtpro DESC, per_datagg DESC"
 
-                        rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZI, "snaTmp", Nothing, Nothing).Tables(0)
+                        rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZIENDA, "snaTmp", Nothing, Nothing).Tables(0)
                         If rsItem.Rows.Count <> 0 Then
                             dProvv = CLN__STD.NTSCDec(rsItem.Rows(0)("per_provv"))
                             nPromo = CLN__STD.NTSCInt(rsItem.Rows(0)("per_codtpro"))
@@ -312,7 +312,7 @@ PrA:
 
                     strStm = strStm & " ORDER BY per_codcage DESC, per_codtpro DESC, per_datagg DESC"
 
-                    rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZI, "snaTmp", Nothing, Nothing).Tables(0)
+                    rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZIENDA, "snaTmp", Nothing, Nothing).Tables(0)
                     If rsItem.Rows.Count <> 0 Then
                         dProvv = CLN__STD.NTSCDec(rsItem.Rows(0)("per_provv"))
                         nPromo = CLN__STD.NTSCInt(rsItem.Rows(0)("per_codtpro"))
@@ -369,7 +369,7 @@ PrB:
 
                         strStm = strStm & " ORDER BY per_codcage DESC, per_codtpro DESC, per_datagg DESC"
 
-                        rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZI, "snaTmp", Nothing, Nothing).Tables(0)
+                        rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZIENDA, "snaTmp", Nothing, Nothing).Tables(0)
                         If rsItem.Rows.Count <> 0 Then
                             dProvv = CLN__STD.NTSCDec(rsItem.Rows(0)("per_provv"))
                             nPromo = CLN__STD.NTSCInt(rsItem.Rows(0)("per_codtpro"))
@@ -425,7 +425,7 @@ PrC:
 
                             strStm = strStm & " ORDER BY per_codcage DESC, per_codtpro DESC, per_datagg DESC"
 
-                            rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZI, "snaTmp", Nothing, Nothing).Tables(0)
+                            rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZIENDA, "snaTmp", Nothing, Nothing).Tables(0)
                             If rsItem.Rows.Count <> 0 Then
                                 dProvv = CLN__STD.NTSCDec(rsItem.Rows(0)("per_provv"))
                                 nPromo = CLN__STD.NTSCInt(rsItem.Rows(0)("per_codtpro"))
@@ -480,7 +480,7 @@ PrD:
 
                                 strStm = strStm & " ORDER BY per_codcage DESC, per_codtpro DESC, per_datagg DESC"
 
-                                rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZI, "snaTmp", Nothing, Nothing).Tables(0)
+                                rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZIENDA, "snaTmp", Nothing, Nothing).Tables(0)
                                 If rsItem.Rows.Count <> 0 Then
                                     dProvv = CLN__STD.NTSCDec(rsItem.Rows(0)("per_provv"))
                                     nPromo = CLN__STD.NTSCInt(rsItem.Rows(0)("per_codtpro"))
@@ -533,7 +533,7 @@ PrE:
 
                                     strStm = strStm & " ORDER BY per_codcage DESC, per_codtpro DESC, per_datagg DESC"
 
-                                    rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZI, "snaTmp", Nothing, Nothing).Tables(0)
+                                    rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZIENDA, "snaTmp", Nothing, Nothing).Tables(0)
                                     If rsItem.Rows.Count <> 0 Then
                                         dProvv = CLN__STD.NTSCDec(rsItem.Rows(0)("per_provv"))
                                         nPromo = CLN__STD.NTSCInt(rsItem.Rows(0)("per_codtpro"))
@@ -583,7 +583,7 @@ GT01Agedir:
 
                                     strStm = strStm & " ORDER BY per_codcage DESC, per_codtpro DESC, per_datagg DESC"
 
-                                    rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZI, "snaTmp", Nothing, Nothing).Tables(0)
+                                    rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZIENDA, "snaTmp", Nothing, Nothing).Tables(0)
                                     If rsItem.Rows.Count <> 0 Then
                                         dProvv = CLN__STD.NTSCDec(rsItem.Rows(0)("per_provv"))
                                         nPromo = CLN__STD.NTSCInt(rsItem.Rows(0)("per_codtpro"))
@@ -669,7 +669,7 @@ GTTab:
 
             strStm = strStm & " AND codditt = " & CLN__STD.CStrSQL(strDitta)
 
-            rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZI, "snaTmp", Nothing, Nothing).Tables(0)
+            rsItem = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZIENDA, "snaTmp", Nothing, Nothing).Tables(0)
 
             If rsItem.Rows.Count <> 0 Then
 
@@ -705,7 +705,7 @@ GTTab:
                     Dim rsCercaprezzo As DataTable
                     ' This table name differs from rsItem's because rsItem's band row is still
                     ' read after this lookup.
-                    rsCercaprezzo = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZI, "snaTmp2", Nothing, Nothing).Tables(0)
+                    rsCercaprezzo = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZIENDA, "snaTmp2", Nothing, Nothing).Tables(0)
 
                     If rsCercaprezzo.Rows.Count <> 0 Then
                         dPrezzoListino = CLN__STD.NTSCDec(rsCercaprezzo.Rows(0)("lc_prezzo"))
@@ -724,7 +724,7 @@ GTTab:
                     strStm = strStm & " AND codditt = " & CLN__STD.CStrSQL(strDitta)
 
                     Dim rsCercaCosto As DataTable
-                    rsCercaCosto = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZI, "snaTmp2", Nothing, Nothing).Tables(0)
+                    rsCercaCosto = OpenRecordset(strStm, CLE__APP.DBTIPO.DBAZIENDA, "snaTmp2", Nothing, Nothing).Tables(0)
                     If rsCercaCosto.Rows.Count <> 0 Then
                         dPrezzoListino = CLN__STD.NTSCDec(rsCercaCosto.Rows(0)("apx_ultcos"))
                     Else

@@ -9,7 +9,7 @@ Partial Public Class CLDLBMENU
 
         Try
             strSQL = "SELECT ar_pesolor, ar_pesonet FROM artico WHERE codditt = " & CLN__STD.CStrSQL(strDitta) & " AND ar_codart = " & CLN__STD.CStrSQL(strCodart)
-            ds = Me.OpenRecordset(strSQL, CLE__APP.DBTIPO.STANDARD, "ARTICO", Nothing, Nothing)
+            ds = Me.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "ARTICO", Nothing, Nothing)
             ' With no matching item, both ByRef weights keep whatever the caller passed in.
             If ds.Tables("ARTICO").Rows.Count > 0 Then
                 dPLordo = CLN__STD.NTSCDec(ds.Tables("ARTICO").Rows(0).Item("ar_pesolor"))
@@ -32,7 +32,7 @@ Partial Public Class CLDLBMENU
             ' previous value.
             nCodBanca = 0
             strSQL = "select tb_codbanc from tabbanc where tb_conbanc = " & lContobanca
-            dt = Me.OpenRecordset(strSQL, CLE__APP.DBTIPO.STANDARD, Nothing)
+            dt = Me.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
             If dt.Rows.Count > 0 Then
                 ' If several bank rows share the account, only the first one read counts.
                 nCodBanca = CLN__STD.NTSCInt(dt.Rows(0).Item("tb_codbanc"))
@@ -55,7 +55,7 @@ Partial Public Class CLDLBMENU
                     & " and codditt = " & CLN__STD.CStrSQL(strDitta)
             ' dttOut is ByRef, so the caller receives the new table returned here; the table
             ' cleared above is not refilled.
-            dttOut = Me.OpenRecordset(strSQL, CLE__APP.DBTIPO.STANDARD, Nothing)
+            dttOut = Me.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
             Return True
         Catch ex As Exception
             Throw New NTSException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))

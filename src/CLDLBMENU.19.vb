@@ -72,7 +72,7 @@ Partial Public Class CLDLBMENU
             End Select
 
             ' Only ao_progress is read; callers pass it back as lProgresl to update the row found.
-            ds = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, "ALLOLE", Nothing, Nothing)
+            ds = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "ALLOLE", Nothing, Nothing)
 
             ' False is never returned, because a failure leaves through the Catch as an
             ' NTSException.
@@ -164,7 +164,7 @@ Partial Public Class CLDLBMENU
                             " AND ao_progress = " & lProgresl
             End If
 
-            Execute(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
+            Execute(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
 
             SovrascriviAllole = True
         Catch ex As Exception
@@ -188,7 +188,7 @@ Partial Public Class CLDLBMENU
                 "WHERE pb_tipork = 'C' AND codditt = " & CStrSQL(strDitta) _
                 & " ORDER BY codditt, pb_tipork, pb_riga"
 
-            t = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
+            t = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
             If t.Rows.Count > 0 Then
                 idx = 0
                 For idx = 0 To t.Rows.Count - 1
@@ -216,7 +216,7 @@ Partial Public Class CLDLBMENU
                     ' so the method can still return True when only part of the template was
                     ' copied.
                     Try
-                        Execute(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
+                        Execute(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
                     Catch
                     End Try
 
@@ -229,7 +229,7 @@ Partial Public Class CLDLBMENU
             strSQL = "SELECT * " & _
                "FROM probudgetd WHERE pbd_tipork = 'C' AND codditt = " & CStrSQL(strDitta)
 
-            t = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
+            t = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
             If t.Rows.Count > 0 Then
                 idx = 0
                 For idx = 0 To t.Rows.Count - 1
@@ -255,7 +255,7 @@ Partial Public Class CLDLBMENU
                     rigaB = Nothing
 
                     Try
-                        Execute(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
+                        Execute(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
                     Catch
                     End Try
 

@@ -43,7 +43,7 @@ Partial Public Class CLDLBMENU
             strSQLsel &= " AND ae_codartf = " & CStrSQL(strAe_codartf)
             strSQLsel &= " AND ae_forn = " & NTSCInt(strAe_forn)
             strSQLsel &= " AND ae_codmarc = " & NTSCInt(strAe_codmarc)
-            dtsTmpArtest = OpenRecordset(strSQLsel, CLE__APP.DBTIPO.DBAZI, "ARTEST", Nothing, Nothing)
+            dtsTmpArtest = OpenRecordset(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, "ARTEST", Nothing, Nothing)
             ' When no catalogue row matches, this returns False with strError unchanged and
             ' nothing opened.
             If dtsTmpArtest.Tables("ARTEST").Rows.Count = 0 Then
@@ -52,7 +52,7 @@ Partial Public Class CLDLBMENU
 
             ' From here a transaction is open. Every early return below must roll back and close
             ' cn first, as the existing exits do.
-            cn = ApriDB(CLE__APP.DBTIPO.DBAZI)
+            cn = ApriDB(CLE__APP.DBTIPO.DBAZIENDA)
             ApriTrans(cn)
 
             ' A non-empty ae_codart means this catalogue row was already turned into an item; the
@@ -443,7 +443,7 @@ Partial Public Class CLDLBMENU
                    "0"
             strSQLsel &= ")"
 
-            Execute(strSQLsel, CLE__APP.DBTIPO.DBAZI, cn)
+            Execute(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, cn)
 
 
             ' The phase row is written only when phase management is on. An item with ar_gesfasi
@@ -457,7 +457,7 @@ Partial Public Class CLDLBMENU
                             nLavorazioneDaCatalogo & ", " & _
                             CDataSQL(Now.ToShortDateString) & ", " & _
                             CStrSQL(oApp.User.Nome) & ", 0, 0, 0, ' ')"
-                Execute(strSQLsel, CLE__APP.DBTIPO.DBAZI, cn)
+                Execute(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, cn)
             End If
 
             ' When ae_codartf is longer than CodartMaxLen, the supplier code link is skipped, not
@@ -472,7 +472,7 @@ Partial Public Class CLDLBMENU
                             "NULL, 0, 0," & _
                             " " & CDataSQL(Now.ToShortDateString) & ","
                 strSQLsel &= " NULL, 0 )"
-                Execute(strSQLsel, CLE__APP.DBTIPO.DBAZI, cn)
+                Execute(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, cn)
             End If
 
             ' ax_codvalu 1, 2 and 3 take the descriptions ending in l1, l2 and l3. A row is
@@ -487,7 +487,7 @@ Partial Public Class CLDLBMENU
                             CStrSQL(NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_desintl1"))) & ", " & _
                             CDataSQL(Now.ToShortDateString) & ", " & _
                             "NULL)"
-                Execute(strSQLsel, CLE__APP.DBTIPO.DBAZI, cn)
+                Execute(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, cn)
             End If
 
             If Trim(NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_descrl2"))) <> "" Or Trim(NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_desintl2"))) <> "" Then
@@ -499,7 +499,7 @@ Partial Public Class CLDLBMENU
                             CStrSQL(NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_desintl2"))) & ", " & _
                             CDataSQL(Now.ToShortDateString) & ", " & _
                             "NULL)"
-                Execute(strSQLsel, CLE__APP.DBTIPO.DBAZI, cn)
+                Execute(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, cn)
             End If
 
             If Trim(NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_descrl3"))) <> "" Or Trim(NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_desintl3"))) <> "" Then
@@ -511,7 +511,7 @@ Partial Public Class CLDLBMENU
                             CStrSQL(NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_desintl3"))) & ", " & _
                             CDataSQL(Now.ToShortDateString) & ", " & _
                             "NULL)"
-                Execute(strSQLsel, CLE__APP.DBTIPO.DBAZI, cn)
+                Execute(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, cn)
             End If
 
             'BARCODE UMP
@@ -524,7 +524,7 @@ Partial Public Class CLDLBMENU
                             "FROM barcode " & _
                             "WHERE bc_code = " & CStrSQL(NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codeump"))) & _
                             " AND codditt = " & CStrSQL(strDitta)
-                dtsNewArtico = OpenRecordset(strSQLsel, CLE__APP.DBTIPO.DBAZI, "BARCODE", Nothing, Nothing)
+                dtsNewArtico = OpenRecordset(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, "BARCODE", Nothing, Nothing)
                 If dtsNewArtico.Tables("BARCODE").Rows.Count > 0 Then
                     strError = "Codice barcode: |" & NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codeump")) & "| già presente per la ditta |" & strDitta & _
                                         vbCrLf & "|Generazione articolo non possibile!"
@@ -558,7 +558,7 @@ Partial Public Class CLDLBMENU
                                 "'E', " & _
                                 "NULL, " & _
                                 "0)"
-                    Execute(strSQLsel, CLE__APP.DBTIPO.DBAZI, cn)
+                    Execute(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, cn)
                 End If
 
             End If
@@ -570,7 +570,7 @@ Partial Public Class CLDLBMENU
                             "FROM barcode " & _
                             "WHERE bc_code = " & CStrSQL(NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codeconf")))
                 strSQLsel &= " AND codditt = " & CStrSQL(strDitta)
-                dtsNewArtico = OpenRecordset(strSQLsel, CLE__APP.DBTIPO.DBAZI, "BARCODE", Nothing, Nothing)
+                dtsNewArtico = OpenRecordset(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, "BARCODE", Nothing, Nothing)
                 If dtsNewArtico.Tables("BARCODE").Rows.Count > 0 Then
                     strError = "Codice barcode: |" & NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codeconf")) & "| già presente per la ditta |" & strDitta & _
                                     vbCrLf & "|Generazione articolo non possibile!"
@@ -604,7 +604,7 @@ Partial Public Class CLDLBMENU
                                 "'E', " & _
                                 "NULL, " & _
                                 "0)"
-                    Execute(strSQLsel, CLE__APP.DBTIPO.DBAZI, cn)
+                    Execute(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, cn)
                 End If
             End If
 
@@ -636,7 +636,7 @@ Partial Public Class CLDLBMENU
                         " AND ae_codartf = " & CStrSQL(NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codartf"))) & _
                         " AND ae_forn = " & NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_forn")) & _
                         " AND ae_codmarc = " & NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codmarc"))
-            Execute(strSQLsel, CLE__APP.DBTIPO.DBAZI, cn)
+            Execute(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, cn)
 
             ' This is the only commit. The numerator, item, phase, supplier code, descriptions,
             ' barcodes, prices and this update become visible together.

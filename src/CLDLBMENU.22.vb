@@ -1,7 +1,7 @@
 Partial Public Class CLDLBMENU
     Inherits CLD__BASE
 
-    Public Overridable Function ScriviSconto(ByVal strDitta As String, ByVal strCodart As String, ByVal nFase As Integer, ByVal lConto As Integer, ByVal nClscan As Integer, ByVal nClscar As Integer, ByVal nCodtpro As Integer, ByVal dDaQuant As Decimal, ByVal dAquant As Decimal, _
+    Public Overridable Overloads Function ScriviSconto(ByVal strDitta As String, ByVal strCodart As String, ByVal nFase As Integer, ByVal lConto As Integer, ByVal nClscan As Integer, ByVal nClscar As Integer, ByVal nCodtpro As Integer, ByVal dDaQuant As Decimal, ByVal dAquant As Decimal, _
                                          ByVal dtDatAgg As Date, ByVal dtDatscadPromo As Date, ByVal strUnmis As String, _
                                          ByVal dScont1 As Decimal, ByVal dScont2 As Decimal, ByVal dScont3 As Decimal, ByVal dScont4 As Decimal, ByVal dScont5 As Decimal, ByVal dScont6 As Decimal, ByVal bUpdateexistingrk As Boolean, ByVal lCoddest As Integer, Optional ByVal dbConn As System.Data.Common.DbConnection = Nothing) As Boolean
         Dim strSql As String = ""

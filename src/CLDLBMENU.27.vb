@@ -140,7 +140,7 @@ Partial Public Class CLDLBMENU
                 ' Finds item, phase, warehouse and serial groups whose quantities weighted by
                 ' tt_carscar net to zero. Rounding to 3 decimals keeps small decimal leftovers
                 ' from hiding a zero balance.
-                rs = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, "TEMP")
+                rs = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "TEMP")
                 '
                 For i = 0 To rs.Tables("TEMP").Rows.Count - 1
                     '
@@ -162,7 +162,7 @@ Partial Public Class CLDLBMENU
             ' Only rows with tt_carscar = 1 count here. Quant is their summed quantity and
             ' Valcar the sum of quantity times unit price. For example, loads of 2 at 10 and 3
             ' at 12 give Quant 5 and Valcar 56.
-            rs = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, "TEMP")
+            rs = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "TEMP")
             '
             For i = 0 To rs.Tables("TEMP").Rows.Count - 1
                 '
@@ -181,7 +181,7 @@ Partial Public Class CLDLBMENU
                 lSTMIITTStMatr & " ORDER BY tt_codart, tt_fase, tt_magaz, tt_matric, tt_aammgg, tt_tipork, tt_anno, tt_serie, tt_numdoc, tt_riga"
             ' Only whether any row is left matters here, after the filters and any removal of
             ' zero-balance serials.
-            rs = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, "TEMP")
+            rs = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "TEMP")
             If rs.Tables("TEMP").Rows.Count = 0 Then
                 strError = "Non esistono dati con queste caratteristiche."
                 Return False

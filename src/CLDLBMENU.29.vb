@@ -277,7 +277,7 @@ Partial Public Class CLDLBMENU
                 ScrividttPar(dttPar, "strSQLV", LeggidttPar(dttPar, "strSQLH"))
                 ScrividttPar(dttPar, "strSQLH", "")
             Else
-                dsDwarehe = OpenRecordset(LeggidttPar(dttPar, "strSQLH"), CLE__APP.DBTIPO.ERP_DIZ, "DWAREHE", Nothing, Nothing)
+                dsDwarehe = OpenRecordset(LeggidttPar(dttPar, "strSQLH"), CLE__APP.DBTIPO.DBAZIENDA, "DWAREHE", Nothing, Nothing)
             End If
 
             CreaQuery = True

@@ -7,9 +7,6 @@ Imports System.CodeDom
 Partial Public Class CLDLBMENU
     Inherits CLD__BASE
 
-    Private oScriptFormulaNet As Object
-    Private dtLastScriptNet As Date
-    Private strFormulaNetFormula As String
 
     Public Overridable Function FormulaVal(ByVal strFormula As String, ByVal dMisura1 As Decimal, ByVal dMisura2 As Decimal, ByVal dMisura3 As Decimal, ByVal dNpezzi As Decimal, ByVal dConver As Decimal) As Decimal
 
@@ -226,7 +223,7 @@ CalcoloAttuale:
                    + " WHERE barcode.codditt = " & CStrSQL(strDitta) _
                    + " AND bc_code = " & CStrSQL(strBarcode)
 
-            dsBarcode = OpenRecordset(strSQL, CLE__APP.DBTIPO.STANDARD, "BARCODE")
+            dsBarcode = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "BARCODE")
 
             If dsBarcode.Tables("BARCODE").Rows.Count = 0 Then
                 strError = oApp.Tr(Me, 127792188743750000, "Codice a barre inserito non presente o articolo associato al codice a barre inesistente")
@@ -317,7 +314,7 @@ CalcoloAttuale:
                    + "   AND bc_code LIKE " & CStrSQL(strBarcode)
 
 
-            dsBarcode = OpenRecordset(strSQL, CLE__APP.DBTIPO.STANDARD, "BARCODE")
+            dsBarcode = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "BARCODE")
 
 
             Return True
@@ -342,7 +339,7 @@ CalcoloAttuale:
                    + " and caf_conto = " & lContoCli
 
 
-            dsBarcode = OpenRecordset(strSQL, CLE__APP.DBTIPO.STANDARD, "CODARFO")
+            dsBarcode = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "CODARFO")
 
             If dsBarcode.Tables("CODARFO").Rows.Count = 0 Then
                 strError = oApp.Tr(Me, 127792189506250000, "Codice art. del cliente/forn. inserito non presente o articolo associato al codice cliente inesistente ")
@@ -371,7 +368,7 @@ CalcoloAttuale:
                    + " AND ax_codart = " & CStrSQL(strCodart) _
                    + " AND ax_codvalu = " & nLingua
 
-            dsArticoloLingua = OpenRecordset(strSQL, CLE__APP.DBTIPO.STANDARD, "ARTVAL")
+            dsArticoloLingua = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "ARTVAL")
 
             If dsArticoloLingua.Tables("ARTVAL").Rows.Count = 0 Then
                 Return False
@@ -406,7 +403,7 @@ CalcoloAttuale:
             End If
 
 
-            dsBarcode = OpenRecordset(strSQL, CLE__APP.DBTIPO.STANDARD, "CODARFO")
+            dsBarcode = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "CODARFO")
 
             If dsBarcode.Tables("CODARFO").Rows.Count > 0 Then
                 strCodarfo = dsBarcode.Tables("CODARFO").Rows(0)("caf_codarfo").ToString

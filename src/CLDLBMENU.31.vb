@@ -90,7 +90,7 @@ Partial Public Class CLDLBMENU
             strSQL = "SELECT * FROM tabaext WHERE codditt = " & CLN__STD.CStrSQL(LeggidttPar(dttPar, "strDitta")) & " AND tb_tipork = 'C'"
 
             ' The configuration is read from the company database, not from dttPar.
-            dtsDati = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, "TABAEXT", Nothing, Nothing)
+            dtsDati = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "TABAEXT", Nothing, Nothing)
 
             ' With no configuration row strTmpAnaext is not written at all; with several rows only
             ' the first is used.

@@ -42,7 +42,7 @@ Partial Public Class CLDLBMENU
                              " FROM artico WHERE codditt = " & CStrSQL(strDitta) & _
                              " AND ar_codart = " & CStrSQL(strCodart)
 
-            dtsCodArf = Me.OpenRecordset(strSQLcode, DBTIPO.UTENTE, "CODARFO")
+            dtsCodArf = Me.OpenRecordset(strSQLcode, DBTIPO.DBAZIENDA, "CODARFO")
 
             ' An unknown article raises an error here. This differs from the "D"/"M" path, which
             ' never looks the article up.
@@ -91,7 +91,7 @@ Partial Public Class CLDLBMENU
                             "WHERE codditt = " & CStrSQL(strDitta) & _
                             " AND ctp_conto = " & lConto.ToString & _
                             " AND ctp_codtpbf = " & nTpbf.ToString
-            dtsX = Me.OpenRecordset(strSQL, DBTIPO.UTENTE, "CLITPBF")
+            dtsX = Me.OpenRecordset(strSQL, DBTIPO.DBAZIENDA, "CLITPBF")
 
             ' When no row matches, the function ends without a Return and so yields 0, the Integer
             ' default.
@@ -234,7 +234,7 @@ Partial Public Class CLDLBMENU
             'leggo l'ultimo costo proposto
             strSQL = "SELECT apx_ultcos FROM artprox WHERE codditt = " & CStrSQL(strDitta) & _
                      " AND apx_codart = " & CStrSQL(strCodart)
-            dtsX = Me.OpenRecordset(strSQL, DBTIPO.UTENTE, "ARTPROX")
+            dtsX = Me.OpenRecordset(strSQL, DBTIPO.DBAZIENDA, "ARTPROX")
             ' dUltCost is overwritten only when an artprox row exists; otherwise it keeps its
             ' incoming value.
             If dtsX.Tables("ARTPROX").Rows.Count > 0 Then _
@@ -246,7 +246,7 @@ Partial Public Class CLDLBMENU
             If bRilevaDisponibPerCommessa And lCommeca > 0 And strGescomm = "?" Then
                 strSQL = "SELECT ar_gescomm FROM artico WHERE codditt = " & CStrSQL(strDitta) & _
                          " AND ar_codart = " & CStrSQL(strCodart)
-                dtsX = Me.OpenRecordset(strSQL, DBTIPO.UTENTE, "ARTICO")
+                dtsX = Me.OpenRecordset(strSQL, DBTIPO.DBAZIENDA, "ARTICO")
                 If dtsX.Tables("ARTICO").Rows.Count > 0 Then _
                     strGescomm = dtsX.Tables("ARTICO").Rows(0).Item("ar_gescomm").ToString
                 dtsX.Tables.Clear()
@@ -325,7 +325,7 @@ Partial Public Class CLDLBMENU
                                                            Function(strMag As String) NTSCInt(strMag).ToString)) & ")"
 
             End If
-            dttArtPro = Me.OpenRecordset(strSQL, DBTIPO.UTENTE, "ARTPRO").Tables(0)
+            dttArtPro = Me.OpenRecordset(strSQL, DBTIPO.DBAZIENDA, "ARTPRO").Tables(0)
             If dttArtPro.Rows.Count = 0 Then Return False
             Return True
         Catch ex As Exception
@@ -390,7 +390,7 @@ Partial Public Class CLDLBMENU
 
             End If
 
-            dtsX = Me.OpenRecordset(strSelect, DBTIPO.UTENTE, "ARTPRO")
+            dtsX = Me.OpenRecordset(strSelect, DBTIPO.DBAZIENDA, "ARTPRO")
             If dtsX.Tables("ARTPRO").Rows.Count > 0 Then
                 ' Every quantity is rounded to oApp.NDecQta decimal places.
                 dEsist = ArrDbl(NTSCDec(dtsX.Tables("ARTPRO").Rows(0).Item("Esist")), oApp.NDecQta)
@@ -485,7 +485,7 @@ Partial Public Class CLDLBMENU
 
             End If
 
-            dtsX = Me.OpenRecordset(strSelect, DBTIPO.UTENTE, "ARTPRO")
+            dtsX = Me.OpenRecordset(strSelect, DBTIPO.DBAZIENDA, "ARTPRO")
             If dtsX.Tables("ARTPRO").Rows.Count > 0 Then
                 dEsist = ArrDbl(NTSCDec(dtsX.Tables("ARTPRO").Rows(0).Item("Esist")), oApp.NDecQta)
                 dOrdin = ArrDbl(NTSCDec(dtsX.Tables("ARTPRO").Rows(0).Item("Ordin")), oApp.NDecQta)

@@ -255,7 +255,7 @@ Partial Public Class CLDLBMENU
 
 
          dsTableInMem = OpenRecordset(strSQL, _
-                       CLE__APP.DBTIPO.PREZZI, _
+                       CLE__APP.DBTIPO.DBAZIENDA, _
                        "LISTINI")
 
          Dim oTable As DataTable = dsTableInMem.Tables("LISTINI")
@@ -305,7 +305,7 @@ Partial Public Class CLDLBMENU
                            strWhereArtico
 
          OpenRecordset(strSQL, _
-                       CLE__APP.DBTIPO.PREZZI, _
+                       CLE__APP.DBTIPO.DBAZIENDA, _
                        "ARTPROX", _
                        dsTableInMem)
 
@@ -345,7 +345,7 @@ Partial Public Class CLDLBMENU
                            strWhereArtico & _
                            "GROUP BY ap_codart, ap_fase"
          dsTableInMem = OpenRecordset(strSQL, _
-                       CLE__APP.DBTIPO.PREZZI, _
+                       CLE__APP.DBTIPO.DBAZIENDA, _
                        "ARTPRO")
 
 
@@ -375,7 +375,7 @@ Partial Public Class CLDLBMENU
                             strWhereArtico & _
                             "GROUP BY km_codart, km_fase"
 
-            dsTableInMem = OpenRecordset(strSQL, CLE__APP.DBTIPO.PREZZI, "snaMovm")
+            dsTableInMem = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "snaMovm")
          End If
 
          ' Lists only movements with km_carscar above zero whose causal has both tb_valoriz and
@@ -421,7 +421,7 @@ Partial Public Class CLDLBMENU
          ' sequence is fixed even for equal dates.
          strSQL = strSQL & " ORDER BY keymag.km_aammgg DESC, keymag.km_numdoc DESC, keymag.km_riga DESC "
 
-         dsTableInMem = OpenRecordset(strSQL, CLE__APP.DBTIPO.PREZZI, "snaFifo")
+         dsTableInMem = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "snaFifo")
 
          Return True
 
@@ -493,7 +493,7 @@ Partial Public Class CLDLBMENU
 
          strSQL = strSQL & " GROUP BY ap_codart, ap_fase"
          dsTableInMem = OpenRecordset(strSQL, _
-                       CLE__APP.DBTIPO.PREZZI, _
+                       CLE__APP.DBTIPO.DBAZIENDA, _
                        "MAGAPRO")
 
 
@@ -550,7 +550,7 @@ Partial Public Class CLDLBMENU
          ' PreparaDatatableArtprox uses for artprox rows, so readers of that table must know which
          ' loader filled it.
          dsTableInMem = OpenRecordset(strSQL, _
-                       CLE__APP.DBTIPO.PREZZI, _
+                       CLE__APP.DBTIPO.DBAZIENDA, _
                        "ARTPROX")
 
 
@@ -630,7 +630,7 @@ Partial Public Class CLDLBMENU
                            " AND codditt = " & CStrSQL(strDitta) & _
                            strSQLUM & _
                            " ORDER BY " & strOrderBy
-                  dsPL = OpenRecordset(strSQL, CLE__APP.DBTIPO.PREZZI, "LISTINI")
+                  dsPL = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "LISTINI")
                   ' The database branch applies every filter itself, including company, date,
                   ' quantity, working code and cash code.
                   If dsPL.Tables("LISTINI").Rows.Count > 0 Then row = dsPL.Tables("LISTINI").Rows(0)

@@ -108,7 +108,7 @@ Partial Public Class CLDLBMENU
                              & " AND lc_codlavo = " & nCodlavo _
                              & " ORDER BY " & strSortListini
 
-                    dttListini = OpenRecordset(strCmd, DBTIPO.DBAZIEND, Nothing)
+                    dttListini = OpenRecordset(strCmd, DBTIPO.DBAZIENDA, Nothing)
                 End If
 
                 ' The sort puts account rows before general ones, promo rows before base ones, the
@@ -381,7 +381,7 @@ Partial Public Class CLDLBMENU
                             & " AND lc_codlavo = " & nCodlavo _
                             & " AND lc_codcas = " & CStrSQL(strCodCas) _
                             & " ORDER BY " & strSortListini
-                    Dim dtLISTINI As DataSet = OpenRecordset(strCmd, DBTIPO.DBAZIEND, "LISTINI", Nothing, Nothing)
+                    Dim dtLISTINI As DataSet = OpenRecordset(strCmd, DBTIPO.DBAZIENDA, "LISTINI", Nothing, Nothing)
                     If dtLISTINI.Tables("LISTINI").Rows.Count > 0 Then
                         dtrow = dtLISTINI.Tables("LISTINI").Rows(0)
                     End If
@@ -510,7 +510,7 @@ Partial Public Class CLDLBMENU
                              & " FROM artprox WHERE " & strSQLArtprox
                 ' The result table is named LISTINI even though it holds ARTPROX columns, and the
                 ' lookup below must use that name.
-                Dim dtARTPROX As DataSet = OpenRecordset(strCmd, DBTIPO.DBAZIEND, "LISTINI", Nothing, Nothing)
+                Dim dtARTPROX As DataSet = OpenRecordset(strCmd, DBTIPO.DBAZIENDA, "LISTINI", Nothing, Nothing)
                 If dtARTPROX.Tables("LISTINI").Rows.Count > 0 Then
                     dtrow = dtARTPROX.Tables("LISTINI").Rows(0)
                 End If
@@ -592,7 +592,7 @@ Partial Public Class CLDLBMENU
                 strSQLAnagra = "SELECT an_contfatt FROM anagra" _
                                 & " WHERE codditt = " & CStrSQL(oCondCommerciali.Input.strDitta) _
                                 & " AND an_conto = " & oCondCommerciali.Input.lConto
-                dttANAGRA = OpenRecordset(strSQLAnagra, DBTIPO.DBAZIEND, Nothing)
+                dttANAGRA = OpenRecordset(strSQLAnagra, DBTIPO.DBAZIENDA, Nothing)
                 If dttANAGRA.Rows.Count > 0 Then
                     lContofatt = NTSCInt(dttANAGRA.Rows(0).Item("an_contfatt"))
                     If lContofatt > 0 Then

@@ -86,7 +86,7 @@ Partial Public Class CLDLBMENU
                                 " AND lc_codcas = " & CStrSQL(.Input.strCodCas) & .Input.strWhereArtico
 
                 'Query generica per il primo confronto
-                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBPDC, "LISTINI")
+                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "LISTINI")
 
                 'imposto pkey per velocizzare
                 With dsTableInMem.Tables("LISTINI")
@@ -119,7 +119,7 @@ Partial Public Class CLDLBMENU
                 strQuery = strQuery & " WHERE artprox.codditt = " & CStrSQL(.Input.strDitta) & .Input.strWhereArtico
                 ' Unlike the other loaders, the dataset is passed in rather than replaced by the
                 ' return value.
-                OpenRecordset(strQuery, DBTIPO.DBPDC, "ARTPROX", dsTableInMem)
+                OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "ARTPROX", dsTableInMem)
             End With
 
             Return True
@@ -140,7 +140,7 @@ Partial Public Class CLDLBMENU
                                                    "AND artico.ar_codart = listsar.lsa_codart "
                 strQuery = strQuery & " WHERE artpro.codditt = " & CStrSQL(.Input.strDitta) & _
                                 .Input.strWhereArtico & "GROUP BY ap_codart, ap_fase"
-                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBPDC, "ARTPRO")
+                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "ARTPRO")
 
                 'Recupero Sumatoria Queta per data movimenti Maggiore di adesso nel magazzino selezionato
                 If .Input.dtDatdoc <> CDate("") Then
@@ -157,7 +157,7 @@ Partial Public Class CLDLBMENU
                     strQuery = strQuery & " WHERE km_aammgg > " & CDataSQL(.Input.dtDatdoc.ToString) & _
                                         " AND keymag.codditt = " & CStrSQL(.Input.strDitta) & .Input.strWhereArtico & _
                                     "GROUP BY km_codart, km_fase"
-                    dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBPDC, "snaMovm")
+                    dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "snaMovm")
                 End If
 
 
@@ -196,7 +196,7 @@ Partial Public Class CLDLBMENU
                 End If
 
                 strQuery = strQuery & " ORDER BY keymag.km_aammgg DESC, keymag.km_numdoc DESC, keymag.km_riga DESC "
-                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBPDC, "snaFifo")
+                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "snaFifo")
 
             End With
             Return True
@@ -218,7 +218,7 @@ Partial Public Class CLDLBMENU
                 If oApp.oGvar.bCostoMedioPondNoStorico Then
                     'Cerco ultima LAP
                     strQuery = "SELECT tb_dtulap FROM tabanaz WHERE codditt = " & CStrSQL(.Input.strDitta)
-                    DT = OpenRecordset(strQuery, DBTIPO.DBPDC)
+                    DT = OpenRecordset(strQuery, DBTIPO.DBAZIENDA)
                     If DT.Rows.Count > 0 Then
                         tb_dtulap = NTSCDate(DT.Rows(0).Item("tb_dtulap"))
                     End If
@@ -254,7 +254,7 @@ Partial Public Class CLDLBMENU
 
 
                 strQuery = strQuery & " GROUP BY ap_codart, ap_fase"
-                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBPDC, "MAGAPRO")
+                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "MAGAPRO")
 
 
                 'Recupero Sumatoria Queta per data movimenti Maggiore di dsNaAzi.tb_dtulap nel magazzino selezionato
@@ -291,7 +291,7 @@ Partial Public Class CLDLBMENU
                                       " ORDER BY keymag.km_aammgg DESC "
                 ' Loaded under the table name ARTPROX, the same name PreparaDatatableArtprox uses
                 ' for artprox rows.
-                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBPDC, "ARTPROX")
+                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "ARTPROX")
 
             End With
             Return True
@@ -358,7 +358,7 @@ Partial Public Class CLDLBMENU
                                     strSQLUM & _
                                     " ORDER BY " & strOrderBy
 
-                            dsTmp = OpenRecordset(strQuery, DBTIPO.DBPDC, "LISTINI")
+                            dsTmp = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "LISTINI")
 
                             If dsTmp.Tables("LISTINI").Rows.Count > 0 Then dtrListino = dsTmp.Tables("LISTINI").Rows(0)
                         End If

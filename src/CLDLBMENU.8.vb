@@ -251,7 +251,7 @@ Partial Public Class CLDLBMENU
                                   "   AND lc_codcas = " & CStrSQL(.Input.strCodCas) & _
                                   " ORDER BY " & strOrderBy
 
-                        dsListiniDati = Me.OpenRecordset(strSQL, DBTIPO.DB_PRINCIPALE, "LISTINI")
+                        dsListiniDati = Me.OpenRecordset(strSQL, DBTIPO.DBAZIENDA, "LISTINI")
                         If dsListiniDati.Tables("LISTINI").Rows.Count > 0 Then
                             dtrListini = dsListiniDati.Tables("LISTINI").Rows(0)
                         End If

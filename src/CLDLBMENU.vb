@@ -76,7 +76,7 @@ Partial Public Class CLDLBMENU
                         ' Which flag is read depends on the document type. These types read
                         ' ar_umpdapra, while the returns and receipts below read ar_umpdapr.
                         Case "$", "O" 'Ordini spesa interni, esecutivo
-                            m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZI, "ARTICO", Nothing, Nothing)
+                            m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZIENDA, "ARTICO", Nothing, Nothing)
                             ' With no matching article the result stays False.
                             If m_Rs.Tables("ARTICO").Rows.Count > 0 Then
 
@@ -105,7 +105,7 @@ Partial Public Class CLDLBMENU
                             m_Rs.Dispose()
 
                         Case "#", "R", "Q", "V" 'Resi, ricezioni, ricezioni da ordine
-                            m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZI, "ARTICO", Nothing, Nothing)
+                            m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZIENDA, "ARTICO", Nothing, Nothing)
                             If m_Rs.Tables("ARTICO").Rows.Count > 0 Then
 
                                 Select Case m_Rs.Tables("ARTICO").Rows(0)("ar_umpdapr").ToString
@@ -135,7 +135,7 @@ Partial Public Class CLDLBMENU
                             ' stays False without a query. In this branch the "Q" flag is not
                             ' handled, so ar_um4 never enables the price unit.
                             If bTerzista Then
-                                m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZI, "ARTICO", Nothing, Nothing)
+                                m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZIENDA, "ARTICO", Nothing, Nothing)
                                 If m_Rs.Tables("ARTICO").Rows.Count > 0 Then
                                     Select Case m_Rs.Tables("ARTICO").Rows(0)("ar_umpdapra").ToString
                                         Case "C"
@@ -163,7 +163,7 @@ Partial Public Class CLDLBMENU
                 Case "BSORGSOL"  'Preventivi a fornitore
                     Select Case strTipork
                         Case "O" 'Ordine spesa
-                            m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZI, "ARTICO", Nothing, Nothing)
+                            m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZIENDA, "ARTICO", Nothing, Nothing)
                             If m_Rs.Tables("ARTICO").Rows.Count > 0 Then
                                 ' Only "C" and "S" are handled for quotes, so a "Q" flag gives
                                 ' False here.
@@ -186,7 +186,7 @@ Partial Public Class CLDLBMENU
 
                         Case "H" 'Fattura lavoro terzista
                             If bTerzista Then
-                                m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZI, "ARTICO", Nothing, Nothing)
+                                m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZIENDA, "ARTICO", Nothing, Nothing)
                                 If m_Rs.Tables("ARTICO").Rows.Count > 0 Then
                                     Select Case m_Rs.Tables("ARTICO").Rows(0)("ar_umpdapra").ToString
                                         Case "C"
@@ -210,7 +210,7 @@ Partial Public Class CLDLBMENU
                 Case "BSVEBOLL" 'Vendita
                     Select Case strTipork
                         Case "J", "L", "M" 'Fattura, fattura su deposito
-                            m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZI, "ARTICO", Nothing, Nothing)
+                            m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZIENDA, "ARTICO", Nothing, Nothing)
                             If m_Rs.Tables("ARTICO").Rows.Count > 0 Then
 
                                 Select Case m_Rs.Tables("ARTICO").Rows(0)("ar_umpdapra").ToString
@@ -236,7 +236,7 @@ Partial Public Class CLDLBMENU
                             m_Rs.Dispose()
 
                         Case "A", "B", "C", "D", "E", "F", "I", "N", "S", "W", "Z" 'Resi, ricezioni, ecc
-                            m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZI, "ARTICO", Nothing, Nothing)
+                            m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZIENDA, "ARTICO", Nothing, Nothing)
                             If m_Rs.Tables("ARTICO").Rows.Count > 0 Then
 
                                 Select Case m_Rs.Tables("ARTICO").Rows(0)("ar_umpdapr").ToString
@@ -262,7 +262,7 @@ Partial Public Class CLDLBMENU
                             m_Rs.Dispose()
 
                         Case "T" 'Fattura lavoro terzista
-                            m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZI, "ARTICO", Nothing, Nothing)
+                            m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZIENDA, "ARTICO", Nothing, Nothing)
                             If m_Rs.Tables("ARTICO").Rows.Count > 0 Then
                                 ' For this type ar_umpdapra is read and "Q" is not handled, so
                                 ' ar_um4 never enables the price unit.
@@ -290,7 +290,7 @@ Partial Public Class CLDLBMENU
 
                 Case "BSCRGSOF" ' Scarichi forzati
                     ' Forced unloads ignore strTipork and read ar_umpdapr for every line.
-                    m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZI, "ARTICO", Nothing, Nothing)
+                    m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZIENDA, "ARTICO", Nothing, Nothing)
                     If m_Rs.Tables("ARTICO").Rows.Count > 0 Then
                         Select Case m_Rs.Tables("ARTICO").Rows(0)("ar_umpdapr").ToString
                             Case "C"
@@ -342,7 +342,7 @@ Partial Public Class CLDLBMENU
             ' an integer literal.
             m_Sql = "SELECT tb_flclavo FROM tabmaga WHERE codditt = " & CStrSQL(strDitta) & _
                     " AND tb_codmaga = " & nMaga.ToString
-            m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZI, "TMP", Nothing, Nothing)
+            m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZIENDA, "TMP", Nothing, Nothing)
             If m_Rs.Tables("TMP").Rows.Count > 0 Then
                 If m_Rs.Tables("TMP").Rows(0)("tb_flclavo").ToString = "F" Or m_Rs.Tables("TMP").Rows(0)("tb_flclavo").ToString = "X" Then
                     IsTerzista = True
@@ -441,7 +441,7 @@ Partial Public Class CLDLBMENU
                 m_Sql = "SELECT ar_unmis, ar_confez2, ar_qtacon2, ar_unmis2, ar_conver, ar_formula, ar_um4 " & _
                         "FROM artico WHERE codditt = " & CStrSQL(strDitta) & _
                         " AND ar_codart = " & CStrSQL(strCodart)
-                m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZI, "ARTICO", Nothing, Nothing)
+                m_Rs = OpenRecordset(m_Sql, CLE__APP.DBTIPO.DBAZIENDA, "ARTICO", Nothing, Nothing)
                 If m_Rs.Tables("ARTICO").Rows.Count = 0 Then
                     ' An unknown article returns False with a message rather than throwing.
                     strError = oApp.Tr(Me, 127792185334531250, "Funzione ConvQuantUMP: Articolo '|" & strCodart & "|' inesistente.")

@@ -1,0 +1,55 @@
+-- The company database: only the tables and columns the data classes read and write.
+CREATE TABLE regprop (
+  rp_ditta varchar(12) NOT NULL,
+  rp_liv1 varchar(30) NOT NULL,
+  rp_liv2 varchar(30) NOT NULL,
+  rp_liv3 varchar(30) NOT NULL,
+  rp_nomprop varchar(50) NOT NULL,
+  rp_valore varchar(255) NULL,
+  PRIMARY KEY (rp_ditta, rp_liv1, rp_liv2, rp_liv3, rp_nomprop)
+);
+CREATE TABLE tabnuma (
+  codditt varchar(12) NOT NULL,
+  tb_numtipo varchar(2) NOT NULL,
+  tb_numserie varchar(3) NOT NULL,
+  tb_numanno int NOT NULL,
+  tb_numprog int NOT NULL,
+  PRIMARY KEY (codditt, tb_numtipo, tb_numserie, tb_numanno)
+);
+CREATE TABLE tabumis (
+  codditt varchar(12) NOT NULL,
+  tb_codumis varchar(3) NOT NULL,
+  tb_desumis varchar(30) NULL,
+  PRIMARY KEY (codditt, tb_codumis)
+);
+CREATE TABLE tabvalu (
+  tb_codvalu int NOT NULL,
+  tb_desvalu varchar(30) NULL,
+  tb_ndecpru int NOT NULL,
+  PRIMARY KEY (tb_codvalu)
+);
+CREATE TABLE tabmaga (
+  codditt varchar(12) NOT NULL,
+  tb_codmaga int NOT NULL,
+  tb_desmaga varchar(30) NULL,
+  tb_flclavo varchar(1) NULL,
+  PRIMARY KEY (codditt, tb_codmaga)
+);
+CREATE TABLE artico (
+  codditt varchar(12) NOT NULL,
+  ar_codart varchar(50) NOT NULL,
+  ar_descr varchar(40) NULL,
+  ar_unmis varchar(3) NULL,
+  ar_confez2 varchar(3) NULL,
+  ar_qtacon2 decimal(18,6) NULL,
+  ar_unmis2 varchar(3) NULL,
+  ar_conver decimal(18,6) NULL,
+  ar_formula varchar(255) NULL,
+  ar_um4 varchar(3) NULL,
+  ar_umintra2 varchar(1) NULL,
+  ar_umpdapr varchar(1) NULL,
+  ar_umpdapra varchar(1) NULL,
+  ar_pesolor decimal(18,6) NULL,
+  ar_pesonet decimal(18,6) NULL,
+  PRIMARY KEY (codditt, ar_codart)
+);
