@@ -37,6 +37,8 @@ Public Class TestDb
   End Function
 
   Public Sub Dispose() Implements IDisposable.Dispose
-    IO.File.Delete(File)
+    For Each strSuffix As String In {"", "-wal", "-shm"}
+      IO.File.Delete(File & strSuffix)
+    Next
   End Sub
 End Class
