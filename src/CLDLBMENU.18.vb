@@ -90,7 +90,7 @@ Partial Public Class CLDLBMENU
         Try
             Dim Args As New ArrayList((New Object() {strDitta, strCodart, nFase, strUnmis, strTipoListino, _
                         nListino, lConto, strDatIni, nCodlavo, nCodvalu, nCodtpro, _
-                        dPerqta, dPrezzo, dPrezzo, dbConn}))
+                        dPerqta, dPrezzo, lCoddest, dbConn}))
             Dim objRet As Object = Nothing
             ' When a custom implementation handles the call, its result is returned and none of
             ' the logic below runs.

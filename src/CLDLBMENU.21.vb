@@ -91,7 +91,7 @@ Partial Public Class CLDLBMENU
 
             ' When a custom class handles this method, its result is returned and none of the code
             ' below runs.
-            If CheckInvokeCustomFunction(Me.CustomClass, Me, System.Reflection.MethodBase.GetCurrentMethod(), arrArgs, oRetVal) Then Return CBool(oRetVal)
+            If CheckInvokeCustomFunction(Me.CustomClass, Me, System.Reflection.MethodBase.GetCurrentMethod(), arrArgs, oRetVal) Then Return CInt(oRetVal)
 
             ' The zero destination is forwarded to the full overload.
             Return ScriviPrezzo(strDitta, strCodartListino, nFase, nCodlavo, strTipo, nListino, lConto, nCodvalu, strUnmis, nCodtpro, dDaQuant, dtDatAgg, dPrezzo, dtDatscadPromo, dPerqta, dAquant, strNote, strNetto, bUpdateexistingrk, strDataScadenzaListino, 0, dbConn)
@@ -163,7 +163,7 @@ Partial Public Class CLDLBMENU
                                                                      dbConn})
 
             ' When a custom class handles this method, nothing is read or written here.
-            If CheckInvokeCustomFunction(Me.CustomClass, Me, System.Reflection.MethodBase.GetCurrentMethod(), arrArgs, oRetVal) Then Return CBool(oRetVal)
+            If CheckInvokeCustomFunction(Me.CustomClass, Me, System.Reflection.MethodBase.GetCurrentMethod(), arrArgs, oRetVal) Then Return CInt(oRetVal)
 
             '--- se il conto è a zero, azzera anche la destinazione
             If lConto = 0 Then lCoddest = 0

@@ -752,9 +752,8 @@ Partial Public Class CLDLBMENU
         Try
 
             Dim objRis As Object = Nothing
-            ' The custom function receives these values in this order, including the 0 before
-            ' lCoddest.
-            Dim objParamList As New ArrayList(New Object() {strDitta, strCodart, nCodlavo, lConto, nListino, nCodvalu, nCodtpro, strDatagg, dDaquant, nFase, 0, lCoddest})
+            ' The custom function receives these values in this order.
+            Dim objParamList As New ArrayList(New Object() {strDitta, strCodart, nCodlavo, lConto, nListino, nCodvalu, nCodtpro, strDatagg, dDaquant, nFase, lCoddest})
             ' If a customization handles the call, its result is returned and the query below does
             ' not run.
             If CLNS.CheckInvokeCustomFunction(CustomClass, Me, MethodBase.GetCurrentMethod, objParamList, objRis) Then Return CBool(objRis)

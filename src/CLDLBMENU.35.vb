@@ -59,7 +59,7 @@ Partial Public Class CLDLBMENU
             collPar = New ArrayList(New Object() {strDitta, strCodart, nCodlavo, lConto, nCodvalu, nCodtpro, nListino, strDatavalidita, dDaquant, strUnitaMisura, nFase, lCoddest})
             ' A custom class can replace this method entirely.
             If CheckInvokeCustomFunction(CustomClass, Me, System.Reflection.MethodBase.GetCurrentMethod, collPar, objResult) Then
-                Return CBool(objResult)
+                Return NTSCStr(objResult)
             End If
 
             ' The key here also includes account, destination, promotion type and quantity break,

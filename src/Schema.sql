@@ -53,3 +53,75 @@ CREATE TABLE artico (
   ar_pesonet decimal(18,6) NULL,
   PRIMARY KEY (codditt, ar_codart)
 );
+CREATE TABLE listini (
+  lc_progr int IDENTITY(1,1) NOT NULL,
+  codditt varchar(12) NOT NULL,
+  lc_codart varchar(50) NOT NULL,
+  lc_codlavo int NOT NULL,
+  lc_conto int NOT NULL,
+  lc_coddest int NOT NULL,
+  lc_codvalu int NOT NULL,
+  lc_codtpro int NOT NULL,
+  lc_listino int NOT NULL,
+  lc_datagg datetime NOT NULL,
+  lc_tipo varchar(1) NOT NULL,
+  lc_prezzo decimal(18,6) NOT NULL,
+  lc_datscad datetime NOT NULL,
+  lc_daquant decimal(18,6) NOT NULL,
+  lc_aquant decimal(18,6) NOT NULL,
+  lc_perqta decimal(18,6) NOT NULL,
+  lc_unmis varchar(3) NOT NULL,
+  lc_note varchar(255) NULL,
+  lc_netto varchar(1) NOT NULL,
+  lc_fase int NOT NULL,
+  lc_ultagg datetime NULL,
+  lc_codcas varchar(10) NOT NULL DEFAULT ' ',
+  PRIMARY KEY (lc_progr)
+);
+CREATE VIEW busvw_listini AS SELECT * FROM listini;
+CREATE TABLE sconti (
+  codditt varchar(12) NOT NULL,
+  so_codart varchar(50) NOT NULL,
+  so_fase int NOT NULL,
+  so_clscan int NOT NULL,
+  so_clscar int NOT NULL,
+  so_conto int NOT NULL,
+  so_coddest int NOT NULL,
+  so_codtpro int NOT NULL,
+  so_datagg datetime NOT NULL,
+  so_daquant decimal(18,6) NOT NULL,
+  so_aquant decimal(18,6) NOT NULL,
+  so_datscad datetime NOT NULL,
+  so_unmis varchar(3) NOT NULL,
+  so_scont1 decimal(18,6) NOT NULL,
+  so_scont2 decimal(18,6) NOT NULL,
+  so_scont3 decimal(18,6) NOT NULL,
+  so_scont4 decimal(18,6) NOT NULL,
+  so_scont5 decimal(18,6) NOT NULL,
+  so_scont6 decimal(18,6) NOT NULL,
+  so_ultagg datetime NULL,
+  PRIMARY KEY (codditt, so_codart, so_fase, so_clscan, so_clscar, so_conto, so_coddest, so_codtpro, so_datagg, so_daquant)
+);
+CREATE TABLE perprov (
+  codditt varchar(12) NOT NULL,
+  per_codart varchar(50) NOT NULL,
+  per_codcage int NOT NULL,
+  per_clpran int NOT NULL,
+  per_clprar int NOT NULL,
+  per_conto int NOT NULL,
+  per_coddest int NOT NULL,
+  per_codtpro int NOT NULL,
+  per_datagg datetime NOT NULL,
+  per_datscad datetime NOT NULL,
+  per_provv decimal(18,6) NOT NULL,
+  per_vprovv decimal(18,6) NOT NULL,
+  per_unmis varchar(3) NOT NULL,
+  per_ultagg datetime NULL,
+  PRIMARY KEY (codditt, per_codart, per_codcage, per_clpran, per_clprar, per_conto, per_coddest, per_codtpro, per_datagg)
+);
+CREATE TABLE anagra (
+  codditt varchar(12) NOT NULL,
+  an_conto int NOT NULL,
+  an_ultagg datetime NULL,
+  PRIMARY KEY (codditt, an_conto)
+);

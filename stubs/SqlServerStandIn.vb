@@ -350,6 +350,11 @@ Public Module SqlServerDialect
         Dim k As Integer = i + 1
         If k < l.Count AndAlso l(k).IsSym("(") Then k += 3
         l.Insert(k, New Token(TK.Word, "COLLATE SQLSRV"))
+      ElseIf l(i).IsWord("IDENTITY") Then
+        ' int IDENTITY(1,1), the table's key: SQLite numbers an INTEGER PRIMARY KEY itself
+        If i + 1 < l.Count AndAlso l(i + 1).IsSym("(") Then l.RemoveRange(i + 1, Close(l, i + 1) - i)
+        l.RemoveAt(i)
+        l(i - 1) = New Token(TK.Word, "INTEGER")
       End If
     Next
     Return Join(l)
