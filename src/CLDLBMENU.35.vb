@@ -176,7 +176,7 @@ Partial Public Class CLDLBMENU
         Try
             Dim collPar As ArrayList
             Dim objResult As Object = Nothing
-            collPar = New ArrayList(New Object() {strDitta, strCodart, strDatdoc, strLottox, strStatoProv, lId, strErr, strDatdoc, strDatScad})
+            collPar = New ArrayList(New Object() {strDitta, strCodart, strDatdoc, strLottox, strStatoProv, lId, strErr, strDatProd, strDatScad})
             If CheckInvokeCustomFunction(CustomClass, Me, System.Reflection.MethodBase.GetCurrentMethod, collPar, objResult) Then
                 ' The custom call may change lId and strErr, so they are read back from their
                 ' positions in collPar.

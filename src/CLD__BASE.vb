@@ -310,8 +310,12 @@ Public Class CLD__BASE
     Throw New NotImplementedException
   End Sub
 
+  ''' <summary>A new lot number for a company that numbers its lots itself: the highest one in
+  ''' analotti plus one (1 for the first lot).</summary>
   Public Function LottoxCreaID(ByVal strDitta As String, ByRef lId As Integer) As Boolean
-    Throw New NotImplementedException
+    Dim dtt As DataTable = Leggi(Nothing, "SELECT MAX(alo_lotto) AS lotto FROM analotti WHERE codditt = @p0", strDitta)
+    lId = NTSCInt(dtt.Rows(0)("lotto")) + 1
+    Return True
   End Function
 #End Region
 

@@ -51,5 +51,79 @@ CREATE TABLE artico (
   ar_umpdapra varchar(1) NULL,
   ar_pesolor decimal(18,6) NULL,
   ar_pesonet decimal(18,6) NULL,
+  ar_codtlox int NULL,
+  ar_sotgru int NULL,
+  ar_geslotti varchar(1) NULL,
   PRIMARY KEY (codditt, ar_codart)
+);
+CREATE TABLE anaditac (
+  codditt varchar(12) NOT NULL,
+  ac_lotti2 varchar(1) NULL,
+  PRIMARY KEY (codditt)
+);
+CREATE TABLE tabpqua (
+  codditt varchar(12) NOT NULL,
+  tb_codpqua int NOT NULL,
+  PRIMARY KEY (codditt, tb_codpqua)
+);
+CREATE TABLE tablotx (
+  codditt varchar(12) NOT NULL,
+  tb_codlotx int NOT NULL,
+  tb_ggscad int NULL,
+  tb_tipocod1 varchar(1) NULL,
+  tb_tipocod2 varchar(1) NULL,
+  tb_tipocod3 varchar(1) NULL,
+  tb_tipocod4 varchar(1) NULL,
+  PRIMARY KEY (codditt, tb_codlotx)
+);
+CREATE TABLE analotti (
+  codditt varchar(12) NOT NULL,
+  alo_codart varchar(50) NOT NULL,
+  alo_lotto int NOT NULL,
+  alo_lottox varchar(50) NULL,
+  alo_codlotx int NULL,
+  alo_dtprep datetime NULL,
+  alo_dtscad datetime NULL,
+  alo_nazprov varchar(3) NULL,
+  alo_dtcarbus datetime NULL,
+  alo_codpqua int NULL,
+  PRIMARY KEY (codditt, alo_codart, alo_lotto)
+);
+CREATE TABLE lotcpro (
+  codditt varchar(12) NOT NULL,
+  lp_codart varchar(50) NOT NULL,
+  lp_fase int NOT NULL,
+  lp_magaz int NOT NULL,
+  lp_lotto int NOT NULL,
+  lp_esist decimal(18,6) NULL,
+  PRIMARY KEY (codditt, lp_codart, lp_fase, lp_magaz, lp_lotto)
+);
+CREATE TABLE tabstab (
+  codditt varchar(12) NOT NULL,
+  tb_codstab int NOT NULL,
+  tb_seriedef varchar(3) NULL,
+  PRIMARY KEY (codditt, tb_codstab)
+);
+CREATE TABLE reoffconf (
+  codditt varchar(12) NOT NULL,
+  rc_codstab int NOT NULL,
+  PRIMARY KEY (codditt, rc_codstab)
+);
+CREATE TABLE repcrkconf (
+  codditt varchar(12) NOT NULL,
+  rc_codrepc int NOT NULL,
+  rc_serie varchar(3) NOT NULL,
+  PRIMARY KEY (codditt, rc_codrepc, rc_serie)
+);
+CREATE TABLE tabrepc (
+  codditt varchar(12) NOT NULL,
+  tb_codrepc int NOT NULL,
+  tb_codrere int NULL,
+  PRIMARY KEY (codditt, tb_codrepc)
+);
+CREATE TABLE tabrere (
+  codditt varchar(12) NOT NULL,
+  tb_codrere int NOT NULL,
+  tb_codstab int NULL,
+  PRIMARY KEY (codditt, tb_codrere)
 );
