@@ -84,7 +84,10 @@ Public Class CLD__BASE
       End While
       For i As Integer = 0 To rd.FieldCount - 1
         Dim strName As String = rd.GetName(i)
-        If dtt.Columns.Contains(strName) Then Continue For
+        ' a repeated name gets a number, as a DataAdapter names it (tb_npromo, tb_npromo1)
+        Dim nDup As Integer = 0
+        While dtt.Columns.Contains(strName & If(nDup = 0, "", nDup.ToString)) : nDup += 1 : End While
+        If nDup > 0 Then strName &= nDup
         Dim t As Type = Nothing
         Try
           If rd.GetDataTypeName(i) <> "" Then t = rd.GetFieldType(i)

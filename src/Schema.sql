@@ -54,6 +54,8 @@ CREATE TABLE artico (
   ar_codtlox int NULL,
   ar_sotgru int NULL,
   ar_geslotti varchar(1) NULL,
+  ar_gruppo int NULL,
+  ar_famprod varchar(6) NULL,
   PRIMARY KEY (codditt, ar_codart)
 );
 CREATE TABLE anaditac (
@@ -126,4 +128,82 @@ CREATE TABLE tabrere (
   tb_codrere int NOT NULL,
   tb_codstab int NULL,
   PRIMARY KEY (codditt, tb_codrere)
+);
+CREATE TABLE anagra (
+  codditt varchar(12) NOT NULL,
+  an_conto int NOT NULL,
+  an_contfatt int NULL,
+  PRIMARY KEY (codditt, an_conto)
+);
+CREATE TABLE tabrett (
+  codditt varchar(12) NOT NULL,
+  tb_codrett int NOT NULL,
+  tb_tipo varchar(1) NULL,
+  tb_sologpv varchar(1) NULL,
+  tb_dtscad datetime NULL,
+  PRIMARY KEY (codditt, tb_codrett)
+);
+CREATE TABLE refites (
+  codditt varchar(12) NOT NULL,
+  ret_codtes int NOT NULL,
+  ret_codrett int NULL,
+  ret_conto int NULL,
+  ret_coddest int NULL,
+  ret_codcage int NULL,
+  ret_dtiniz datetime NULL,
+  ret_dtscad datetime NULL,
+  PRIMARY KEY (codditt, ret_codtes)
+);
+CREATE TABLE listsar (
+  codditt varchar(12) NOT NULL,
+  lsa_codlsar int NOT NULL,
+  lsa_codart varchar(50) NOT NULL,
+  PRIMARY KEY (codditt, lsa_codlsar, lsa_codart)
+);
+CREATE TABLE tabrepr (
+  codditt varchar(12) NOT NULL,
+  tb_codrepr int NOT NULL,
+  tb_codart varchar(50) NULL,
+  tb_codlsar int NULL,
+  tb_gruppo int NULL,
+  tb_sotgru int NULL,
+  tb_codcfam varchar(6) NULL,
+  tb_codrere int NULL,
+  tb_npromo int NULL,
+  tb_datini datetime NULL,
+  tb_datfin datetime NULL,
+  tb_orini decimal(18,2) NULL,
+  tb_orfin decimal(18,2) NULL,
+  tb_fllun varchar(1) NULL,
+  tb_flmar varchar(1) NULL,
+  tb_flmer varchar(1) NULL,
+  tb_flgio varchar(1) NULL,
+  tb_flven varchar(1) NULL,
+  tb_flsab varchar(1) NULL,
+  tb_fldom varchar(1) NULL,
+  PRIMARY KEY (codditt, tb_codrepr)
+);
+CREATE TABLE relinkpt (
+  codditt varchar(12) NOT NULL,
+  rel_codrett int NOT NULL,
+  rel_codrepr int NOT NULL,
+  rel_prior int NULL,
+  rel_abilitato varchar(1) NULL,
+  PRIMARY KEY (codditt, rel_codrett, rel_codrepr)
+);
+CREATE TABLE rereprom (
+  codditt varchar(12) NOT NULL,
+  rp_codrepr int NOT NULL,
+  rp_codrere int NOT NULL,
+  rp_codstab int NOT NULL,
+  PRIMARY KEY (codditt, rp_codrepr, rp_codrere, rp_codstab)
+);
+CREATE TABLE relinkpc (
+  codditt varchar(12) NOT NULL,
+  rel_codrepr int NOT NULL,
+  rel_progr int NOT NULL,
+  rel_conto int NULL,
+  rel_datini datetime NULL,
+  rel_datfin datetime NULL,
+  PRIMARY KEY (codditt, rel_codrepr, rel_progr)
 );
