@@ -84,7 +84,10 @@ Public Class CLD__BASE
       End While
       For i As Integer = 0 To rd.FieldCount - 1
         Dim strName As String = rd.GetName(i)
-        If dtt.Columns.Contains(strName) Then Continue For
+        ' a repeated name gets a number, as a DataAdapter names it (tb_npromo, tb_npromo1)
+        Dim nDup As Integer = 0
+        While dtt.Columns.Contains(strName & If(nDup = 0, "", nDup.ToString)) : nDup += 1 : End While
+        If nDup > 0 Then strName &= nDup
         Dim t As Type = Nothing
         Try
           If rd.GetDataTypeName(i) <> "" Then t = rd.GetFieldType(i)
@@ -310,8 +313,12 @@ Public Class CLD__BASE
     Throw New NotImplementedException
   End Sub
 
+  ''' <summary>A new lot number for a company that numbers its lots itself: the highest one in
+  ''' analotti plus one (1 for the first lot).</summary>
   Public Function LottoxCreaID(ByVal strDitta As String, ByRef lId As Integer) As Boolean
-    Throw New NotImplementedException
+    Dim dtt As DataTable = Leggi(Nothing, "SELECT MAX(alo_lotto) AS lotto FROM analotti WHERE codditt = @p0", strDitta)
+    lId = NTSCInt(dtt.Rows(0)("lotto")) + 1
+    Return True
   End Function
 #End Region
 

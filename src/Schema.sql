@@ -51,6 +51,11 @@ CREATE TABLE artico (
   ar_umpdapra varchar(1) NULL,
   ar_pesolor decimal(18,6) NULL,
   ar_pesonet decimal(18,6) NULL,
+  ar_codtlox int NULL,
+  ar_sotgru int NULL,
+  ar_geslotti varchar(1) NULL,
+  ar_gruppo int NULL,
+  ar_famprod varchar(6) NULL,
   PRIMARY KEY (codditt, ar_codart)
 );
 CREATE TABLE listini (
@@ -123,5 +128,149 @@ CREATE TABLE anagra (
   codditt varchar(12) NOT NULL,
   an_conto int NOT NULL,
   an_ultagg datetime NULL,
+  an_contfatt int NULL,
   PRIMARY KEY (codditt, an_conto)
+);
+CREATE TABLE anaditac (
+  codditt varchar(12) NOT NULL,
+  ac_lotti2 varchar(1) NULL,
+  PRIMARY KEY (codditt)
+);
+CREATE TABLE tabpqua (
+  codditt varchar(12) NOT NULL,
+  tb_codpqua int NOT NULL,
+  PRIMARY KEY (codditt, tb_codpqua)
+);
+CREATE TABLE tablotx (
+  codditt varchar(12) NOT NULL,
+  tb_codlotx int NOT NULL,
+  tb_ggscad int NULL,
+  tb_tipocod1 varchar(1) NULL,
+  tb_tipocod2 varchar(1) NULL,
+  tb_tipocod3 varchar(1) NULL,
+  tb_tipocod4 varchar(1) NULL,
+  PRIMARY KEY (codditt, tb_codlotx)
+);
+CREATE TABLE analotti (
+  codditt varchar(12) NOT NULL,
+  alo_codart varchar(50) NOT NULL,
+  alo_lotto int NOT NULL,
+  alo_lottox varchar(50) NULL,
+  alo_codlotx int NULL,
+  alo_dtprep datetime NULL,
+  alo_dtscad datetime NULL,
+  alo_nazprov varchar(3) NULL,
+  alo_dtcarbus datetime NULL,
+  alo_codpqua int NULL,
+  PRIMARY KEY (codditt, alo_codart, alo_lotto)
+);
+CREATE TABLE lotcpro (
+  codditt varchar(12) NOT NULL,
+  lp_codart varchar(50) NOT NULL,
+  lp_fase int NOT NULL,
+  lp_magaz int NOT NULL,
+  lp_lotto int NOT NULL,
+  lp_esist decimal(18,6) NULL,
+  PRIMARY KEY (codditt, lp_codart, lp_fase, lp_magaz, lp_lotto)
+);
+CREATE TABLE tabstab (
+  codditt varchar(12) NOT NULL,
+  tb_codstab int NOT NULL,
+  tb_seriedef varchar(3) NULL,
+  PRIMARY KEY (codditt, tb_codstab)
+);
+CREATE TABLE reoffconf (
+  codditt varchar(12) NOT NULL,
+  rc_codstab int NOT NULL,
+  PRIMARY KEY (codditt, rc_codstab)
+);
+CREATE TABLE repcrkconf (
+  codditt varchar(12) NOT NULL,
+  rc_codrepc int NOT NULL,
+  rc_serie varchar(3) NOT NULL,
+  PRIMARY KEY (codditt, rc_codrepc, rc_serie)
+);
+CREATE TABLE tabrepc (
+  codditt varchar(12) NOT NULL,
+  tb_codrepc int NOT NULL,
+  tb_codrere int NULL,
+  PRIMARY KEY (codditt, tb_codrepc)
+);
+CREATE TABLE tabrere (
+  codditt varchar(12) NOT NULL,
+  tb_codrere int NOT NULL,
+  tb_codstab int NULL,
+  PRIMARY KEY (codditt, tb_codrere)
+);
+CREATE TABLE tabrett (
+  codditt varchar(12) NOT NULL,
+  tb_codrett int NOT NULL,
+  tb_tipo varchar(1) NULL,
+  tb_sologpv varchar(1) NULL,
+  tb_dtscad datetime NULL,
+  PRIMARY KEY (codditt, tb_codrett)
+);
+CREATE TABLE refites (
+  codditt varchar(12) NOT NULL,
+  ret_codtes int NOT NULL,
+  ret_codrett int NULL,
+  ret_conto int NULL,
+  ret_coddest int NULL,
+  ret_codcage int NULL,
+  ret_dtiniz datetime NULL,
+  ret_dtscad datetime NULL,
+  PRIMARY KEY (codditt, ret_codtes)
+);
+CREATE TABLE listsar (
+  codditt varchar(12) NOT NULL,
+  lsa_codlsar int NOT NULL,
+  lsa_codart varchar(50) NOT NULL,
+  PRIMARY KEY (codditt, lsa_codlsar, lsa_codart)
+);
+CREATE TABLE tabrepr (
+  codditt varchar(12) NOT NULL,
+  tb_codrepr int NOT NULL,
+  tb_codart varchar(50) NULL,
+  tb_codlsar int NULL,
+  tb_gruppo int NULL,
+  tb_sotgru int NULL,
+  tb_codcfam varchar(6) NULL,
+  tb_codrere int NULL,
+  tb_npromo int NULL,
+  tb_datini datetime NULL,
+  tb_datfin datetime NULL,
+  tb_orini decimal(18,2) NULL,
+  tb_orfin decimal(18,2) NULL,
+  tb_fllun varchar(1) NULL,
+  tb_flmar varchar(1) NULL,
+  tb_flmer varchar(1) NULL,
+  tb_flgio varchar(1) NULL,
+  tb_flven varchar(1) NULL,
+  tb_flsab varchar(1) NULL,
+  tb_fldom varchar(1) NULL,
+  PRIMARY KEY (codditt, tb_codrepr)
+);
+CREATE TABLE relinkpt (
+  codditt varchar(12) NOT NULL,
+  rel_codrett int NOT NULL,
+  rel_codrepr int NOT NULL,
+  rel_prior int NULL,
+  rel_abilitato varchar(1) NULL,
+  PRIMARY KEY (codditt, rel_codrett, rel_codrepr)
+);
+CREATE TABLE rereprom (
+  codditt varchar(12) NOT NULL,
+  rp_codrepr int NOT NULL,
+  rp_codrere int NOT NULL,
+  rp_codstab int NOT NULL,
+  PRIMARY KEY (codditt, rp_codrepr, rp_codrere, rp_codstab)
+);
+CREATE TABLE relinkpc (
+  codditt varchar(12) NOT NULL,
+  rel_codrepr int NOT NULL,
+  rel_progr int NOT NULL,
+  rel_conto int NULL,
+  rel_datini datetime NULL,
+  rel_datfin datetime NULL,
+  PRIMARY KEY (codditt, rel_codrepr, rel_progr)
 );
