@@ -39,7 +39,7 @@ Partial Public Class CLDLBMENU
     Dim strSQL As String = ""
 
     Try
-      strSQL = "SELECT * FROM REGPROP " & _
+      strSQL = "DELETE FROM REGPROP " & _
                " WHERE rp_liv1 IN ('BSEMGMAI', 'BSXXWMAI') " & _
                "   AND rp_liv2 = 'OPZIONIUT' " & _
                "   AND rp_nomprop IN ('AUTHSECURE', 'AUTH', 'LOG', 'PWD') "

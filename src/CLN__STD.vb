@@ -39,7 +39,8 @@ Public Module CLN__STD
   End Function
 
   Private Function IsDataVuota(ByVal oValue As Object) As Boolean
-    Return oValue Is Nothing OrElse IsDBNull(oValue) OrElse (TypeOf oValue Is String AndAlso CStr(oValue).Trim = "")
+    Return oValue Is Nothing OrElse IsDBNull(oValue) OrElse (TypeOf oValue Is String AndAlso CStr(oValue).Trim = "") OrElse
+           (TypeOf oValue Is Date AndAlso CDate(oValue) = Date.MinValue)
   End Function
 #End Region
 

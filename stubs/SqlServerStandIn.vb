@@ -333,6 +333,11 @@ Public Module SqlServerDialect
     If l(0).IsWord("DELETE") AndAlso l.Count > 1 AndAlso Not l(1).IsWord("FROM") Then l.Insert(1, New Token(TK.Word, "FROM"))
     If l(0).IsWord("UPDATE") Then UpdateFrom(l)
     Top(l)
+    ' A text literal compares as the columns do, also where SQLite would take its own collation
+    ' (a literal on the left of IN, a literal against a computed value).
+    For i As Integer = l.Count - 1 To 0 Step -1
+      If l(i).Kind = TK.Text Then l.Insert(i + 1, New Token(TK.Word, "COLLATE SQLSRV"))
+    Next
     Dim pos As Integer = 0
     Dim res As New List(Of Token)
     While pos < l.Count
@@ -355,7 +360,7 @@ Public Module SqlServerDialect
     Return Join(l)
   End Function
 
-  ''' <summary>UPDATE t SET ... FROM t [alias] INNER JOIN u ON c WHERE w  becomes
+  ''' <summary>UPDATE t SET ... FROM t INNER JOIN u ON c WHERE w (or FROM u INNER JOIN t ...) becomes
   ''' UPDATE t SET ... FROM u WHERE (c) AND (w); "t." before the SET columns is dropped.</summary>
   Private Sub UpdateFrom(ByVal l As List(Of Token))
     Dim nDepth As Integer = 0
@@ -373,6 +378,10 @@ Public Module SqlServerDialect
     Dim strTarget As String = l(1).Value
     Dim iEnd As Integer = If(iWhere < 0, l.Count, iWhere)
     Dim lJoined As List(Of Token) = l.GetRange(iJoin + 1, iOn - iJoin - 1)
+    Dim iFirstEnd As Integer = iJoin
+    While l(iFirstEnd - 1).IsWord("INNER", "LEFT", "OUTER") : iFirstEnd -= 1 : End While
+    ' the target table leaves FROM: the other one stays
+    If lJoined(0).IsWord(strTarget) Then lJoined = l.GetRange(iFrom + 1, iFirstEnd - iFrom - 1)
     Dim lCond As List(Of Token) = l.GetRange(iOn + 1, iEnd - iOn - 1)
     Dim lWhere As List(Of Token) = If(iWhere < 0, New List(Of Token), l.GetRange(iWhere + 1, l.Count - iWhere - 1))
     Dim lNew As New List(Of Token)
@@ -618,3 +627,4 @@ Public Class SqlSrvStr
     Return s.PadLeft(nLen)
   End Function
 End Class
+
