@@ -645,6 +645,8 @@ Partial Public Class CLDLBMENU
             Return (True)
 
         Catch ex As Exception
+            If IsInTrans Then AnnullaTrans()
+            If cn IsNot Nothing Then cn.Close()
 
             ' strSQLsel holds the statement being built or run when the error happened, and it is
             ' passed along for diagnostics.

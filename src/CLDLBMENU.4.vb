@@ -470,13 +470,13 @@ Partial Public Class CLDLBMENU
 
             Else
 
-                strSelect = "SELECT Sum(apt_esist" & strProgTaglia & ") As Esist, " & _
-                            "Sum(apt_ordin" & strProgTaglia & ") As Ordin, " & _
-                            " Sum(apt_impeg" & strProgTaglia & ") As Impegn, " & _
-                            "Sum(apt_prenot" & strProgTaglia & ") As Prenot" & _
+                strSelect = "SELECT Sum(lp_esist" & strProgTaglia & ") As Esist, " & _
+                            "Sum(lp_ordin" & strProgTaglia & ") As Ordin, " & _
+                            " Sum(lp_impeg" & strProgTaglia & ") As Impegn, " & _
+                            "Sum(lp_prenot" & strProgTaglia & ") As Prenot" & _
                               " FROM lotcpro WHERE codditt = " & CStrSQL(strDitta) & _
-                              " AND apt_codart = " & CStrSQL(strCodart) & _
-                              " AND apt_magaz = " & nCodmaga.ToString
+                              " AND lp_codart = " & CStrSQL(strCodart) & _
+                              " AND lp_magaz = " & nCodmaga.ToString
 
                 If lCommeca <> 0 Then strSelect = strSelect & " AND lp_commeca = " & lCommeca.ToString
                 If lLotto <> 0 Then strSelect = strSelect & " AND lp_lotto = " & lLotto.ToString

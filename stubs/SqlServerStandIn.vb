@@ -343,13 +343,19 @@ Public Module SqlServerDialect
     Return Join(res)
   End Function
 
-  ''' <summary>Text columns take the collation of SQL Server: case-insensitive, trailing blanks ignored.</summary>
+  ''' <summary>Text columns take the collation of SQL Server: case-insensitive, trailing blanks ignored.
+  ''' An int IDENTITY column (declared PRIMARY KEY) becomes SQLite's self-numbering INTEGER PRIMARY KEY.</summary>
   Private Function CreateTable(ByVal l As List(Of Token)) As String
     For i As Integer = l.Count - 1 To 0 Step -1
       If l(i).IsWord("varchar", "nvarchar", "char", "nchar", "text", "ntext") Then
         Dim k As Integer = i + 1
         If k < l.Count AndAlso l(k).IsSym("(") Then k += 3
         l.Insert(k, New Token(TK.Word, "COLLATE SQLSRV"))
+      ElseIf l(i).IsWord("IDENTITY") AndAlso i > 0 AndAlso l(i - 1).IsWord("int") Then
+        ' int IDENTITY(1,1) PRIMARY KEY: SQLite numbers an INTEGER PRIMARY KEY itself
+        If i + 1 < l.Count AndAlso l(i + 1).IsSym("(") Then l.RemoveRange(i + 1, Close(l, i + 1) - i)
+        l.RemoveAt(i)
+        l(i - 1) = New Token(TK.Word, "INTEGER")
       End If
     Next
     Return Join(l)
