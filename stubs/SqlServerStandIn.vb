@@ -348,7 +348,8 @@ Public Module SqlServerDialect
     Return Join(res)
   End Function
 
-  ''' <summary>Text columns take the collation of SQL Server: case-insensitive, trailing blanks ignored.</summary>
+  ''' <summary>Text columns take the collation of SQL Server: case-insensitive, trailing blanks ignored.
+  ''' An int IDENTITY column (declared PRIMARY KEY) becomes SQLite's self-numbering INTEGER PRIMARY KEY.</summary>
   Private Function CreateTable(ByVal l As List(Of Token)) As String
     For i As Integer = l.Count - 1 To 0 Step -1
       If l(i).IsWord("varchar", "nvarchar", "char", "nchar", "text", "ntext") Then
