@@ -31,7 +31,7 @@ Partial Public Class CLDLBMENU
             ' Reset first so an account with no bank row yields 0 rather than the caller's
             ' previous value.
             nCodBanca = 0
-            strSQL = "select tb_codbanc from tabbanc where tb_conbanc = " & lContobanca
+            strSQL = "select tb_codbanc from tabbanc where tb_conbanc = " & lContobanca & " and codditt = " & CLN__STD.CStrSQL(strDitta)
             dt = Me.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
             If dt.Rows.Count > 0 Then
                 ' If several bank rows share the account, only the first one read counts.

@@ -53,7 +53,7 @@ Partial Public Class CLDLBMENU
                 If Not myGroupBy.NTSGroupBy(dttNum, dttNum2, "pa2_mmanno, pa2_mmserie, pa2_mmnumdoc", "pa2_mmtipork = 'T'", "pa2_mmanno, pa2_mmserie, pa2_mmnumdoc") Then Return False
 
                 For Each drwNum2 As DataRow In dttNum2.Rows
-                    strSQL = "SELECT DISTINCT pa2_progr " & " FROM priana2 " & " WHERE codditt = " & CStrSQL(strDitta) & " And pa2_mmtiporkt = 'T' And pa2_mmanno = " & drwNum2.Item("pa2_mmanno").ToString & " And pa2_mmserie = " & CStrSQL(drwNum2.Item("pa2_mmserie")) & " And pa2_mmnumdoc = " & drwNum2.Item("pa2_mmnumdoc").ToString
+                    strSQL = "SELECT DISTINCT pa2_progr " & " FROM priana2 " & " WHERE codditt = " & CStrSQL(strDitta) & " And pa2_mmtipork = 'T' And pa2_mmanno = " & drwNum2.Item("pa2_mmanno").ToString & " And pa2_mmserie = " & CStrSQL(drwNum2.Item("pa2_mmserie")) & " And pa2_mmnumdoc = " & drwNum2.Item("pa2_mmnumdoc").ToString
                     dttProg = OpenRecordset(strSQL)
 
                     For Each drwRec As DataRow In dttProg.Rows
@@ -451,7 +451,7 @@ Partial Public Class CLDLBMENU
 
         Try
             strSQL = "SELECT TOP 20 mm_descr, mm_ump, mm_quant, mm_valore FROM movmag WHERE " _
-            & "mm_tipork = 'A' " _
+            & "codditt = " & CStrSQL(strDitta) & " AND mm_tipork = 'A' " _
             & "AND mm_anno = " & nAnnodoc.ToString _
             & " AND mm_serie = " & CStrSQL(strSeriedoc) _
             & " AND mm_numdoc = " & lNumdoc.ToString _

@@ -207,6 +207,9 @@ Public Class CLD__BASE
       Case "TABSCEN"
         strKey = "tb_codscen"
         bDitta = False
+      Case "TABCAUC"
+        strKey = "tb_codcauc"
+        bDitta = False
       Case Else : strKey = "tb_cod" & strTabella.Substring(3).ToLower
     End Select
     Dim oCodice As Object = If(strTipo = "S", CObj(strCodice), CObj(NTSCDec(strCodice)))
@@ -294,16 +297,27 @@ Public Class CLD__BASE
 #End Region
 
 #Region " Members of later work "
+  ''' <summary>An account of the kind stored in scaden.sc_conto from a pair (contropartita, account):
+  ''' the account of contropartita nControp (tabcove) when one is given, else nConto.</summary>
   Public Function TrovaContoDaContrEConto(ByVal strDitta As String, ByVal nControp As Integer, ByVal nConto As Integer) As Integer
-    Throw New NotImplementedException
+    If nControp <> 0 Then
+      Dim dtt As DataTable = Leggi(Nothing, "SELECT tb_concova FROM tabcove WHERE codditt = @p0 AND tb_codcove = @p1", strDitta, nControp)
+      If dtt.Rows.Count > 0 Then Return NTSCInt(dtt.Rows(0)("tb_concova"))
+    End If
+    Return nConto
   End Function
 
+  ''' <summary>The VAT settlement (liqiva) of the period holding the posting date is no longer valid.</summary>
   Public Sub InvalidaLiqIVA(ByVal strDitta As String, ByVal strDatreg As String, ByVal dbConn As DbConnection)
-    Throw New NotImplementedException
+    Scrivi(dbConn, "UPDATE liqiva SET li_flvalida = 'N' WHERE codditt = @p0 AND li_datini <= @p1 AND li_datfin >= @p1", strDitta, NTSCDate(strDatreg))
   End Sub
 
+  ''' <summary>"C", a posting deleted: the declaration of intent nAnno/nNumero of the customer (strTipo "C")
+  ''' or supplier ("F") that it referred to is no longer closed.</summary>
   Public Sub GestisciFlagChiusura(ByVal strOperazione As String, ByVal strDitta As String, ByVal strTipo As String, ByVal nAnno As Integer, ByVal nNumero As Integer, ByVal dbConn As DbConnection)
-    Throw New NotImplementedException
+    If strOperazione = "C" Then
+      Scrivi(dbConn, "UPDATE dicint SET di_flchiusa = 'N' WHERE codditt = @p0 AND di_tipo = @p1 AND di_anno = @p2 AND di_numero = @p3", strDitta, strTipo, nAnno, nNumero)
+    End If
   End Sub
 
   Public Sub TraduciWhere(ByVal strQuery As String, ByRef strWhere As String)

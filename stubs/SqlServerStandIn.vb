@@ -203,6 +203,13 @@ Public Class StandInCommand
     Inner.Connection = oConn.Inner
     Inner.Transaction = If(oTrans Is Nothing, Nothing, oTrans.Inner)
     Inner.CommandText = SqlServerDialect.Translate(CommandText)
+    ' date parameters are stored as the date literals are: 'yyyy-MM-ddTHH:mm:ss'
+    For Each p As SqliteParameter In Inner.Parameters
+      If TypeOf p.Value Is Date Then
+        p.DbType = DbType.String
+        p.Value = IsoDate(CDate(p.Value))
+      End If
+    Next
   End Sub
 
   Protected Overrides Function ExecuteDbDataReader(behavior As CommandBehavior) As DbDataReader
@@ -373,6 +380,12 @@ Public Module SqlServerDialect
     Dim strTarget As String = l(1).Value
     Dim iEnd As Integer = If(iWhere < 0, l.Count, iWhere)
     Dim lJoined As List(Of Token) = l.GetRange(iJoin + 1, iOn - iJoin - 1)
+    ' FROM u INNER JOIN t ON c: the target is the joined table, u is the one SQLite's FROM takes
+    If lJoined(0).IsWord(strTarget) AndAlso Not l(iFrom + 1).IsWord(strTarget) Then
+      Dim k As Integer = iFrom + 1
+      While k < iJoin AndAlso Not l(k).IsWord("INNER", "LEFT", "RIGHT", "OUTER", "CROSS") : k += 1 : End While
+      lJoined = l.GetRange(iFrom + 1, k - iFrom - 1)
+    End If
     Dim lCond As List(Of Token) = l.GetRange(iOn + 1, iEnd - iOn - 1)
     Dim lWhere As List(Of Token) = If(iWhere < 0, New List(Of Token), l.GetRange(iWhere + 1, l.Count - iWhere - 1))
     Dim lNew As New List(Of Token)
