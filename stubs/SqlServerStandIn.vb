@@ -203,6 +203,13 @@ Public Class StandInCommand
     Inner.Connection = oConn.Inner
     Inner.Transaction = If(oTrans Is Nothing, Nothing, oTrans.Inner)
     Inner.CommandText = SqlServerDialect.Translate(CommandText)
+    ' date parameters are stored as the date literals are: 'yyyy-MM-ddTHH:mm:ss'
+    For Each p As SqliteParameter In Inner.Parameters
+      If TypeOf p.Value Is Date Then
+        p.DbType = DbType.String
+        p.Value = IsoDate(CDate(p.Value))
+      End If
+    Next
   End Sub
 
   Protected Overrides Function ExecuteDbDataReader(behavior As CommandBehavior) As DbDataReader
