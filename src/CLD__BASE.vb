@@ -84,7 +84,10 @@ Public Class CLD__BASE
       End While
       For i As Integer = 0 To rd.FieldCount - 1
         Dim strName As String = rd.GetName(i)
-        If dtt.Columns.Contains(strName) Then Continue For
+        ' a name already taken (t1.*, t2.*) gets a number, as a DataAdapter names it: codditt1
+        Dim nDup As Integer = 0
+        While dtt.Columns.Contains(strName & If(nDup = 0, "", CStr(nDup))) : nDup += 1 : End While
+        If nDup > 0 Then strName &= CStr(nDup)
         Dim t As Type = Nothing
         Try
           If rd.GetDataTypeName(i) <> "" Then t = rd.GetFieldType(i)

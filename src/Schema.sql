@@ -51,5 +51,156 @@ CREATE TABLE artico (
   ar_umpdapra varchar(1) NULL,
   ar_pesolor decimal(18,6) NULL,
   ar_pesonet decimal(18,6) NULL,
+  ar_gestmatr varchar(1) NULL,
+  ar_geslotti varchar(1) NULL,
+  ar_gesubic varchar(1) NULL,
+  ar_ubicaz varchar(18) NULL,
+  ar_codtagl int NULL,
+  ar_ultfase int NULL,
   PRIMARY KEY (codditt, ar_codart)
+);
+CREATE TABLE tabvett (
+  codditt varchar(12) NOT NULL,
+  tb_codvett int NOT NULL,
+  tb_desvett varchar(30) NULL,
+  PRIMARY KEY (codditt, tb_codvett)
+);
+CREATE TABLE testprb (
+  codditt varchar(12) NOT NULL,
+  tm_tipork varchar(1) NOT NULL,
+  tm_anno int NOT NULL,
+  tm_serie varchar(3) NOT NULL,
+  tm_numdoc int NOT NULL,
+  tm_vettor int NULL,
+  tm_idpick int NULL,
+  tm_vistato varchar(1) NULL,
+  PRIMARY KEY (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc)
+);
+CREATE TABLE movprb (
+  codditt varchar(12) NOT NULL,
+  mm_tipork varchar(1) NOT NULL,
+  mm_anno int NOT NULL,
+  mm_serie varchar(3) NOT NULL,
+  mm_numdoc int NOT NULL,
+  mm_riga int NOT NULL,
+  mm_codart varchar(50) NULL,
+  PRIMARY KEY (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga)
+);
+CREATE TABLE movmagtc (
+  codditt varchar(12) NOT NULL,
+  mm_tipork varchar(1) NOT NULL,
+  mm_anno int NOT NULL,
+  mm_serie varchar(3) NOT NULL,
+  mm_numdoc int NOT NULL,
+  mm_riga int NOT NULL,
+  PRIMARY KEY (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga)
+);
+CREATE TABLE barcode (
+  codditt varchar(12) NOT NULL,
+  bc_code varchar(50) NOT NULL,
+  bc_codart varchar(50) NULL,
+  bc_fase int NULL,
+  bc_unmis varchar(3) NULL,
+  bc_quant decimal(18,6) NULL,
+  bc_datins datetime NULL,
+  PRIMARY KEY (codditt, bc_code)
+);
+CREATE TABLE movmatr (
+  codditt varchar(12) NOT NULL,
+  mma_tipork varchar(1) NOT NULL,
+  mma_anno int NOT NULL,
+  mma_serie varchar(3) NOT NULL,
+  mma_numdoc int NOT NULL,
+  mma_riga int NOT NULL,
+  mma_matric varchar(30) NOT NULL,
+  mma_quant decimal(18,6) NULL,
+  PRIMARY KEY (codditt, mma_tipork, mma_anno, mma_serie, mma_numdoc, mma_riga, mma_matric)
+);
+CREATE TABLE tabpick (
+  codditt varchar(12) NOT NULL,
+  tb_codpick int NOT NULL,
+  tb_despick varchar(30) NULL,
+  tb_chiuso varchar(1) NULL,
+  tb_opnomest varchar(20) NULL,
+  PRIMARY KEY (codditt, tb_codpick)
+);
+CREATE TABLE testpic (
+  codditt varchar(12) NOT NULL,
+  tp_idpick int NOT NULL,
+  tp_rigapick int NOT NULL,
+  tp_tiporkp varchar(1) NULL,
+  tp_datpick datetime NULL,
+  tp_note varchar(50) NULL,
+  PRIMARY KEY (codditt, tp_idpick, tp_rigapick)
+);
+CREATE TABLE movpic (
+  codditt varchar(12) NOT NULL,
+  mp_idpick int NOT NULL,
+  mp_rigapick int NOT NULL,
+  mp_riga int NOT NULL,
+  mp_codart varchar(50) NULL,
+  mp_quant decimal(18,6) NULL,
+  PRIMARY KEY (codditt, mp_idpick, mp_rigapick, mp_riga)
+);
+CREATE TABLE campi (
+  cb_nomtab varchar(30) NOT NULL,
+  cb_nomcampo varchar(30) NOT NULL,
+  cb_descampo varchar(80) NULL,
+  cb_tipocampo int NULL,
+  cb_size int NULL,
+  PRIMARY KEY (cb_nomtab, cb_nomcampo)
+);
+CREATE TABLE camplin (
+  cb_codling int NOT NULL,
+  cb_nomcampo varchar(30) NOT NULL,
+  cb_descampo varchar(80) NULL,
+  PRIMARY KEY (cb_codling, cb_nomcampo)
+);
+CREATE TABLE tabcent (
+  codditt varchar(12) NOT NULL,
+  tb_codcent int NOT NULL,
+  tb_codcale int NULL,
+  PRIMARY KEY (codditt, tb_codcent)
+);
+CREATE TABLE calop (
+  codditt varchar(12) NOT NULL,
+  tb_codcal int NOT NULL,
+  tb_anno int NOT NULL,
+  tb_calbase varchar(1) NULL,
+  tb_calstdcoll int NULL,
+  tb_giorno1 varchar(1) NULL,
+  tb_giorno2 varchar(1) NULL,
+  tb_giorno3 varchar(1) NULL,
+  tb_giorno4 varchar(1) NULL,
+  tb_giorno5 varchar(1) NULL,
+  tb_giorno6 varchar(1) NULL,
+  tb_giorno7 varchar(1) NULL,
+  PRIMARY KEY (codditt, tb_codcal, tb_anno)
+);
+CREATE TABLE calend (
+  codditt varchar(12) NOT NULL,
+  ca_codcal int NOT NULL,
+  ca_anno int NOT NULL,
+  ca_mese int NOT NULL,
+  ca_giorno int NOT NULL,
+  ca_tipogio varchar(1) NULL,
+  PRIMARY KEY (codditt, ca_codcal, ca_anno, ca_mese, ca_giorno)
+);
+CREATE TABLE accconf (
+  codditt varchar(12) NOT NULL,
+  ac_tipork varchar(1) NOT NULL,
+  ac_opnome varchar(20) NOT NULL,
+  ac_ruolo varchar(20) NOT NULL,
+  PRIMARY KEY (codditt, ac_tipork, ac_opnome, ac_ruolo)
+);
+CREATE TABLE proced (
+  pr_testo varchar(255) NULL,
+  pr_preload varchar(1) NULL,
+  pr_scriptnet varchar(1) NULL
+);
+CREATE TABLE confproc (
+  codditt varchar(12) NOT NULL,
+  pr_context varchar(1) NULL,
+  pr_testo varchar(255) NULL,
+  pr_scriptnet varchar(1) NULL
 );
