@@ -70,11 +70,10 @@ Partial Public Class CLDLBMENU
                 strWhere = strWhere & " AND artico.ar_codmarc BETWEEN " & nSTMCodmarcini & " AND " & nSTMCodmarcfin
             End If
 
-            ' "A" filters by a code range, "B" by an item list. Any other value adds no item
-            ' filter.
+            ' "B" filters by an item list; any other value by the code and phase ranges.
             Select Case strCodart
 
-                Case "A"
+                Case Is <> "B"
 
                     ' The default range runs from all blanks to all 'z', padded to
                     ' CodartMaxLen. It is skipped because it would match every code anyway.
@@ -101,7 +100,7 @@ Partial Public Class CLDLBMENU
 
             Select Case strConto
 
-                Case "A"
+                Case Is <> "B"
 
                     ' 0 to 999999999 is the default account range and adds no filter.
                     If lSTMDaConto <> 0 Or lSTMAConto <> 999999999 Then

@@ -120,10 +120,9 @@ Partial Public Class CLDLBMENU
                     End If
             End Select
 
-            ' Mode "A" filters by account range and "B" by account list nCodlsel. Any other value
-            ' applies no account filter.
+            ' Mode "B" filters by account list nCodlsel; any other value by the account range.
             Select Case strConto
-                Case "A"
+                Case Is <> "B"
                     ' A range of 0 to 999999999 means all accounts.
                     If lSTMDaConto <> 0 Or lSTMAConto <> 999999999 Then
                         strWhere = strWhere & _

@@ -309,8 +309,11 @@ Public Class CLD__BASE
     Throw New NotImplementedException
   End Sub
 
+  ''' <summary>Adds the caller's extra search (a condition over the query's tables) to the WHERE
+  ''' clause strWhere with AND, so that further AND terms can follow; an empty search adds nothing.</summary>
   Public Sub TraduciWhere(ByVal strQuery As String, ByRef strWhere As String)
-    Throw New NotImplementedException
+    If NTSCStr(strQuery).Trim = "" Then Return
+    strWhere &= " AND (" & strQuery & ")"
   End Sub
 
   Public Function LottoxCreaID(ByVal strDitta As String, ByRef lId As Integer) As Boolean

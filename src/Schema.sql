@@ -57,6 +57,16 @@ CREATE TABLE artico (
   ar_ubicaz varchar(18) NULL,
   ar_codtagl int NULL,
   ar_ultfase int NULL,
+  ar_stasche varchar(1) NULL,
+  ar_gruppo int NULL,
+  ar_sotgru int NULL,
+  ar_famprod varchar(6) NULL,
+  ar_codcla1 varchar(20) NULL,
+  ar_codcla2 varchar(20) NULL,
+  ar_codcla3 varchar(20) NULL,
+  ar_codcla4 varchar(20) NULL,
+  ar_codcla5 varchar(20) NULL,
+  ar_codmarc int NULL,
   PRIMARY KEY (codditt, ar_codart)
 );
 CREATE TABLE tabvett (
@@ -203,4 +213,89 @@ CREATE TABLE confproc (
   pr_context varchar(1) NULL,
   pr_testo varchar(255) NULL,
   pr_scriptnet varchar(1) NULL
+);
+CREATE TABLE testmag (
+  codditt varchar(12) NOT NULL,
+  tm_tipork varchar(1) NOT NULL,
+  tm_anno int NOT NULL,
+  tm_serie varchar(3) NOT NULL,
+  tm_numdoc int NOT NULL,
+  tm_riferim varchar(50) NULL,
+  PRIMARY KEY (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc)
+);
+CREATE TABLE movmag (
+  codditt varchar(12) NOT NULL,
+  mm_tipork varchar(1) NOT NULL,
+  mm_anno int NOT NULL,
+  mm_serie varchar(3) NOT NULL,
+  mm_numdoc int NOT NULL,
+  mm_riga int NOT NULL,
+  mm_codart varchar(50) NULL,
+  mm_quant decimal(18,6) NULL,
+  mm_valore decimal(18,6) NULL,
+  PRIMARY KEY (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga)
+);
+CREATE TABLE keymag (
+  codditt varchar(12) NOT NULL,
+  km_tipork varchar(1) NOT NULL,
+  km_anno int NOT NULL,
+  km_serie varchar(3) NOT NULL,
+  km_numdoc int NOT NULL,
+  km_riga int NOT NULL,
+  km_codart varchar(50) NULL,
+  km_fase int NULL,
+  km_magaz int NULL,
+  km_aammgg datetime NULL,
+  km_causale int NULL,
+  km_conto int NULL,
+  km_carscar int NULL
+);
+CREATE TABLE listsar (
+  codditt varchar(12) NOT NULL,
+  lsa_codlsar int NOT NULL,
+  lsa_codart varchar(50) NOT NULL,
+  lsa_fase int NOT NULL,
+  PRIMARY KEY (codditt, lsa_codlsar, lsa_codart, lsa_fase)
+);
+CREATE TABLE listsel (
+  codditt varchar(12) NOT NULL,
+  lse_codlsel int NOT NULL,
+  lse_conto int NOT NULL,
+  PRIMARY KEY (codditt, lse_codlsel, lse_conto)
+);
+CREATE TABLE ttstmatr (
+  codditt varchar(12) NOT NULL,
+  instid int NOT NULL,
+  tt_codart varchar(50) NULL,
+  tt_magaz int NULL,
+  tt_matric varchar(30) NULL,
+  tt_aammgg datetime NULL,
+  tt_causale int NULL,
+  tt_conto int NULL,
+  tt_riferim varchar(50) NULL,
+  tt_tipork varchar(1) NULL,
+  tt_anno int NULL,
+  tt_serie varchar(3) NULL,
+  tt_numdoc int NULL,
+  tt_riga int NULL,
+  tt_quant decimal(18,6) NULL,
+  tt_prezzo decimal(18,6) NULL,
+  tt_valore decimal(18,6) NULL,
+  tt_carscar int NULL,
+  tt_qtacar decimal(18,6) NULL,
+  tt_valcar decimal(18,6) NULL,
+  tt_fase int NULL
+);
+CREATE TABLE ttstmats (
+  codditt varchar(12) NOT NULL,
+  instid int NOT NULL,
+  tt_codart varchar(50) NOT NULL,
+  tt_magaz int NOT NULL,
+  tt_matric varchar(30) NOT NULL,
+  tt_quant decimal(18,6) NULL,
+  tt_valore decimal(18,6) NULL,
+  tt_qtacar decimal(18,6) NULL,
+  tt_valcar decimal(18,6) NULL,
+  tt_fase int NOT NULL,
+  PRIMARY KEY (codditt, instid, tt_codart, tt_fase, tt_magaz, tt_matric)
 );

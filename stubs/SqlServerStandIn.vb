@@ -333,6 +333,11 @@ Public Module SqlServerDialect
     If l(0).IsWord("DELETE") AndAlso l.Count > 1 AndAlso Not l(1).IsWord("FROM") Then l.Insert(1, New Token(TK.Word, "FROM"))
     If l(0).IsWord("UPDATE") Then UpdateFrom(l)
     Top(l)
+    ' a / b: SQL Server divides decimal columns exactly, but SQLite keeps their whole values as
+    ' integers and would divide those as integers; "a * 1.0 / b" divides as SQL Server does
+    For i As Integer = l.Count - 1 To 1 Step -1
+      If l(i).IsSym("/") Then l.InsertRange(i, {New Token(TK.Symbol, "*"), New Token(TK.Number, "1.0")})
+    Next
     Dim pos As Integer = 0
     Dim res As New List(Of Token)
     While pos < l.Count
@@ -477,7 +482,8 @@ Public Module SqlServerDialect
           Dim u As Token = l(pos)
           If u.IsSym(")") OrElse u.IsWord("END") Then Exit While
           If lRight.Count > 0 AndAlso (u.IsSym("+") OrElse u.IsSym("-")) AndAlso Not IsOperator(lRight(lRight.Count - 1)) Then Exit While
-          If IsBoundary(u) AndAlso Not ((u.IsSym("-") OrElse u.IsSym("+")) AndAlso lRight.Count = 0) Then Exit While
+          ' a parenthesis or CASE opens a part of the operand (a call, a group) read below
+          If IsBoundary(u) AndAlso Not ((u.IsSym("-") OrElse u.IsSym("+")) AndAlso lRight.Count = 0) AndAlso Not u.IsSym("(") AndAlso Not u.IsWord("CASE") Then Exit While
           ' an alias without AS after the operand
           If u.Kind <> TK.Symbol AndAlso lRight.Count > 0 AndAlso Not IsOperator(lRight(lRight.Count - 1)) AndAlso Not lRight(lRight.Count - 1).IsSym(".") Then Exit While
           pos += 1
