@@ -323,8 +323,11 @@ Public Class CLD__BASE
     End If
   End Sub
 
+  ''' <summary>Adds the caller's extra search (a condition over the query's tables) to the WHERE
+  ''' clause strWhere with AND, so that further AND terms can follow; an empty search adds nothing.</summary>
   Public Sub TraduciWhere(ByVal strQuery As String, ByRef strWhere As String)
-    Throw New NotImplementedException
+    If NTSCStr(strQuery).Trim = "" Then Return
+    strWhere &= " AND (" & strQuery & ")"
   End Sub
 
   ''' <summary>A new lot number for a company that numbers its lots itself: the highest one in

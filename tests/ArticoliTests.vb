@@ -40,8 +40,8 @@ Public Class ArticoliTests
   <InlineData("1", "0", 4, 4)>
   <InlineData("0", "1", 4, 1)>
   Public Sub TrovaCodartDaBarcode_QuantitaDaImpostazioni(ByVal strConQta As String, ByVal strDeroga As String, ByVal nQuant As Integer, ByVal nColli As Integer)
-    db.Exec("INSERT INTO regprop VALUES ('PROVA', 'BSVEBOLL', 'Opzioni', '.', 'BarcodeConQta', '" & strConQta & "');" &
-            "INSERT INTO regprop VALUES ('', 'BSVEBOLL', 'Opzioni', '.', 'BarcodeDerogaQta', '" & strDeroga & "')")
+    db.Exec("INSERT INTO regprop (rp_ditta, rp_liv1, rp_liv2, rp_liv3, rp_nomprop, rp_valore) VALUES ('PROVA', 'BSVEBOLL', 'Opzioni', '.', 'BarcodeConQta', '" & strConQta & "');" &
+            "INSERT INTO regprop (rp_ditta, rp_liv1, rp_liv2, rp_liv3, rp_nomprop, rp_valore) VALUES ('', 'BSVEBOLL', 'Opzioni', '.', 'BarcodeDerogaQta', '" & strDeroga & "')")
     Dim strUnmis As String = "", dQuant As Decimal, dColli As Decimal, nFase As Integer, strErr As String = ""
     Assert.Equal("VITE", db.Menu.TrovaCodartDaBarcode("BSVEBOLL", "8002", TestDb.Ditta, strUnmis, dQuant, dColli, nFase, strErr))
     Assert.Equal(("PZ", CDec(nQuant), CDec(nColli)), (strUnmis, dQuant, dColli))
@@ -91,7 +91,7 @@ Public Class ArticoliTests
 
   <Fact>
   Public Sub TrovaUbicazionePerMagazzino_UltimaFase()
-    db.Exec("INSERT INTO artmaga VALUES ('PROVA', 'VITE', 1, 0, 'A-00');INSERT INTO artmaga VALUES ('PROVA', 'VITE', 1, 2, 'B-02')")
+    db.Exec("INSERT INTO artmaga (codditt, am_codart, am_codmaga, am_fase, am_ubicaz) VALUES ('PROVA', 'VITE', 1, 0, 'A-00');INSERT INTO artmaga (codditt, am_codart, am_codmaga, am_fase, am_ubicaz) VALUES ('PROVA', 'VITE', 1, 2, 'B-02')")
     Assert.Equal("B-02", db.Menu.TrovaUbicazionePerMagazzino(TestDb.Ditta, "VITE", 1))
     Assert.Null(db.Menu.TrovaUbicazionePerMagazzino(TestDb.Ditta, "VITE", 2))
   End Sub
@@ -100,7 +100,7 @@ Public Class ArticoliTests
 #Region " Availability "
   <Fact>
   Public Sub LeggiDisponibilita_UnMagazzino()
-    db.Exec("INSERT INTO artprox VALUES ('PROVA', 'VITE', 7.5)")
+    db.Exec("INSERT INTO artprox (codditt, apx_codart, apx_ultcos) VALUES ('PROVA', 'VITE', 7.5)")
     Dim dDisp As Decimal, dNetta As Decimal, dUltCost As Decimal
     db.Menu.LeggiDisponibilita(TestDb.Ditta, "VITE", 1, 0, 0, dDisp, dNetta, dUltCost, False, "N", "A")
     Assert.Equal((12D, 8D, 7.5D), (dDisp, dNetta, dUltCost))
@@ -273,7 +273,7 @@ Public Class ArticoliTests
 
   <Fact>
   Public Sub LegOrgaDitt_ConTipoContatto()
-    db.Exec("INSERT INTO tabcont VALUES ('PROVA', 'RES', 'Responsabile', 'Manager');INSERT INTO organig (codditt, og_progr, og_codcont, og_descont, og_descont2) VALUES ('PROVA', 3, 'RES', 'Acquisti', '')")
+    db.Exec("INSERT INTO tabcont (codditt, tb_codcont, tb_descont, tb_descont2) VALUES ('PROVA', 'RES', 'Responsabile', 'Manager');INSERT INTO organig (codditt, og_progr, og_codcont, og_descont, og_descont2) VALUES ('PROVA', 3, 'RES', 'Acquisti', '')")
     Dim strOut As String = "", strErr As String = "", ds As DataSet = Nothing
     Assert.True(db.Menu.LegOrgaDitt(TestDb.Ditta, "3", True, strOut, strErr, ds))
     Assert.Equal(1, ds.Tables("ORGANIG").Rows.Count)
@@ -283,8 +283,8 @@ Public Class ArticoliTests
 
   <Fact>
   Public Sub GeneraNumcommecaCreaBudget_CopiaIlModelloSaltandoLeRigheGiaPresenti()
-    db.Exec("INSERT INTO probudget VALUES ('PROVA', 'C', 1, 'S1', 500, 'M', 'D', 'PZ');INSERT INTO probudget VALUES ('PROVA', 'C', 2, 'S2', 600, 'M', 'A', 'PZ');" &
-            "INSERT INTO probudget VALUES ('PROVA', 'X', 3, 'S3', 700, 'M', 'D', 'PZ');INSERT INTO probudgetd VALUES ('PROVA', 'C', 1, 1, 'VITE', 'Vite', 4, 'Taglio', 'PZ');" &
+    db.Exec("INSERT INTO probudget (codditt, pb_tipork, pb_riga, pb_subcommeca, pb_conto, pb_origine, pb_darave, pb_unmis) VALUES ('PROVA', 'C', 1, 'S1', 500, 'M', 'D', 'PZ');INSERT INTO probudget (codditt, pb_tipork, pb_riga, pb_subcommeca, pb_conto, pb_origine, pb_darave, pb_unmis) VALUES ('PROVA', 'C', 2, 'S2', 600, 'M', 'A', 'PZ');" &
+            "INSERT INTO probudget (codditt, pb_tipork, pb_riga, pb_subcommeca, pb_conto, pb_origine, pb_darave, pb_unmis) VALUES ('PROVA', 'X', 3, 'S3', 700, 'M', 'D', 'PZ');INSERT INTO probudgetd (codditt, pbd_tipork, pbd_riga, pbd_rigaa, pbd_codart, pbd_desart, pbd_codlavo, pbd_deslavo, pbd_unmis) VALUES ('PROVA', 'C', 1, 1, 'VITE', 'Vite', 4, 'Taglio', 'PZ');" &
             "INSERT INTO budget (codditt, bu_tipork, bu_escomp, bu_commeca, bu_codcena, bu_codcfam, bu_riga, bu_subcommeca) VALUES ('PROVA', 'C', 0, 55, 0, ' ', 2, 'VECCHIA')")
     Assert.True(db.Menu.GeneraNumcommeca_CreaBudget(TestDb.Ditta, 55))
     Assert.Equal("1 S1 500;2 VECCHIA ", Lista("SELECT bu_riga, bu_subcommeca, bu_conto FROM budget WHERE bu_commeca = 55 ORDER BY bu_riga"))

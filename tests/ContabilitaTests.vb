@@ -8,9 +8,9 @@ Public Class ContabilitaTests
   Private Const D As String = "'2024-03-15T00:00:00'"
 
   Public Sub New()
-    db.Exec("INSERT INTO tabpecg VALUES ('PROVA', 1, 10, 0, 0, 14050002, 40);" &
-            "INSERT INTO tabcove VALUES ('PROVA', 10, 14050001);" &
-            "INSERT INTO tabcauc VALUES (1, 'F'); INSERT INTO tabcauc VALUES (2, 'I'); INSERT INTO tabcauc VALUES (40, 'R')")
+    db.Exec("INSERT INTO tabpecg (codditt, tb_codpecg, tb_contreff, tb_coneff, tb_conclabpd, tb_conclrb, tb_caupref) VALUES ('PROVA', 1, 10, 0, 0, 14050002, 40);" &
+            "INSERT INTO tabcove (codditt, tb_codcove, tb_concova) VALUES ('PROVA', 10, 14050001);" &
+            "INSERT INTO tabcauc (tb_codcauc, tb_tipmov) VALUES (1, 'F'); INSERT INTO tabcauc (tb_codcauc, tb_tipmov) VALUES (2, 'I'); INSERT INTO tabcauc (tb_codcauc, tb_tipmov) VALUES (40, 'R')")
   End Sub
 
   Public Sub Dispose() Implements IDisposable.Dispose
@@ -42,13 +42,13 @@ Public Class ContabilitaTests
          "11000001, 'S', 2024, 'A', 100, 1, 'A', 2024, 'A', 7, 'F'")
     Riga(6, "pn_conto", "11000001")
     Rata(11000001, 100, 1, "sc_causale, sc_flsaldato, sc_datreg, sc_numreg, sc_darave", "1, 'N', " & D & ", 5, 'D'")
-    db.Exec("INSERT INTO moviva VALUES ('PROVA', " & D & ", 5, 'N', 'P'); INSERT INTO moviva VALUES ('PROVA', " & D & ", 6, 'N', 'P');" &
-            "INSERT INTO princomp VALUES ('PROVA', " & D & ", 5); INSERT INTO pnnote VALUES ('PROVA', " & D & ", 5);" &
-            "INSERT INTO priana VALUES ('PROVA', " & D & ", 5, 'N', 0);" &
-            "INSERT INTO testmag VALUES ('PROVA', 'A', 2024, 'A', 7, 'S', " & D & ", 5, NULL, 0, NULL, 0);" &
-            "INSERT INTO testpar VALUES ('PROVA', 'A', 2024, 'A', 7, 'S', " & D & ", 5, NULL, 0);" &
-            "INSERT INTO liqiva VALUES ('PROVA', '2024-02-01T00:00:00', '2024-02-29T00:00:00', 'S');" &
-            "INSERT INTO liqiva VALUES ('PROVA', '2024-03-01T00:00:00', '2024-03-31T00:00:00', 'S')")
+    db.Exec("INSERT INTO moviva (codditt, mi_datreg, mi_numreg, mi_integr, mi_prodef) VALUES ('PROVA', " & D & ", 5, 'N', 'P'); INSERT INTO moviva (codditt, mi_datreg, mi_numreg, mi_integr, mi_prodef) VALUES ('PROVA', " & D & ", 6, 'N', 'P');" &
+            "INSERT INTO princomp (codditt, pnc_datreg, pnc_numreg) VALUES ('PROVA', " & D & ", 5); INSERT INTO pnnote (codditt, py_datreg, py_numreg) VALUES ('PROVA', " & D & ", 5);" &
+            "INSERT INTO priana (codditt, pa_datreg, pa_numreg, pa_integr, pa_pmtaskid) VALUES ('PROVA', " & D & ", 5, 'N', 0);" &
+            "INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_flcont, tm_datregef, tm_numregef, tm_datregin, tm_numrgin, tm_datregom, tm_numregom) VALUES ('PROVA', 'A', 2024, 'A', 7, 'S', " & D & ", 5, NULL, 0, NULL, 0);" &
+            "INSERT INTO testpar (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_flcont, tm_datregef, tm_numregef, tm_datregin, tm_numrgin) VALUES ('PROVA', 'A', 2024, 'A', 7, 'S', " & D & ", 5, NULL, 0);" &
+            "INSERT INTO liqiva (codditt, li_datini, li_datfin, li_flvalida) VALUES ('PROVA', '2024-02-01T00:00:00', '2024-02-29T00:00:00', 'S');" &
+            "INSERT INTO liqiva (codditt, li_datini, li_datfin, li_flvalida) VALUES ('PROVA', '2024-03-01T00:00:00', '2024-03-31T00:00:00', 'S')")
 
     Assert.True(db.Menu.CancellaRegistrazione(TestDb.Ditta, DATA, 5, "N"))
 
@@ -67,7 +67,7 @@ Public Class ContabilitaTests
   <Fact>
   Public Sub CancellaRegistrazione_PrimoGiornoDelPeriodo_InvalidaLaSuaLiquidazioneIva()
     db.Exec("INSERT INTO prinot (codditt, pn_datreg, pn_numreg, pn_integr) VALUES ('PROVA', '2024-03-01T00:00:00', 1, 'N');" &
-            "INSERT INTO liqiva VALUES ('PROVA', '2024-03-01T00:00:00', '2024-03-31T00:00:00', 'S')")
+            "INSERT INTO liqiva (codditt, li_datini, li_datfin, li_flvalida) VALUES ('PROVA', '2024-03-01T00:00:00', '2024-03-31T00:00:00', 'S')")
 
     Assert.True(db.Menu.CancellaRegistrazione(TestDb.Ditta, "01/03/2024", 1, "N"))
 
@@ -117,10 +117,10 @@ Public Class ContabilitaTests
   <Fact>
   Public Sub CancellaRegistrazione_CA2_TogliAncheLeRigheDelDocumentoT()
     Riga(5, "pn_conto", "11000001")
-    db.Exec("INSERT INTO priana2 VALUES ('PROVA', 1, " & D & ", 5, 'T', 2024, 'A', 7, 0);" &
-            "INSERT INTO priana2 VALUES ('PROVA', 2, '2024-03-20T00:00:00', 6, 'T', 2024, 'A', 7, 0);" &
-            "INSERT INTO priana2 VALUES ('PROVA', 3, '2024-03-20T00:00:00', 6, 'A', 2024, 'A', 7, 0);" &
-            "INSERT INTO pria2comp VALUES ('PROVA', 1); INSERT INTO pria2comp VALUES ('PROVA', 2); INSERT INTO pria2comp VALUES ('PROVA', 3)")
+    db.Exec("INSERT INTO priana2 (codditt, pa2_progr, pa2_datreg, pa2_numreg, pa2_mmtipork, pa2_mmanno, pa2_mmserie, pa2_mmnumdoc, pa2_idwbs) VALUES ('PROVA', 1, " & D & ", 5, 'T', 2024, 'A', 7, 0);" &
+            "INSERT INTO priana2 (codditt, pa2_progr, pa2_datreg, pa2_numreg, pa2_mmtipork, pa2_mmanno, pa2_mmserie, pa2_mmnumdoc, pa2_idwbs) VALUES ('PROVA', 2, '2024-03-20T00:00:00', 6, 'T', 2024, 'A', 7, 0);" &
+            "INSERT INTO priana2 (codditt, pa2_progr, pa2_datreg, pa2_numreg, pa2_mmtipork, pa2_mmanno, pa2_mmserie, pa2_mmnumdoc, pa2_idwbs) VALUES ('PROVA', 3, '2024-03-20T00:00:00', 6, 'A', 2024, 'A', 7, 0);" &
+            "INSERT INTO pria2comp (codditt, pac_progr) VALUES ('PROVA', 1); INSERT INTO pria2comp (codditt, pac_progr) VALUES ('PROVA', 2); INSERT INTO pria2comp (codditt, pac_progr) VALUES ('PROVA', 3)")
 
     Assert.True(db.Menu.CancellaRegistrazione(TestDb.Ditta, DATA, 5, "N"))
 
@@ -132,7 +132,7 @@ Public Class ContabilitaTests
   Public Sub CancellaRegistrazione_RiapreLaDichiarazioneDIntentoDelCliente()
     Riga(5, "pn_conto, pn_dianno, pn_dinumero", "11000001, 2024, 3")
     db.Exec("INSERT INTO anagra (codditt, an_conto, an_tipo) VALUES ('PROVA', 11000001, 'C');" &
-            "INSERT INTO dicint VALUES ('PROVA', 'C', 2024, 3, 'S'); INSERT INTO dicint VALUES ('PROVA', 'F', 2024, 3, 'S')")
+            "INSERT INTO dicint (codditt, di_tipo, di_anno, di_numero, di_flchiusa) VALUES ('PROVA', 'C', 2024, 3, 'S'); INSERT INTO dicint (codditt, di_tipo, di_anno, di_numero, di_flchiusa) VALUES ('PROVA', 'F', 2024, 3, 'S')")
 
     Assert.True(db.Menu.CancellaRegistrazione(TestDb.Ditta, DATA, 5, "N", True))
 
@@ -143,8 +143,8 @@ Public Class ContabilitaTests
   <Fact>
   Public Sub CancellaRegistrazione_ChiusuraSenzaDocumento_TrovaIlDocumentoDallaRegistrazione()
     Riga(5, "pn_conto, pn_tmtipork, pn_tmanno, pn_tmserie, pn_tmnumdoc, pn_tmtipreg", "11000001, 'C', 0, ' ', 0, 'F'")
-    db.Exec("INSERT INTO testmag VALUES ('PROVA', 'A', 2024, 'A', 9, 'S', " & D & ", 5, NULL, 0, NULL, 0);" &
-            "INSERT INTO testmag VALUES ('PROVA', 'A', 2024, 'A', 10, 'S', " & D & ", 4, NULL, 0, NULL, 0)")
+    db.Exec("INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_flcont, tm_datregef, tm_numregef, tm_datregin, tm_numrgin, tm_datregom, tm_numregom) VALUES ('PROVA', 'A', 2024, 'A', 9, 'S', " & D & ", 5, NULL, 0, NULL, 0);" &
+            "INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_flcont, tm_datregef, tm_numregef, tm_datregin, tm_numrgin, tm_datregom, tm_numregom) VALUES ('PROVA', 'A', 2024, 'A', 10, 'S', " & D & ", 4, NULL, 0, NULL, 0)")
 
     Assert.True(db.Menu.CancellaRegistrazione(TestDb.Ditta, DATA, 5, "N"))
 
@@ -159,7 +159,7 @@ Public Class ContabilitaTests
     Riga(5, "pn_conto, pn_scadenz, pn_annpar, pn_alfpar, pn_numpar, pn_causale", "11000001, 'S', 2024, 'A', 101, 1")
     Rata(11000001, 100, 1, "sc_causale, sc_datreg, sc_numreg, sc_flsaldato, sc_dtsaldato, sc_rgsaldato", "1, '2024-01-10T00:00:00', 2, 'S', " & D & ", 5")
     Rata(11000001, 101, 1, "sc_causale, sc_datreg, sc_numreg, sc_flsaldato", "99, " & D & ", 5, 'N'")
-    db.Exec("INSERT INTO moviva VALUES ('PROVA', " & D & ", 5, 'N', 'P')")
+    db.Exec("INSERT INTO moviva (codditt, mi_datreg, mi_numreg, mi_integr, mi_prodef) VALUES ('PROVA', " & D & ", 5, 'N', 'P')")
 
     Assert.Throws(Of NTSException)(Sub() db.Menu.CancellaRegistrazione(TestDb.Ditta, DATA, 5, "N"))
 
@@ -171,13 +171,13 @@ Public Class ContabilitaTests
   <Fact>
   Public Sub TestPreCancellaReg_VeroConLeRigheCheBloccano()
     Riga(5, "pn_fllg", "'S'")
-    db.Exec("INSERT INTO moviva VALUES ('PROVA', " & D & ", 5, 'N', 'D');" &
-            "INSERT INTO ritenut VALUES ('PROVA', " & D & ", 5); INSERT INTO pagcomp VALUES ('PROVA', " & D & ", 5);" &
-            "INSERT INTO movcesp VALUES ('PROVA', " & D & ", 5); INSERT INTO prfatt VALUES ('PROVA', " & D & ", 5);" &
-            "INSERT INTO princpag VALUES ('PROVA', " & D & ", 5); INSERT INTO movusat VALUES ('PROVA', " & D & ", 5);" &
-            "INSERT INTO priana VALUES ('PROVA', " & D & ", 5, 'N', 12);" &
+    db.Exec("INSERT INTO moviva (codditt, mi_datreg, mi_numreg, mi_integr, mi_prodef) VALUES ('PROVA', " & D & ", 5, 'N', 'D');" &
+            "INSERT INTO ritenut (codditt, rt_datreg, rt_numreg) VALUES ('PROVA', " & D & ", 5); INSERT INTO pagcomp (codditt, rtp_datreg, rtp_numreg) VALUES ('PROVA', " & D & ", 5);" &
+            "INSERT INTO movcesp (codditt, me_datregpn, me_numregpn) VALUES ('PROVA', " & D & ", 5); INSERT INTO prfatt (codditt, rx_datreg, rx_numreg) VALUES ('PROVA', " & D & ", 5);" &
+            "INSERT INTO princpag (codditt, rxp_datreg, rxp_numreg) VALUES ('PROVA', " & D & ", 5); INSERT INTO movusat (codditt, mu_datregr, mu_numregr) VALUES ('PROVA', " & D & ", 5);" &
+            "INSERT INTO priana (codditt, pa_datreg, pa_numreg, pa_integr, pa_pmtaskid) VALUES ('PROVA', " & D & ", 5, 'N', 12);" &
             "INSERT INTO priana2 (codditt, pa2_progr, pa2_datreg, pa2_numreg) VALUES ('PROVA', 1, " & D & ", 5);" &
-            "INSERT INTO tabanaz VALUES ('PROVA', '2024-03-31T00:00:00')")
+            "INSERT INTO tabanaz (codditt, tb_dtulaca) VALUES ('PROVA', '2024-03-31T00:00:00')")
     Rata(11000001, 100, 1, "sc_datreg, sc_numreg, sc_flsaldato, sc_codincdiff", D & ", 5, 'N', 1")
     Dim m As CLDLBMENU = db.Menu, p As String = TestDb.Ditta
 
@@ -197,7 +197,7 @@ Public Class ContabilitaTests
   <Fact>
   Public Sub TestPreCancellaReg_TaskWbsChiusuraAnaliticaERateBloccanti()
     db.Exec("INSERT INTO priana2 (codditt, pa2_progr, pa2_datreg, pa2_numreg, pa2_idwbs) VALUES ('PROVA', 1, " & D & ", 5, 4);" &
-            "INSERT INTO tabanaz VALUES ('PROVA', '2024-03-14T00:00:00')")
+            "INSERT INTO tabanaz (codditt, tb_dtulaca) VALUES ('PROVA', '2024-03-14T00:00:00')")
     ' settled on/after its date; still to be put in a batch; settled and with a deferred collection
     Rata(11000001, 100, 1, "sc_datreg, sc_numreg, sc_flsaldato, sc_dtsaldato, sc_codincdiff", D & ", 5, 'S', '2024-04-01T00:00:00', 0")
     Rata(11000001, 100, 2, "sc_datreg, sc_numreg, sc_flsaldato, sc_fldis, sc_numdist, sc_darave, sc_tippaga, sc_codincdiff", D & ", 5, 'N', 'S', 0, 'D', 2, 0")
@@ -214,9 +214,9 @@ Public Class ContabilitaTests
 
   <Fact>
   Public Sub GetBancaFromConto_GetCondban_DellaDitta()
-    db.Exec("INSERT INTO tabbanc VALUES ('ALTRA', 1, 18000001); INSERT INTO tabbanc VALUES ('PROVA', 2, 18000001);" &
-            "INSERT INTO condban VALUES ('ALTRA', 2, 5, 'I', 9, 'N'); INSERT INTO condban VALUES ('PROVA', 2, 5, 'A', 3, 'S');" &
-            "INSERT INTO condban VALUES ('PROVA', 2, 6, 'A', 1, 'N')")
+    db.Exec("INSERT INTO tabbanc (codditt, tb_codbanc, tb_conbanc) VALUES ('ALTRA', 1, 18000001); INSERT INTO tabbanc (codditt, tb_codbanc, tb_conbanc) VALUES ('PROVA', 2, 18000001);" &
+            "INSERT INTO condban (codditt, cb_codbanc, cb_causale, cb_avaind, cb_ggvalu, cb_valfiss) VALUES ('ALTRA', 2, 5, 'I', 9, 'N'); INSERT INTO condban (codditt, cb_codbanc, cb_causale, cb_avaind, cb_ggvalu, cb_valfiss) VALUES ('PROVA', 2, 5, 'A', 3, 'S');" &
+            "INSERT INTO condban (codditt, cb_codbanc, cb_causale, cb_avaind, cb_ggvalu, cb_valfiss) VALUES ('PROVA', 2, 6, 'A', 1, 'N')")
     Dim nBanca As Integer = 77, dtt As New DataTable
 
     Assert.True(db.Menu.GetBancaFromConto(TestDb.Ditta, 18000001, nBanca))
@@ -230,10 +230,10 @@ Public Class ContabilitaTests
 
   <Fact>
   Public Sub GenMavGetMovmag_RigheDelDocumentoDellaDitta()
-    db.Exec("INSERT INTO movmag VALUES ('ALTRA', 'A', 2024, 'A', 7, 1, 'ALTRUI', 'PZ', 1, 10);" &
-            "INSERT INTO movmag VALUES ('PROVA', 'A', 2024, 'A', 7, 2, 'SECONDA', 'PZ', 2, 20);" &
-            "INSERT INTO movmag VALUES ('PROVA', 'A', 2024, 'A', 7, 1, 'PRIMA', 'KG', 1.5, 15);" &
-            "INSERT INTO movmag VALUES ('PROVA', 'B', 2024, 'A', 7, 1, 'BOLLA', 'PZ', 1, 10)")
+    db.Exec("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_descr, mm_ump, mm_quant, mm_valore) VALUES ('ALTRA', 'A', 2024, 'A', 7, 1, 'ALTRUI', 'PZ', 1, 10);" &
+            "INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_descr, mm_ump, mm_quant, mm_valore) VALUES ('PROVA', 'A', 2024, 'A', 7, 2, 'SECONDA', 'PZ', 2, 20);" &
+            "INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_descr, mm_ump, mm_quant, mm_valore) VALUES ('PROVA', 'A', 2024, 'A', 7, 1, 'PRIMA', 'KG', 1.5, 15);" &
+            "INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_descr, mm_ump, mm_quant, mm_valore) VALUES ('PROVA', 'B', 2024, 'A', 7, 1, 'BOLLA', 'PZ', 1, 10)")
     Dim dtt As DataTable = Nothing
 
     Assert.True(db.Menu.GenMavGetMovmag(TestDb.Ditta, 2024, "A", 7, dtt))
@@ -244,8 +244,8 @@ Public Class ContabilitaTests
 
   <Fact>
   Public Sub GenAbiBIC_DaAbicabAltrimentiDaAbi()
-    db.Exec("INSERT INTO abicab VALUES (3069, 1600, 'BCITITMMXXX'); INSERT INTO abi VALUES (3069, 'BCITITMM');" &
-            "INSERT INTO abi VALUES (5034, 'BAPPIT22')")
+    db.Exec("INSERT INTO abicab (abcabi, abccab, AbcSwift) VALUES (3069, 1600, 'BCITITMMXXX'); INSERT INTO abi (AbiAbi, AbiCodalf) VALUES (3069, 'BCITITMM');" &
+            "INSERT INTO abi (AbiAbi, AbiCodalf) VALUES (5034, 'BAPPIT22')")
 
     Assert.Equal("BCITITMMXXX", db.Menu.GenAbiBIC(3069, 1600))
     Assert.Equal("BAPPIT22", db.Menu.GenAbiBIC(5034, 1600))
@@ -254,7 +254,7 @@ Public Class ContabilitaTests
 
   <Fact>
   Public Sub GenAnagraCod770BonifEst_CodiceDelloStatoDelConto()
-    db.Exec("INSERT INTO tabstat VALUES ('D', 94); INSERT INTO tabstat VALUES ('I', 0);" &
+    db.Exec("INSERT INTO tabstat (tb_codstat, tb_cod770) VALUES ('D', 94); INSERT INTO tabstat (tb_codstat, tb_cod770) VALUES ('I', 0);" &
             "INSERT INTO anagra (codditt, an_conto, an_stato) VALUES ('PROVA', 20000001, 'D');" &
             "INSERT INTO anagra (codditt, an_conto, an_stato) VALUES ('ALTRA', 20000002, 'D');" &
             "INSERT INTO anagra (codditt, an_conto, an_stato) VALUES ('PROVA', 20000003, 'I')")
@@ -302,7 +302,7 @@ Public Class ContabilitaTests
 
   <Fact>
   Public Sub LeggiCodpagaCltipb_CodicePagamentoDelContoPerTipoDocumento()
-    db.Exec("INSERT INTO clitipb VALUES ('PROVA', 11000001, 2, 31); INSERT INTO clitipb VALUES ('PROVA', 11000001, 3, 32)")
+    db.Exec("INSERT INTO clitipb (codditt, ctp_conto, ctp_codtpbf, ctp_codpaga) VALUES ('PROVA', 11000001, 2, 31); INSERT INTO clitipb (codditt, ctp_conto, ctp_codtpbf, ctp_codpaga) VALUES ('PROVA', 11000001, 3, 32)")
 
     Assert.Equal(31, db.Menu.LeggiCodpagaCltipb(TestDb.Ditta, 11000001, 2))
     Assert.Equal(0, db.Menu.LeggiCodpagaCltipb(TestDb.Ditta, 11000001, 4))
