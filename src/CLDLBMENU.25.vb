@@ -334,9 +334,8 @@ Partial Public Class CLDLBMENU
                                               " artico.ar_stainv," & _
                                               " artico.ar_consmrp," & _
                                               " artico.ar_pesoca," & _
-                                              " artico.ar_gesfasi," & _
                                               " distbas.db_fantasma AS FiglioFantasma," & _
-                                              " ' ' AS MakeBuyFiglio "
+                                              " artico.ar_gesfasi "
                             ' The phase row repeats the configuration-key match of the lookup
                             ' above, so dd_fase = nFaseNoRoot finds the phase the lookup returned.
                             strSQL = strSQL & " FROM compchi INNER JOIN ((distbas" & _

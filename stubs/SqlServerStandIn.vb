@@ -329,6 +329,7 @@ Public Module SqlServerDialect
         l.RemoveRange(i, 4)
       End If
     Next
+    UnicodeLike(l)
     ' DELETE t WHERE ...
     If l(0).IsWord("DELETE") AndAlso l.Count > 1 AndAlso Not l(1).IsWord("FROM") Then l.Insert(1, New Token(TK.Word, "FROM"))
     If l(0).IsWord("UPDATE") Then UpdateFrom(l)
@@ -443,6 +444,45 @@ Public Module SqlServerDialect
     Next
   End Sub
 
+  ''' <summary>CAST(x AS NVARCHAR(n)) LIKE p  becomes  SQLSRV_NLIKE(CAST(x AS NVARCHAR(n)), p): SQL
+  ''' Server matches Unicode text with its trailing blanks, varchar text (LIKE below) without.</summary>
+  Private Sub UnicodeLike(ByVal l As List(Of Token))
+    For i As Integer = l.Count - 1 To 1 Step -1
+      If Not l(i).IsWord("LIKE") OrElse Not l(i - 1).IsSym(")") Then Continue For
+      Dim iOpen As Integer = i - 1, nDepth As Integer = 0
+      Do
+        If l(iOpen).IsSym(")") Then nDepth += 1
+        If l(iOpen).IsSym("(") Then nDepth -= 1
+        If nDepth = 0 Then Exit Do
+        iOpen -= 1
+      Loop While iOpen > 0
+      If iOpen < 1 OrElse Not l(iOpen - 1).IsWord("CAST") Then Continue For
+      Dim k As Integer = iOpen + 1
+      While k < i - 1 AndAlso Not (l(k).IsWord("AS") AndAlso l(k + 1).IsWord("NVARCHAR", "NCHAR"))
+        If l(k).IsSym("(") Then k = Close(l, k)
+        k += 1
+      End While
+      If k >= i - 1 Then Continue For
+      ' the pattern: up to a looser operator at this level
+      Dim e As Integer = i + 1
+      While e < l.Count
+        If l(e).IsSym("(") Then
+          e = Close(l, e) + 1
+          Continue While
+        End If
+        If IsBoundary(l(e)) OrElse l(e).IsSym(")") OrElse l(e).IsWord("END", "ESCAPE") Then Exit While
+        e += 1
+      End While
+      Dim lNew As New List(Of Token) From {New Token(TK.Word, "SQLSRV_NLIKE"), New Token(TK.Symbol, "(")}
+      lNew.AddRange(l.GetRange(iOpen - 1, i - iOpen + 1))
+      lNew.Add(New Token(TK.Symbol, ","))
+      lNew.AddRange(l.GetRange(i + 1, e - i - 1))
+      lNew.Add(New Token(TK.Symbol, ")"))
+      l.RemoveRange(iOpen - 1, e - iOpen + 1)
+      l.InsertRange(iOpen - 1, lNew)
+    Next
+  End Sub
+
   Private Function Close(ByVal l As List(Of Token), ByVal iOpen As Integer) As Integer
     Dim nDepth As Integer = 0
     For j As Integer = iOpen To l.Count - 1
@@ -477,7 +517,7 @@ Public Module SqlServerDialect
           Dim u As Token = l(pos)
           If u.IsSym(")") OrElse u.IsWord("END") Then Exit While
           If lRight.Count > 0 AndAlso (u.IsSym("+") OrElse u.IsSym("-")) AndAlso Not IsOperator(lRight(lRight.Count - 1)) Then Exit While
-          If IsBoundary(u) AndAlso Not ((u.IsSym("-") OrElse u.IsSym("+")) AndAlso lRight.Count = 0) Then Exit While
+          If IsBoundary(u) AndAlso Not u.IsSym("(") AndAlso Not ((u.IsSym("-") OrElse u.IsSym("+")) AndAlso lRight.Count = 0) Then Exit While
           ' an alias without AS after the operand
           If u.Kind <> TK.Symbol AndAlso lRight.Count > 0 AndAlso Not IsOperator(lRight(lRight.Count - 1)) AndAlso Not lRight(lRight.Count - 1).IsSym(".") Then Exit While
           pos += 1
@@ -528,6 +568,32 @@ Public Module SqlServerDialect
 
   Friend Function IsNumber(ByVal o As Object) As Boolean
     Return TypeOf o Is Long OrElse TypeOf o Is Double OrElse TypeOf o Is Integer OrElse TypeOf o Is Decimal
+  End Function
+
+  ''' <summary>SQL Server's LIKE: % _ [set] [^set], case-insensitive; strTail follows the pattern
+  ''' (" *": trailing blanks of the value need no match, as with varchar).</summary>
+  Friend Function SqlLike(ByVal oValue As Object, ByVal oPattern As Object, ByVal strTail As String) As Object
+    If oValue Is Nothing OrElse oPattern Is Nothing OrElse IsDBNull(oValue) OrElse IsDBNull(oPattern) Then Return DBNull.Value
+    Dim p As String = Text(oPattern)
+    Dim sb As New StringBuilder("^")
+    Dim i As Integer = 0
+    While i < p.Length
+      Dim e As Integer = If(p(i) = "["c, p.IndexOf("]"c, i + 1), -1)
+      If p(i) = "%"c Then
+        sb.Append(".*")
+      ElseIf p(i) = "_"c Then
+        sb.Append(".")
+      ElseIf e > i + 1 Then
+        Dim strSet As String = p.Substring(i + 1, e - i - 1)
+        sb.Append("[").Append(If(strSet.StartsWith("^"), "^", "")).Append(strSet.TrimStart("^"c).Replace("\", "\\").Replace("[", "\[").Replace("^", "\^")).Append("]")
+        i = e
+      Else
+        sb.Append(RegularExpressions.Regex.Escape(p(i)))
+      End If
+      i += 1
+    End While
+    Dim opt As RegularExpressions.RegexOptions = RegularExpressions.RegexOptions.IgnoreCase Or RegularExpressions.RegexOptions.Singleline Or RegularExpressions.RegexOptions.CultureInvariant
+    Return If(RegularExpressions.Regex.IsMatch(Text(oValue), sb.Append(strTail).Append("\z").ToString, opt), 1L, 0L)
   End Function
 
   Friend Function Text(ByVal o As Object) As String
@@ -616,5 +682,23 @@ Public Class SqlSrvStr
     Dim s As String = Math.Round(Convert.ToDecimal(args(0), CultureInfo.InvariantCulture), nDec, MidpointRounding.AwayFromZero).ToString("F" & nDec, CultureInfo.InvariantCulture)
     If s.Length > nLen Then Return New String("*"c, nLen)
     Return s.PadLeft(nLen)
+  End Function
+End Class
+
+''' <summary>x LIKE p on varchar, as SQL Server runs it (SqlLike); SQLite passes the pattern first.</summary>
+<SqliteFunction(Name:="LIKE", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class SqlSrvLike
+  Inherits SqliteFunction
+  Public Overrides Function Invoke(args() As Object) As Object
+    Return SqlLike(args(1), args(0), " *")
+  End Function
+End Class
+
+''' <summary>x LIKE p on nvarchar: trailing blanks of x count.</summary>
+<SqliteFunction(Name:="SQLSRV_NLIKE", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class SqlSrvNLike
+  Inherits SqliteFunction
+  Public Overrides Function Invoke(args() As Object) As Object
+    Return SqlLike(args(0), args(1), "")
   End Function
 End Class
