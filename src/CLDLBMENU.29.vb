@@ -211,8 +211,8 @@ Partial Public Class CLDLBMENU
                 RidefinisciQueryBeforeComponiSelectFrom(dttPar)
             End If
 
-            ' This runs before the join pieces are appended, so anything it writes into those
-            ' parameters ends up in the query.
+            ' This runs after the start of the FROM (strSQLANAGRA) is copied and before the join
+            ' pieces are appended, so only what it writes into the join pieces ends up in the query.
             QueryGenericaWhere(dsAggiorna, dttPar)
             If CLN__STD.NTSCInt(LeggidttPar(dttPar, "nTipoScenario")) <= nTipoScenarioMaxCalcoloReale Then
                 AccodadttPar(dttPar, "strSQLH", LeggidttPar(dttPar, "strSQLARTICO") & LeggidttPar(dttPar, "strSQLONARTICO") & LeggidttPar(dttPar, "strSQLFINE") & LeggidttPar(dttPar, "strSQLFINE2") & LeggidttPar(dttPar, "strSQLONANAGRA"))

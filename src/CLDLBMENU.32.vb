@@ -68,11 +68,10 @@ Partial Public Class CLDLBMENU
                     Select Case NTSCInt(LeggidttPar(dttPar, "nTipoScenario"))
                         Case 9, 10
 
-                            ' The parenthesis put in front of the table list is matched by the one
-                            ' that ends the join text, so both steps must run together. Both test
-                            ' strSQLONARTICO, so a view already named there is not joined again.
-                            If LeggidttPar(dttPar, "strSQLONARTICO").Contains("busvw_artico_cla1") = False Then ScrividttPar(dttPar, "strSQLANAGRA", " ( " & LeggidttPar(dttPar, "strSQLANAGRA"))
-                            If LeggidttPar(dttPar, "strSQLONARTICO").Contains("busvw_artico_cla1") = False Then AccodadttPar(dttPar, "strSQLONANAGRA", " LEFT JOIN busvw_artico_cla1 ON artico.ar_codart = busvw_artico_cla1.ar_codart AND artico.codditt = busvw_artico_cla1.codditt)")
+                            ' CreaQuery has already copied the table list, so the join goes at the
+                            ' end of the chain without parentheses. A view that QueryGenerica already
+                            ' joined there for the dimension is not joined again.
+                            If LeggidttPar(dttPar, "strSQLONANAGRA").Contains("busvw_artico_cla1") = False Then AccodadttPar(dttPar, "strSQLONANAGRA", " LEFT JOIN busvw_artico_cla1 ON artico.ar_codart = busvw_artico_cla1.ar_codart AND artico.codditt = busvw_artico_cla1.codditt")
                         Case Else
 
                             If LeggidttPar(dttPar, "strSQLONARTICO").Contains("busvw_artico_cla1") = False Then ScrividttPar(dttPar, "strSQLARTICO", " ( " & LeggidttPar(dttPar, "strSQLARTICO"))
@@ -84,8 +83,7 @@ Partial Public Class CLDLBMENU
                 If NTSCStr(drDwfilt("fi_alias")) = "Classificazione_art_liv2" Then
                     Select Case NTSCInt(LeggidttPar(dttPar, "nTipoScenario"))
                         Case 9, 10
-                            If LeggidttPar(dttPar, "strSQLONARTICO").Contains("busvw_artico_cla2") = False Then ScrividttPar(dttPar, "strSQLANAGRA", " ( " & LeggidttPar(dttPar, "strSQLANAGRA"))
-                            If LeggidttPar(dttPar, "strSQLONARTICO").Contains("busvw_artico_cla2") = False Then AccodadttPar(dttPar, "strSQLONANAGRA", " LEFT JOIN busvw_artico_cla2 ON artico.ar_codart = busvw_artico_cla2.ar_codart AND artico.codditt = busvw_artico_cla2.codditt)")
+                            If LeggidttPar(dttPar, "strSQLONANAGRA").Contains("busvw_artico_cla2") = False Then AccodadttPar(dttPar, "strSQLONANAGRA", " LEFT JOIN busvw_artico_cla2 ON artico.ar_codart = busvw_artico_cla2.ar_codart AND artico.codditt = busvw_artico_cla2.codditt")
                         Case Else
                             If LeggidttPar(dttPar, "strSQLONARTICO").Contains("busvw_artico_cla2") = False Then ScrividttPar(dttPar, "strSQLARTICO", " ( " & LeggidttPar(dttPar, "strSQLARTICO"))
 
@@ -97,8 +95,7 @@ Partial Public Class CLDLBMENU
                     Select Case NTSCInt(LeggidttPar(dttPar, "nTipoScenario"))
                         Case 9, 10
 
-                            If LeggidttPar(dttPar, "strSQLONARTICO").Contains("busvw_artico_cla3") = False Then ScrividttPar(dttPar, "strSQLANAGRA", " ( " & LeggidttPar(dttPar, "strSQLANAGRA"))
-                            If LeggidttPar(dttPar, "strSQLONARTICO").Contains("busvw_artico_cla3") = False Then AccodadttPar(dttPar, "strSQLONANAGRA", " LEFT JOIN busvw_artico_cla3 ON artico.ar_codart = busvw_artico_cla3.ar_codart AND artico.codditt = busvw_artico_cla3.codditt)")
+                            If LeggidttPar(dttPar, "strSQLONANAGRA").Contains("busvw_artico_cla3") = False Then AccodadttPar(dttPar, "strSQLONANAGRA", " LEFT JOIN busvw_artico_cla3 ON artico.ar_codart = busvw_artico_cla3.ar_codart AND artico.codditt = busvw_artico_cla3.codditt")
                         Case Else
 
                             If LeggidttPar(dttPar, "strSQLONARTICO").Contains("busvw_artico_cla3") = False Then ScrividttPar(dttPar, "strSQLARTICO", " ( " & LeggidttPar(dttPar, "strSQLARTICO"))
@@ -111,9 +108,7 @@ Partial Public Class CLDLBMENU
                     Select Case NTSCInt(LeggidttPar(dttPar, "nTipoScenario"))
                         Case 9, 10
 
-                            If LeggidttPar(dttPar, "strSQLONARTICO").Contains("busvw_artico_cla4") = False Then ScrividttPar(dttPar, "strSQLANAGRA", " ( " & LeggidttPar(dttPar, "strSQLANAGRA"))
-
-                            If LeggidttPar(dttPar, "strSQLONARTICO").Contains("busvw_artico_cla4") = False Then AccodadttPar(dttPar, "strSQLONANAGRA", " LEFT JOIN busvw_artico_cla4 ON artico.ar_codart = busvw_artico_cla4.ar_codart AND artico.codditt = busvw_artico_cla4.codditt)")
+                            If LeggidttPar(dttPar, "strSQLONANAGRA").Contains("busvw_artico_cla4") = False Then AccodadttPar(dttPar, "strSQLONANAGRA", " LEFT JOIN busvw_artico_cla4 ON artico.ar_codart = busvw_artico_cla4.ar_codart AND artico.codditt = busvw_artico_cla4.codditt")
                         Case Else
 
                             If LeggidttPar(dttPar, "strSQLONARTICO").Contains("busvw_artico_cla4") = False Then ScrividttPar(dttPar, "strSQLARTICO", " ( " & LeggidttPar(dttPar, "strSQLARTICO"))
@@ -126,9 +121,7 @@ Partial Public Class CLDLBMENU
                     Select Case NTSCInt(LeggidttPar(dttPar, "nTipoScenario"))
                         Case 9, 10
 
-                            If LeggidttPar(dttPar, "strSQLONARTICO").Contains("busvw_artico_cla5") = False Then ScrividttPar(dttPar, "strSQLANAGRA", " ( " & LeggidttPar(dttPar, "strSQLANAGRA"))
-
-                            If LeggidttPar(dttPar, "strSQLONARTICO").Contains("busvw_artico_cla5") = False Then AccodadttPar(dttPar, "strSQLONANAGRA", " LEFT JOIN busvw_artico_cla5 ON artico.ar_codart = busvw_artico_cla5.ar_codart AND artico.codditt = busvw_artico_cla5.codditt)")
+                            If LeggidttPar(dttPar, "strSQLONANAGRA").Contains("busvw_artico_cla5") = False Then AccodadttPar(dttPar, "strSQLONANAGRA", " LEFT JOIN busvw_artico_cla5 ON artico.ar_codart = busvw_artico_cla5.ar_codart AND artico.codditt = busvw_artico_cla5.codditt")
                         Case Else
 
                             If LeggidttPar(dttPar, "strSQLONARTICO").Contains("busvw_artico_cla5") = False Then ScrividttPar(dttPar, "strSQLARTICO", " ( " & LeggidttPar(dttPar, "strSQLARTICO"))
@@ -188,12 +181,16 @@ Partial Public Class CLDLBMENU
                     If nGruppo = 5 Then
 
                         'STRINGA HAVING
+                        ' Like a dimension's group in WHERE, the conditions on one measure stand in
+                        ' brackets of their own, each ending in ")".
                         If nDime = NTSCInt(drDwfilt("fi_coddimd")) Then
                             ' The text still being exactly " HAVING " means no measure condition
                             ' has been added yet, so the first one gets no connector.
                             If LeggidttPar(dttPar, "strStringaHaving") = " HAVING " Then
-                                strtab = " SUM ("
+                                strtab = " (SUM ("
                             Else
+                                ' Reopens the bracket that the previous filter on this measure closed.
+                                ScrividttPar(dttPar, "strStringaHaving", Left(LeggidttPar(dttPar, "strStringaHaving"), Len(LeggidttPar(dttPar, "strStringaHaving")) - 1))
                                 ' Same rule as for WHERE: repeated "<>" conditions on one measure
                                 ' are joined with AND, any other operator with OR.
                                 If Trim(StrOperatore) = "<>" Then
@@ -204,9 +201,9 @@ Partial Public Class CLDLBMENU
                             End If
                         Else
                             If LeggidttPar(dttPar, "strStringaHaving") = " HAVING " Then
-                                strtab = " SUM ("
+                                strtab = " (SUM ("
                             Else
-                                strtab = " AND SUM ("
+                                strtab = " AND (SUM ("
                             End If
 
                         End If
@@ -367,7 +364,7 @@ Partial Public Class CLDLBMENU
                     End If
 
                     If nGruppo = 5 Then
-                        AccodadttPar(dttPar, "strStringaHaving", strCampoHaving & sWhereDettNull)
+                        AccodadttPar(dttPar, "strStringaHaving", strCampoHaving & ")")
                     Else
                         AccodadttPar(dttPar, "strWHERE2", StrCampoWhere)
                     End If

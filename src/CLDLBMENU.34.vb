@@ -560,6 +560,7 @@ Partial Public Class CLDLBMENU
             ' AcceptChanges marks every row in the table as unchanged, not just the new one. Any
             ' pending edits lose their modified state.
             dttPar.AcceptChanges()
+            Return True
 
         Catch ex As Exception
 
@@ -625,6 +626,7 @@ Partial Public Class CLDLBMENU
             Else
                 CreaRigadttPar(dttPar, strNomevar, strValorevar, strTipoVar)
             End If
+            Return True
 
         Catch ex As Exception
 

@@ -327,6 +327,8 @@ Public Module SqlServerDialect
         l(i) = New Token(TK.Word, "SQLSRV_" & l(i).Value.ToUpperInvariant)
       ElseIf l(i).IsWord("WITH") AndAlso l(i + 1).IsSym("(") AndAlso i + 2 < l.Count AndAlso l(i + 2).IsWord("NOLOCK") Then
         l.RemoveRange(i, 4)
+      ElseIf l(i).IsWord("CAST") AndAlso l(i + 1).IsSym("(") Then
+        CastChar(l, i)
       End If
     Next
     ' DELETE t WHERE ...
@@ -354,6 +356,22 @@ Public Module SqlServerDialect
     Next
     Return Join(l)
   End Function
+
+  ''' <summary>CAST(x AS [N]CHAR[(n)]) becomes SQLSRV_CHAR(x, n): SQL Server pads the text to n
+  ''' characters, 30 when no length is given.</summary>
+  Private Sub CastChar(ByVal l As List(Of Token), ByVal i As Integer)
+    Dim e As Integer = Close(l, i + 1)
+    Dim k As Integer = e - 1
+    Dim strLen As String = "30"
+    If l(k).IsSym(")") AndAlso k > i + 3 AndAlso l(k - 2).IsSym("(") Then
+      strLen = l(k - 1).Value
+      k -= 3
+    End If
+    If Not l(k).IsWord("CHAR", "NCHAR") OrElse Not l(k - 1).IsWord("AS") Then Return
+    l(i) = New Token(TK.Word, "SQLSRV_CHAR")
+    l.RemoveRange(k - 1, e - k + 1)
+    l.InsertRange(k - 1, {New Token(TK.Symbol, ","), New Token(TK.Number, strLen)})
+  End Sub
 
   ''' <summary>UPDATE t SET ... FROM t [alias] INNER JOIN u ON c WHERE w  becomes
   ''' UPDATE t SET ... FROM u WHERE (c) AND (w); "t." before the SET columns is dropped.</summary>
@@ -477,7 +495,8 @@ Public Module SqlServerDialect
           Dim u As Token = l(pos)
           If u.IsSym(")") OrElse u.IsWord("END") Then Exit While
           If lRight.Count > 0 AndAlso (u.IsSym("+") OrElse u.IsSym("-")) AndAlso Not IsOperator(lRight(lRight.Count - 1)) Then Exit While
-          If IsBoundary(u) AndAlso Not ((u.IsSym("-") OrElse u.IsSym("+")) AndAlso lRight.Count = 0) Then Exit While
+          ' a "(" or CASE opens a part of the operand (a function's arguments, a group), read below
+          If IsBoundary(u) AndAlso Not u.IsSym("(") AndAlso Not u.IsWord("CASE") AndAlso Not ((u.IsSym("-") OrElse u.IsSym("+")) AndAlso lRight.Count = 0) Then Exit While
           ' an alias without AS after the operand
           If u.Kind <> TK.Symbol AndAlso lRight.Count > 0 AndAlso Not IsOperator(lRight(lRight.Count - 1)) AndAlso Not lRight(lRight.Count - 1).IsSym(".") Then Exit While
           pos += 1
@@ -616,5 +635,18 @@ Public Class SqlSrvStr
     Dim s As String = Math.Round(Convert.ToDecimal(args(0), CultureInfo.InvariantCulture), nDec, MidpointRounding.AwayFromZero).ToString("F" & nDec, CultureInfo.InvariantCulture)
     If s.Length > nLen Then Return New String("*"c, nLen)
     Return s.PadLeft(nLen)
+  End Function
+End Class
+
+<SqliteFunction(Name:="SQLSRV_CHAR", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class SqlSrvChar
+  Inherits SqliteFunction
+  Public Overrides Function Invoke(args() As Object) As Object
+    If args(0) Is DBNull.Value OrElse args(0) Is Nothing Then Return DBNull.Value
+    Dim s As String = Text(args(0))
+    Dim n As Integer = CInt(args(1))
+    ' a whole number too long for its width shows as "*", a text is cut
+    If s.Length > n Then Return If(TypeOf args(0) Is Long, "*", s.Substring(0, n))
+    Return s.PadRight(n)
   End Function
 End Class
