@@ -334,6 +334,8 @@ Public Module SqlServerDialect
         l(i) = New Token(TK.Word, "SQLSRV_" & l(i).Value.ToUpperInvariant)
       ElseIf l(i).IsWord("WITH") AndAlso l(i + 1).IsSym("(") AndAlso i + 2 < l.Count AndAlso l(i + 2).IsWord("NOLOCK") Then
         l.RemoveRange(i, 4)
+      ElseIf l(i).IsWord("CAST") AndAlso l(i + 1).IsSym("(") Then
+        CastChar(l, i)
       End If
     Next
     UnicodeLike(l)
@@ -378,6 +380,22 @@ Public Module SqlServerDialect
     Next
     Return Join(l)
   End Function
+
+  ''' <summary>CAST(x AS [N]CHAR[(n)]) becomes SQLSRV_CHAR(x, n): SQL Server pads the text to n
+  ''' characters, 30 when no length is given.</summary>
+  Private Sub CastChar(ByVal l As List(Of Token), ByVal i As Integer)
+    Dim e As Integer = Close(l, i + 1)
+    Dim k As Integer = e - 1
+    Dim strLen As String = "30"
+    If l(k).IsSym(")") AndAlso k > i + 3 AndAlso l(k - 2).IsSym("(") Then
+      strLen = l(k - 1).Value
+      k -= 3
+    End If
+    If Not l(k).IsWord("CHAR", "NCHAR") OrElse Not l(k - 1).IsWord("AS") Then Return
+    l(i) = New Token(TK.Word, "SQLSRV_CHAR")
+    l.RemoveRange(k - 1, e - k + 1)
+    l.InsertRange(k - 1, {New Token(TK.Symbol, ","), New Token(TK.Number, strLen)})
+  End Sub
 
   ''' <summary>UPDATE t SET ... FROM t INNER JOIN u ON c WHERE w (or FROM u INNER JOIN t ...) becomes
   ''' UPDATE t SET ... FROM u WHERE (c) AND (w); "t." before the SET columns is dropped.</summary>
@@ -728,5 +746,18 @@ Public Class SqlSrvNLike
   Inherits SqliteFunction
   Public Overrides Function Invoke(args() As Object) As Object
     Return SqlLike(args(0), args(1), "")
+  End Function
+End Class
+
+<SqliteFunction(Name:="SQLSRV_CHAR", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class SqlSrvChar
+  Inherits SqliteFunction
+  Public Overrides Function Invoke(args() As Object) As Object
+    If args(0) Is DBNull.Value OrElse args(0) Is Nothing Then Return DBNull.Value
+    Dim s As String = Text(args(0))
+    Dim n As Integer = CInt(args(1))
+    ' a whole number too long for its width shows as "*", a text is cut
+    If s.Length > n Then Return If(TypeOf args(0) Is Long, "*", s.Substring(0, n))
+    Return s.PadRight(n)
   End Function
 End Class
