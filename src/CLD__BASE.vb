@@ -299,7 +299,7 @@ Public Class CLD__BASE
   End Function
 #End Region
 
-#Region " Members of later work "
+#Region " Postings, reports and lots "
   ''' <summary>An account of the kind stored in scaden.sc_conto from a pair (contropartita, account):
   ''' the account of contropartita nControp (tabcove) when one is given, else nConto.</summary>
   Public Function TrovaContoDaContrEConto(ByVal strDitta As String, ByVal nControp As Integer, ByVal nConto As Integer) As Integer

@@ -1,9 +1,10 @@
 ' STAND-IN for Microsoft SQL Server, which cannot be had on this machine.
 ' A DbProviderFactory whose connections hand every statement on to a SQLite file through
-' Mono.Data.Sqlite, after rewriting the parts of SQL Server's dialect that the library sends
-' (TOP, string "+", LEFT/RIGHT/ISNULL/LEN/STR/GETDATE, UPDATE ... FROM ... JOIN, DELETE without
-' FROM, keywords glued to numbers or quotes) and comparing text as SQL Server's default
-' collation does (case-insensitive, trailing blanks ignored).
+' Mono.Data.Sqlite, after rewriting the parts of SQL Server's dialect that the library sends:
+' TOP, string "+", LEFT/RIGHT/ISNULL/LEN/STR/GETDATE, CAST(... AS [N]CHAR(n)) padding, LIKE with
+' [sets], exact division of decimal values, UPDATE ... FROM ... JOIN, DELETE without FROM,
+' IDENTITY keys, keywords glued to numbers or quotes. Text compares as SQL Server's default
+' collation does (case-insensitive, trailing blanks ignored); dates are ISO 8601 text.
 Imports System.Data.Common
 Imports System.Globalization
 Imports System.Text
@@ -610,10 +611,6 @@ Public Module SqlServerDialect
 
   Friend Function IsoDate(ByVal d As Date) As String
     Return d.ToString("yyyy-MM-dd\THH:mm:ss", CultureInfo.InvariantCulture)
-  End Function
-
-  Friend Function IsNumber(ByVal o As Object) As Boolean
-    Return TypeOf o Is Long OrElse TypeOf o Is Double OrElse TypeOf o Is Integer OrElse TypeOf o Is Decimal
   End Function
 
   ''' <summary>SQL Server's LIKE: % _ [set] [^set], case-insensitive; strTail follows the pattern
