@@ -7,10 +7,10 @@ Partial Public Class CLDLBMENU
     Inherits CLD__BASE
 
 #Region "Cerca provvigioni"
-    Public Overridable Function CercaCondCommerciali_CercaProvvigioni(oCondCommerciali As SOLNONEXCondCommerciali) As Boolean
+    Public Overridable Function CercaCondCommerciali_CercaProvvigioni(oCondCommerciali As NTSCondCommerciali) As Boolean
 
         ' Captured before any change; the Finally block assigns it back to Input.
-        Dim SavInput As SOLNONEXCondCommerciali.DatiInput = oCondCommerciali.Input
+        Dim SavInput As NTSCondCommerciali.DatiInput = oCondCommerciali.Input
 
         Dim rs_CondCommerciali As System.Data.DataTable
         Dim rs As System.Data.DataTable
@@ -158,7 +158,7 @@ Partial Public Class CLDLBMENU
         Catch ex As Exception
             ' strSQL holds the last query built in this method and is passed on for error
             ' reporting.
-            Throw New SOLNONEXException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
+            Throw New NTSException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
 
         Finally
             ' Runs on every exit, including the early Return True, the Return False and
@@ -176,7 +176,7 @@ Partial Public Class CLDLBMENU
     ''' example, agent 12 with tb_agetipodir 40 is searched as agent 40. A code with no tabcage row,
     ''' or with tb_agetipodir 0, is left as it is.
     ''' </summary>
-    Public Overridable Function CercaCondCommerciali_CercaAgenteTipo(oCondCommerciali As SOLNONEXCondCommerciali) As Boolean
+    Public Overridable Function CercaCondCommerciali_CercaAgenteTipo(oCondCommerciali As NTSCondCommerciali) As Boolean
 
         Dim rs As System.Data.DataTable
         Dim strSQL As String = ""
@@ -208,13 +208,13 @@ Partial Public Class CLDLBMENU
 
             End With
         Catch ex As Exception
-            Throw New SOLNONEXException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
+            Throw New NTSException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
         End Try
 
         Return bRitorno
     End Function
 
-    Public Overridable Function CercaCondCommerciali_CercaGestioneAgente(oCondCommerciali As SOLNONEXCondCommerciali) As String()
+    Public Overridable Function CercaCondCommerciali_CercaGestioneAgente(oCondCommerciali As NTSCondCommerciali) As String()
 
         ' aRet(2) gives indexes 0 to 2; only 0 and 1 are ever filled.
         Dim aRet(2) As String
@@ -243,7 +243,7 @@ Partial Public Class CLDLBMENU
 
             End With
         Catch ex As Exception
-            Throw New SOLNONEXException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
+            Throw New NTSException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
         End Try
 
         Return aRet
@@ -253,7 +253,7 @@ Partial Public Class CLDLBMENU
     ''' First step: rows for this article, customer account and destination whose per_datagg to
     ''' per_datscad range contains the document date. Next step is B, or C when strTipo is "C".
     ''' </summary>
-    Public Overridable Function CercaCondCommerciali_CercaProvvigioni_EseguiA(oCondCommerciali As SOLNONEXCondCommerciali, lPos As Integer, strTipo As String, dttProvvigioni As System.Data.DataTable) As Boolean
+    Public Overridable Function CercaCondCommerciali_CercaProvvigioni_EseguiA(oCondCommerciali As NTSCondCommerciali, lPos As Integer, strTipo As String, dttProvvigioni As System.Data.DataTable) As Boolean
 
         'cercare cc per codart&conto abbinati al cliente
         Dim strSQL As String = ""
@@ -305,7 +305,7 @@ Partial Public Class CLDLBMENU
             Return Me.CercaCondCommerciali_CercaProvvigioni_EseguiB(oCondCommerciali, lPos, strTipo, dttProvvigioni)
 
         Catch ex As Exception
-            Throw New SOLNONEXException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
+            Throw New NTSException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
         End Try
     End Function
 
@@ -313,7 +313,7 @@ Partial Public Class CLDLBMENU
     ''' Article with per_clpran, on rows not tied to a customer (per_conto = 0). Next step is C, or
     ''' D when strTipo is "C".
     ''' </summary>
-    Public Overridable Function CercaCondCommerciali_CercaProvvigioni_EseguiB(oCondCommerciali As SOLNONEXCondCommerciali, lPos As Integer, strTipo As String, dttProvvigioni As System.Data.DataTable) As Boolean
+    Public Overridable Function CercaCondCommerciali_CercaProvvigioni_EseguiB(oCondCommerciali As NTSCondCommerciali, lPos As Integer, strTipo As String, dttProvvigioni As System.Data.DataTable) As Boolean
 
         'cercare cc per codart&clpran
         Dim strSQL As String = ""
@@ -355,7 +355,7 @@ Partial Public Class CLDLBMENU
             Return Me.CercaCondCommerciali_CercaProvvigioni_EseguiC(oCondCommerciali, lPos, strTipo, dttProvvigioni)
 
         Catch ex As Exception
-            Throw New SOLNONEXException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
+            Throw New NTSException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
         End Try
     End Function
 
@@ -363,7 +363,7 @@ Partial Public Class CLDLBMENU
     ''' Rows with a blank article (' ') for per_clprar, customer account and destination. Next step
     ''' is D, or B when strTipo is "C".
     ''' </summary>
-    Public Overridable Function CercaCondCommerciali_CercaProvvigioni_EseguiC(oCondCommerciali As SOLNONEXCondCommerciali, lPos As Integer, strTipo As String, dttProvvigioni As System.Data.DataTable) As Boolean
+    Public Overridable Function CercaCondCommerciali_CercaProvvigioni_EseguiC(oCondCommerciali As NTSCondCommerciali, lPos As Integer, strTipo As String, dttProvvigioni As System.Data.DataTable) As Boolean
 
         'cercare cc per clprar&art=' '
         Dim strSQL As String = ""
@@ -407,7 +407,7 @@ Partial Public Class CLDLBMENU
             Return Me.CercaCondCommerciali_CercaProvvigioni_EseguiD(oCondCommerciali, lPos, strTipo, dttProvvigioni)
 
         Catch ex As Exception
-            Throw New SOLNONEXException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
+            Throw New NTSException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
         End Try
     End Function
 
@@ -415,7 +415,7 @@ Partial Public Class CLDLBMENU
     ''' Blank article with both per_clprar and per_clpran, and per_conto = 0. Next step is E, or F
     ''' when strTipo is "C".
     ''' </summary>
-    Public Overridable Function CercaCondCommerciali_CercaProvvigioni_EseguiD(oCondCommerciali As SOLNONEXCondCommerciali, lPos As Integer, strTipo As String, dttProvvigioni As System.Data.DataTable) As Boolean
+    Public Overridable Function CercaCondCommerciali_CercaProvvigioni_EseguiD(oCondCommerciali As NTSCondCommerciali, lPos As Integer, strTipo As String, dttProvvigioni As System.Data.DataTable) As Boolean
 
         'sottoartico
         Dim strSQL As String = ""
@@ -458,7 +458,7 @@ Partial Public Class CLDLBMENU
             Return Me.CercaCondCommerciali_CercaProvvigioni_EseguiE(oCondCommerciali, lPos, strTipo, dttProvvigioni)
 
         Catch ex As Exception
-            Throw New SOLNONEXException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
+            Throw New NTSException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
         End Try
     End Function
 
@@ -466,7 +466,7 @@ Partial Public Class CLDLBMENU
     ''' Article alone: both classes and the account must be 0 on the row. Next step is F, or G when
     ''' strTipo is "C".
     ''' </summary>
-    Public Overridable Function CercaCondCommerciali_CercaProvvigioni_EseguiE(oCondCommerciali As SOLNONEXCondCommerciali, lPos As Integer, strTipo As String, dttProvvigioni As System.Data.DataTable) As Boolean
+    Public Overridable Function CercaCondCommerciali_CercaProvvigioni_EseguiE(oCondCommerciali As NTSCondCommerciali, lPos As Integer, strTipo As String, dttProvvigioni As System.Data.DataTable) As Boolean
 
         Dim strSQL As String = ""
         Dim rowsRes() As System.Data.DataRow
@@ -507,7 +507,7 @@ Partial Public Class CLDLBMENU
             Return Me.CercaCondCommerciali_CercaProvvigioni_EseguiF(oCondCommerciali, lPos, strTipo, dttProvvigioni)
 
         Catch ex As Exception
-            Throw New SOLNONEXException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
+            Throw New NTSException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
         End Try
     End Function
 
@@ -515,7 +515,7 @@ Partial Public Class CLDLBMENU
     ''' Customer account and destination alone, with a blank article and no classes. Next step is G,
     ''' or E when strTipo is "C".
     ''' </summary>
-    Public Overridable Function CercaCondCommerciali_CercaProvvigioni_EseguiF(oCondCommerciali As SOLNONEXCondCommerciali, lPos As Integer, strTipo As String, dttProvvigioni As System.Data.DataTable) As Boolean
+    Public Overridable Function CercaCondCommerciali_CercaProvvigioni_EseguiF(oCondCommerciali As NTSCondCommerciali, lPos As Integer, strTipo As String, dttProvvigioni As System.Data.DataTable) As Boolean
 
         Dim strSQL As String = ""
         Dim rowsRes() As System.Data.DataRow
@@ -557,7 +557,7 @@ Partial Public Class CLDLBMENU
             Return Me.CercaCondCommerciali_CercaProvvigioni_EseguiG(oCondCommerciali, lPos, strTipo, dttProvvigioni)
 
         Catch ex As Exception
-            Throw New SOLNONEXException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
+            Throw New NTSException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError, "", False))
         End Try
     End Function
 #End Region

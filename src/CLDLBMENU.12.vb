@@ -55,7 +55,7 @@ Partial Public Class CLDLBMENU
          dQtaCarTot = 0
          'Calcolo quantita` totale caricata nell'ultimo esercizio fino al <Data di stampa> esclusa
          If Not dsTableInMem Is Nothing Then
-            drDati = dsTableInMem.Tables("MAGAPRO").Select("artpro.codditt = " & CStrSQL(strDitta) & " AND artpro.ap_codart = " & CStrSQL(strCodart))
+            drDati = dsTableInMem.Tables("MAGAPRO").Select("ap_codart = " & CStrSQL(strCodart) & " AND ap_fase = " & nFase)
             strMsg = "su tutti i magazzini,"
             ' The warehouse codes are -1 for own goods (tb_flclavo blank or F), -2 for others'
             ' goods (C or X), above 0 for a single warehouse, and anything else for all
@@ -124,11 +124,11 @@ Partial Public Class CLDLBMENU
          dQtaDocum = dQtaCarTot
          dValoreDocum = 0
 
-         ' Supplied rows are filtered only by company and item, not by fase, warehouse or date.
+         ' Supplied rows are filtered only by item and fase, not by warehouse or date.
          ' They are consumed in table order, so they must already be newest first and carry Quant
          ' and Valore columns.
          If Not dsTableInMem Is Nothing Then
-            drDati = dsTableInMem.Tables("ARTPROX").Select("keymag.codditt = " & CStrSQL(strDitta) & " AND keymag.km_codart = " & CStrSQL(strCodart))
+            drDati = dsTableInMem.Tables("ARTPROX").Select("km_codart = " & CStrSQL(strCodart) & " AND km_fase = " & nFase)
          Else
 
             ' Only movements whose causale has nonzero tb_valoriz and tb_vvaloriz count.

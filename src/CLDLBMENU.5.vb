@@ -200,6 +200,79 @@ Partial Public Class CLDLBMENU
          Throw New NTSException(GestError(ex, Me))
       End Try
    End Function
+
+   ''' <summary>
+   ''' The search itself, step by step: the list price (PreList), the account's or the list's price
+   ''' (Listino; it stops the search once a price is found), the list's price in the company's
+   ''' currency converted (Valuta) and the costs of lists 0 to -4 (Costi). A promotion -1 marks a
+   ''' retail line, searched as promotion 0. dsTableInMem, when given, holds the rows preloaded by
+   ''' PreparaDatatableListini and PreparaDatatableArtprox for the selection lListaSel and
+   ''' strWhereArtico and with the same values; otherwise the database is read.
+   ''' </summary>
+   Public Overridable Function CercaPrezzo( _
+                        ByVal strDitta As String, ByVal strCodart As String, ByVal nCodlavo As Integer, _
+                        ByVal lConto As Integer, ByVal nListino As Integer, ByVal strUnmisin As String, _
+                        ByVal nFase As Integer, ByVal strTipoval As String, ByVal bConspromo As Boolean, _
+                        ByVal nCodpromoin As Integer, ByVal lLottoin As Integer, ByVal dtDatdoc As Date, _
+                        ByVal nCodvalu As Integer, ByVal dQuant As Decimal, ByRef dPrezzo As Decimal, _
+                        ByRef dPrelist As Decimal, ByRef nCodpromo As Integer, ByRef strPrzNet As String, _
+                        ByRef strTipoOut As String, ByRef nPerqta As Integer, ByRef dDaQuant As Decimal, _
+                        ByRef dAquant As Decimal, ByRef dPerqta As Decimal, ByRef strUnmisout As String, _
+                        ByRef strTipovalout As String, ByRef strCodCas As String, ByRef strErr As String, _
+                        ByRef dtDatAggOut As Date, ByRef dtAdata As Date, ByRef lProgr As Integer, _
+                        ByVal bNoPrelist As Boolean, ByVal lListaSel As Integer, ByVal strWhereArtico As String, _
+                        ByVal dsTableInMem As DataSet) As Boolean
+      Dim strSQL As String = ""
+      Dim bRetail As Boolean = False
+      Dim dQuantabs As Decimal = Math.Abs(dQuant)
+
+      Try
+         If nCodpromoin = -1 Then
+            nCodpromoin = 0
+            bRetail = True
+         End If
+         dPrezzo = 0
+         dPrelist = 0
+         nCodpromo = 0
+         strPrzNet = ""
+         strTipoOut = ""
+         nPerqta = 1
+         dDaQuant = 0
+         dAquant = 9999999999D
+         dPerqta = 1
+         strUnmisout = ""
+         strTipovalout = ""
+         dtDatAggOut = Nothing
+         dtAdata = Nothing
+         lProgr = 0
+
+         ' The article's units, for the costs
+         strSQL = "SELECT ar_confez2, ar_unmis2, ar_qtacon2, ar_conver, ar_perqta FROM artico" & _
+                  " WHERE codditt = " & CStrSQL(strDitta) & " AND ar_codart = " & CStrSQL(strCodart)
+         Dim dttArtico As DataTable = OpenRecordset(strSQL)
+         Dim dtrArtico As DataRow = If(dttArtico.Rows.Count > 0, dttArtico.Rows(0), dttArtico.NewRow)
+
+         CercaPrezzo_PreList(strDitta, dsTableInMem, bNoPrelist, nListino, strCodart, nCodlavo, nFase, dtDatdoc, dQuantabs, _
+                             strCodCas, "", nPerqta, dPrelist, lProgr, strTipoOut)
+
+         If CercaPrezzo_Listino(strDitta, dsTableInMem, bRetail, nListino, strCodart, nCodlavo, lConto, nCodvalu, dtDatdoc, _
+                                dQuantabs, nFase, strCodCas, bConspromo, nCodpromoin, "", strTipoval, dPrezzo, nCodpromo, _
+                                strPrzNet, strTipovalout, nPerqta, dDaQuant, dAquant, dPerqta, strUnmisout, dtDatAggOut, _
+                                dtAdata, lProgr, strTipoOut) Then
+            CercaPrezzo_Valuta(strDitta, dsTableInMem, nListino, nCodvalu, strCodart, nCodlavo, dtDatdoc, dQuantabs, nFase, _
+                               strCodCas, bConspromo, nCodpromoin, "", dPrezzo, nCodpromo, strPrzNet, nPerqta, dDaQuant, _
+                               dAquant, dPerqta, strUnmisout, dtDatAggOut, dtAdata, lProgr, strTipoOut)
+            CercaPrezzo_Costi(strDitta, dsTableInMem, nListino, strCodart, nFase, strUnmisin, NTSCStr(dtrArtico("ar_confez2")), _
+                              NTSCStr(dtrArtico("ar_unmis2")), NTSCDec(dtrArtico("ar_qtacon2")), NTSCDec(dtrArtico("ar_conver")), _
+                              NTSCDec(dtrArtico("ar_perqta")), nCodvalu, dtDatdoc, dQuantabs, dPrezzo, strErr)
+         End If
+
+         Return True
+
+      Catch ex As Exception
+         Throw New NTSException(GestError(ex, Me, strSQL))
+      End Try
+   End Function
 #End Region
 
 #Region "funzioni di prepare"
@@ -346,7 +419,7 @@ Partial Public Class CLDLBMENU
                            "GROUP BY ap_codart, ap_fase"
          dsTableInMem = OpenRecordset(strSQL, _
                        CLE__APP.DBTIPO.DBAZIENDA, _
-                       "ARTPRO")
+                       "ARTPRO", dsTableInMem)
 
 
          ' Sums movements strictly after dtData, each quantity multiplied by km_carscar. For
@@ -375,7 +448,7 @@ Partial Public Class CLDLBMENU
                             strWhereArtico & _
                             "GROUP BY km_codart, km_fase"
 
-            dsTableInMem = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "snaMovm")
+            dsTableInMem = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "snaMovm", dsTableInMem)
          End If
 
          ' Lists only movements with km_carscar above zero whose causal has both tb_valoriz and
@@ -421,7 +494,7 @@ Partial Public Class CLDLBMENU
          ' sequence is fixed even for equal dates.
          strSQL = strSQL & " ORDER BY keymag.km_aammgg DESC, keymag.km_numdoc DESC, keymag.km_riga DESC "
 
-         dsTableInMem = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "snaFifo")
+         dsTableInMem = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "snaFifo", dsTableInMem)
 
          Return True
 
@@ -494,7 +567,7 @@ Partial Public Class CLDLBMENU
          strSQL = strSQL & " GROUP BY ap_codart, ap_fase"
          dsTableInMem = OpenRecordset(strSQL, _
                        CLE__APP.DBTIPO.DBAZIENDA, _
-                       "MAGAPRO")
+                       "MAGAPRO", dsTableInMem)
 
 
          ' Quantity and value are each multiplied by the causal's tb_valoriz. So 5 units worth 100
@@ -551,7 +624,7 @@ Partial Public Class CLDLBMENU
          ' loader filled it.
          dsTableInMem = OpenRecordset(strSQL, _
                        CLE__APP.DBTIPO.DBAZIENDA, _
-                       "ARTPROX")
+                       "ARTPROX", dsTableInMem)
 
 
          Return True

@@ -117,7 +117,7 @@ Partial Public Class CLDLBMENU
                     strQuery = strQuery & " INNER JOIN listsar ON artico.codditt = listsar.codditt AND artico.ar_codart = listsar.lsa_codart "
                 End If
                 strQuery = strQuery & " WHERE artprox.codditt = " & CStrSQL(.Input.strDitta) & .Input.strWhereArtico
-                ' Unlike the other loaders, the dataset is passed in rather than replaced by the
+                ' Unlike the lists loader, the dataset is passed in rather than replaced by the
                 ' return value.
                 OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "ARTPROX", dsTableInMem)
             End With
@@ -140,10 +140,10 @@ Partial Public Class CLDLBMENU
                                                    "AND artico.ar_codart = listsar.lsa_codart "
                 strQuery = strQuery & " WHERE artpro.codditt = " & CStrSQL(.Input.strDitta) & _
                                 .Input.strWhereArtico & "GROUP BY ap_codart, ap_fase"
-                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "ARTPRO")
+                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "ARTPRO", dsTableInMem)
 
                 'Recupero Sumatoria Queta per data movimenti Maggiore di adesso nel magazzino selezionato
-                If .Input.dtDatdoc <> CDate("") Then
+                If .Input.dtDatdoc <> Nothing Then
                     ' Per item and phase, the sum of mm_quant weighted by km_carscar for movements
                     ' dated after the document date.
                     strQuery = "SELECT km_codart, km_fase, Sum(mm_quant*km_carscar) AS diff " & _
@@ -157,7 +157,7 @@ Partial Public Class CLDLBMENU
                     strQuery = strQuery & " WHERE km_aammgg > " & CDataSQL(.Input.dtDatdoc.ToString) & _
                                         " AND keymag.codditt = " & CStrSQL(.Input.strDitta) & .Input.strWhereArtico & _
                                     "GROUP BY km_codart, km_fase"
-                    dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "snaMovm")
+                    dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "snaMovm", dsTableInMem)
                 End If
 
 
@@ -191,12 +191,12 @@ Partial Public Class CLDLBMENU
                                        " and keymag.codditt = " & CStrSQL(.Input.strDitta) & _
                                        " AND keymag.km_carscar > 0 " & .Input.strWhereArtico
 
-                If .Input.dtDatdoc <> CDate("") Then
+                If .Input.dtDatdoc <> Nothing Then
                     strQuery = strQuery & " AND km_aammgg <= " & CDataSQL(.Input.dtDatdoc)
                 End If
 
                 strQuery = strQuery & " ORDER BY keymag.km_aammgg DESC, keymag.km_numdoc DESC, keymag.km_riga DESC "
-                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "snaFifo")
+                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "snaFifo", dsTableInMem)
 
             End With
             Return True
@@ -254,7 +254,7 @@ Partial Public Class CLDLBMENU
 
 
                 strQuery = strQuery & " GROUP BY ap_codart, ap_fase"
-                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "MAGAPRO")
+                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "MAGAPRO", dsTableInMem)
 
 
                 'Recupero Sumatoria Queta per data movimenti Maggiore di dsNaAzi.tb_dtulap nel magazzino selezionato
@@ -291,7 +291,7 @@ Partial Public Class CLDLBMENU
                                       " ORDER BY keymag.km_aammgg DESC "
                 ' Loaded under the table name ARTPROX, the same name PreparaDatatableArtprox uses
                 ' for artprox rows.
-                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "ARTPROX")
+                dsTableInMem = OpenRecordset(strQuery, DBTIPO.DBAZIENDA, "ARTPROX", dsTableInMem)
 
             End With
             Return True

@@ -10,7 +10,7 @@ Partial Public Class CLDLBMENU
     ''' A, B, C, D, E, F. Each step looks up its rows, applies the first one, then either stops or
     ''' passes to the next step. Returns True on every normal exit.
     ''' </summary>
-    Public Overridable Function CercaCondCommerciali_CercaSconti_EseguiA(ByVal oCondCommerciali As SOLNONEXCondCommerciali, ByVal dttSconti As DataTable, ByVal bCumulativi As Boolean) As Boolean
+    Public Overridable Function CercaCondCommerciali_CercaSconti_EseguiA(ByVal oCondCommerciali As NTSCondCommerciali, ByVal dttSconti As DataTable, ByVal bCumulativi As Boolean) As Boolean
         Dim Row() As DataRow
         Try
             With oCondCommerciali
@@ -47,7 +47,7 @@ Partial Public Class CLDLBMENU
         Catch ex As Exception
             ' Later steps are called inside this Try, so an error further down the chain is
             ' wrapped again at each level it passes back through.
-            Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         End Try
     End Function
 
@@ -56,7 +56,7 @@ Partial Public Class CLDLBMENU
     ''' destination. It runs only when nClscan is non-zero. The next step is D in the ACBDFE order
     ''' and C otherwise.
     ''' </summary>
-    Public Overridable Function CercaCondCommerciali_CercaSconti_EseguiB(ByVal oCondCommerciali As SOLNONEXCondCommerciali, ByVal dttSconti As DataTable, ByVal bCumulativi As Boolean) As Boolean
+    Public Overridable Function CercaCondCommerciali_CercaSconti_EseguiB(ByVal oCondCommerciali As NTSCondCommerciali, ByVal dttSconti As DataTable, ByVal bCumulativi As Boolean) As Boolean
 
         Dim Row() As DataRow
         Try
@@ -88,7 +88,7 @@ Partial Public Class CLDLBMENU
 
             End With
         Catch ex As Exception
-            Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         End Try
     End Function
 
@@ -97,7 +97,7 @@ Partial Public Class CLDLBMENU
     ''' article class nClscar. It needs both lConto and nClscar to be non-zero. In the ACBDFE order
     ''' C runs before B and passes to it; otherwise it passes to D.
     ''' </summary>
-    Public Overridable Function CercaCondCommerciali_CercaSconti_EseguiC(ByVal oCondCommerciali As SOLNONEXCondCommerciali, ByVal dttSconti As DataTable, ByVal bCumulativi As Boolean) As Boolean
+    Public Overridable Function CercaCondCommerciali_CercaSconti_EseguiC(ByVal oCondCommerciali As NTSCondCommerciali, ByVal dttSconti As DataTable, ByVal bCumulativi As Boolean) As Boolean
 
         Dim Row() As DataRow
         Try
@@ -127,7 +127,7 @@ Partial Public Class CLDLBMENU
 
             End With
         Catch ex As Exception
-            Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         End Try
     End Function
 
@@ -136,7 +136,7 @@ Partial Public Class CLDLBMENU
     ''' destination. It needs both class codes to be non-zero. The next step is F in the ACBDFE
     ''' order and E otherwise.
     ''' </summary>
-    Public Overridable Function CercaCondCommerciali_CercaSconti_EseguiD(ByVal oCondCommerciali As SOLNONEXCondCommerciali, ByVal dttSconti As DataTable, ByVal bCumulativi As Boolean) As Boolean
+    Public Overridable Function CercaCondCommerciali_CercaSconti_EseguiD(ByVal oCondCommerciali As NTSCondCommerciali, ByVal dttSconti As DataTable, ByVal bCumulativi As Boolean) As Boolean
 
         Dim Row() As DataRow
         Try
@@ -168,7 +168,7 @@ Partial Public Class CLDLBMENU
                 End If
             End With
         Catch ex As Exception
-            Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         End Try
     End Function
 
@@ -176,7 +176,7 @@ Partial Public Class CLDLBMENU
     ''' E uses rows for this article alone, with no customer, destination or classes. In the ACBDFE
     ''' order it is the last step and always ends the search.
     ''' </summary>
-    Public Overridable Function CercaCondCommerciali_CercaSconti_EseguiE(ByVal oCondCommerciali As SOLNONEXCondCommerciali, ByVal dttSconti As DataTable, ByVal bCumulativi As Boolean) As Boolean
+    Public Overridable Function CercaCondCommerciali_CercaSconti_EseguiE(ByVal oCondCommerciali As NTSCondCommerciali, ByVal dttSconti As DataTable, ByVal bCumulativi As Boolean) As Boolean
 
         Const NOME_SR As String = ""
 
@@ -209,7 +209,7 @@ Partial Public Class CLDLBMENU
 
             End With
         Catch ex As Exception
-            Throw New SOLNONEXException(GestError(ex, Me, NOME_SR, oApp.InfoError, "", False))
+            Throw New NTSException(GestError(ex, Me, NOME_SR, oApp.InfoError, "", False))
         End Try
     End Function
 
@@ -217,7 +217,7 @@ Partial Public Class CLDLBMENU
     ''' F uses rows for this customer alone, with destination 0 or lDestdiv, and with no article or
     ''' classes. It needs lConto to be non-zero.
     ''' </summary>
-    Public Overridable Function CercaCondCommerciali_CercaSconti_EseguiF(ByVal oCondCommerciali As SOLNONEXCondCommerciali, ByVal dttSconti As DataTable, ByVal bCumulativi As Boolean) As Boolean
+    Public Overridable Function CercaCondCommerciali_CercaSconti_EseguiF(ByVal oCondCommerciali As NTSCondCommerciali, ByVal dttSconti As DataTable, ByVal bCumulativi As Boolean) As Boolean
 
         Dim Row() As DataRow
         Try
@@ -244,7 +244,7 @@ Partial Public Class CLDLBMENU
                 End If
             End With
         Catch ex As Exception
-            Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         End Try
     End Function
 
@@ -255,7 +255,7 @@ Partial Public Class CLDLBMENU
     ''' strTrattaScN is "C", and keeps the kind and other fields of the first match. Returns True on
     ''' every normal exit.
     ''' </summary>
-    Public Overridable Function CercaCondCommerciali_CercaSconti_ImpostaSconti(ByVal oCondCommerciali As SOLNONEXCondCommerciali, ByVal dtrSconti As DataRow, ByVal strTipo As String) As Boolean
+    Public Overridable Function CercaCondCommerciali_CercaSconti_ImpostaSconti(ByVal oCondCommerciali As NTSCondCommerciali, ByVal dtrSconti As DataRow, ByVal strTipo As String) As Boolean
 
         Const NOME_SR As String = ""
 
@@ -386,7 +386,7 @@ Partial Public Class CLDLBMENU
                 Return True
             End With
         Catch ex As Exception
-            Throw New SOLNONEXException(GestError(ex, Me, NOME_SR, oApp.InfoError, "", False))
+            Throw New NTSException(GestError(ex, Me, NOME_SR, oApp.InfoError, "", False))
         End Try
     End Function
 
@@ -438,7 +438,7 @@ Partial Public Class CLDLBMENU
             End If
 
         Catch ex As Exception
-            Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         End Try
     End Sub
 	

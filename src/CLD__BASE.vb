@@ -232,6 +232,35 @@ Public Class CLD__BASE
     Dim dtt As DataTable = Leggi(Nothing, "SELECT tb_ndecpru FROM tabvalu WHERE tb_codvalu = @p0", nCodvalu)
     Return NTSCInt(dtt.Rows(0)("tb_ndecpru"))
   End Function
+
+  ''' <summary>The exchange rate of a currency valid on a date (the latest one given on or before
+  ''' it, in units of the currency for one unit of the company's currency); 0 when there is none.</summary>
+  Public Function CercaCambioDiOggi(ByVal nCodvalu As Integer, ByVal strData As String) As Decimal
+    Dim dtt As DataTable = Leggi(Nothing, "SELECT ca_cambio FROM cambi WHERE ca_codvalu = @p0 AND ca_data <= @p1 ORDER BY ca_data DESC", _
+                                 nCodvalu, NTSCDate(strData).ToString("yyyy-MM-dd\THH:mm:ss", Globalization.CultureInfo.InvariantCulture))
+    If dtt.Rows.Count = 0 Then Return 0
+    Return NTSCDec(dtt.Rows(0)("ca_cambio"))
+  End Function
+
+  ''' <summary>An amount converted at the rate dCambio (as CercaCambioDiOggi gives it; 0: the rate of
+  ''' dtData): bInValuta from the company's currency into currency nCodvalu, else back. bArrotonda
+  ''' rounds it to the unit-price decimals of the currency reached.</summary>
+  Public Function ConvImpEur(ByVal bInValuta As Boolean, ByVal dImporto As Decimal, ByVal nCodvalu As Integer, ByVal dtData As Date, _
+                             ByVal dCambio As Decimal, ByVal bArrotonda As Boolean) As Decimal
+    If dCambio = 0 Then dCambio = CercaCambioDiOggi(nCodvalu, dtData.ToShortDateString)
+    If dCambio = 0 Then Return 0
+    Dim dRet As Decimal = If(bInValuta, dImporto * dCambio, dImporto / dCambio)
+    If bArrotonda Then dRet = ArrDbl(dRet, TrovaNdecSuPrzUn(If(bInValuta, nCodvalu, 0)))
+    Return dRet
+  End Function
+
+  ''' <summary>The FROM text joining the document headers (testmag) to their lines (movmag).</summary>
+  Public ReadOnly Property strJoinTestmagMovmag As String
+    Get
+      Return "testmag INNER JOIN movmag ON testmag.codditt = movmag.codditt AND testmag.tm_tipork = movmag.mm_tipork" & _
+             " AND testmag.tm_anno = movmag.mm_anno AND testmag.tm_serie = movmag.mm_serie AND testmag.tm_numdoc = movmag.mm_numdoc"
+    End Get
+  End Property
 #End Region
 
 #Region " Numerators "

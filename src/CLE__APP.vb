@@ -34,6 +34,48 @@ Public Class CLE__APP
   Public Class CLE__GVAR
     Public bUm4UsaMSScriptControl As Boolean = False
     Public bRilevaContrattiDaContoFatt As Boolean = False
+    ' Prices, costs and discounts
+    Public bPromozionicomeRel10 As Boolean = False
+    Public bCercaPrezzoSoloPrezziDiversiDa0 As Boolean = False
+    Public bRilevaScontiDaContoFatt As Boolean = False
+    ''' <summary>Warehouses of the weighted average cost: 0 all, -1 own goods, -2 others' goods, n that one.</summary>
+    Public nCostoMedioPondTipoMagaz As Integer = 0
+    Public bCostoMedioPondNoStorico As Boolean = False
+    Public bUltSpeseInValoriFifo As Boolean = False
+    Public bOneriAccInValoriFifo As Boolean = False
+    ''' <summary>Discount levels: their order ("ACBDFE", else A-F), each level's switch ("N" off), each
+    ''' discount's handling ("S" replaces, else adds up) and whether an account/article discount ends the search.</summary>
+    Public strPriorSconti As String = "ABCDEF"
+    Public strTrattaScA As String = "S"
+    Public strTrattaScB As String = "S"
+    Public strTrattaScC As String = "S"
+    Public strTrattaScD As String = "S"
+    Public strTrattaScF As String = "S"
+    Public strTrattaSc1 As String = "S"
+    Public strTrattaSc2 As String = "S"
+    Public strTrattaSc3 As String = "S"
+    Public strTrattaSc4 As String = "S"
+    Public strTrattaSc5 As String = "S"
+    Public strTrattaSc6 As String = "S"
+    Public strSconSpecNoCum As String = "N"
+    ''' <summary>Commissions: "N" not managed; each level's switch ("N" off); the band table's options.</summary>
+    Public strGestioneProvv As String = "S"
+    Public strTrattaPrA As String = "S"
+    Public strTrattaPrB As String = "S"
+    Public strTrattaPrC As String = "S"
+    Public strTrattaPrD As String = "S"
+    Public strTrattaPrE As String = "S"
+    Public strTrattaPrF As String = "S"
+    Public bScPrconDerogaCliArt As Boolean = False
+    Public bProvvRelazScontiNoListino As Boolean = False
+    Public bIgnoraScontR1CercaProvv As Boolean = False
+    Public bIgnoraScontR2CercaProvv As Boolean = False
+    Public bIgnoraScontR3CercaProvv As Boolean = False
+    Public bIgnoraScontR4CercaProvv As Boolean = False
+    Public bIgnoraScontR5CercaProvv As Boolean = False
+    Public bIgnoraScontR6CercaProvv As Boolean = False
+    Public bIgnoraScontT1CercaProvv As Boolean = False
+    Public bIgnoraScontT2CercaProvv As Boolean = False
   End Class
 
   Public Ditta As String = ""

@@ -77,9 +77,9 @@ Partial Public Class CLDLBMENU
                 'Quando ho la memorige in memoria non dovrò più fare delle select sul datacenter, ma non dovrò mai fare eccezione 
                 'e se non trovo il record non vuol dire che il magazzino è vuoto ma che ho sbagliato a fare qualcosa.
                 'Giacenza
-                rowDTFifo = dsTableInMem.Tables("ARTPRO").Select("artpro.codditt = " & CLN__STD.CStrSQL(strDitta) & " AND ARTPRO.ap_codart= " & CLN__STD.CStrSQL(strCodart))
-                ' In-memory path: this filters only by company and article. The ARTPRO table must
-                ' already hold the phase- and warehouse-filtered sum in column "somma".
+                rowDTFifo = dsTableInMem.Tables("ARTPRO").Select("ap_codart = " & CLN__STD.CStrSQL(strCodart) & " AND ap_fase = " & nFase)
+                ' In-memory path: this filters only by article and phase. The ARTPRO table must
+                ' already hold the sum over the wanted warehouses in column "somma".
                 If rowDTFifo.Length > 0 Then
                     ' SUM over no rows gives NULL, which is not numeric. In that case dSval stays
                     ' 0 and any positive request is then reported as exceeding stock.
@@ -123,7 +123,7 @@ Partial Public Class CLDLBMENU
                 If Not dsTableInMem Is Nothing Then
                     ' The snaMovm rows must already be limited to movements after dtData, for the
                     ' right company and warehouses. This filters only by article and phase.
-                    rowDTFifo = dsTableInMem.Tables("snaMovm").Select("keymag.km_codart = " & CLN__STD.CStrSQL(strCodart) & " AND keymag.km_fase = " & nFase)
+                    rowDTFifo = dsTableInMem.Tables("snaMovm").Select("km_codart = " & CLN__STD.CStrSQL(strCodart) & " AND km_fase = " & nFase)
                     If rowDTFifo.Length > 0 Then
                         If IsNumeric(rowDTFifo(0)("diff").ToString) Then
                             dSval = CLN__STD.ArrDbl(dSval - CLN__STD.NTSCDec(rowDTFifo(0)("diff")), oApp.NDecQta)
@@ -168,7 +168,7 @@ Partial Public Class CLDLBMENU
             If Not dsTableInMem Is Nothing Then
                 ' The loop below walks these rows in the order returned. The table must hold load
                 ' movements only, newest first, as in the query below.
-                dataResFetch = dsTableInMem.Tables("snaFifo").Select("keymag.km_codart = " & CLN__STD.CStrSQL(strCodart) & " AND keymag.km_fase = " & nFase)
+                dataResFetch = dsTableInMem.Tables("snaFifo").Select("km_codart = " & CLN__STD.CStrSQL(strCodart) & " AND km_fase = " & nFase)
             Else
                 ' Modifica del 08/01/2007 Leggo anche accessori e spese imponibili e non
                 ' 20/01/2011
@@ -603,6 +603,71 @@ Partial Public Class CLDLBMENU
                         dtDaData, _
                         dtAData, _
                         999999999)
+        Catch ex As Exception
+            Throw New NTSException(CLN__STD.GestError(ex, Me, , oApp.InfoError))
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The discounts of an article for an account and its destination lDestdiv (999999999: none)
+    ''' on a date: the sconti rows valid for date, quantity and promotion, applied level by level
+    ''' (A to F) under the code of the article's variant and the account's billing account. The
+    ''' search goes on past the first level found only when a discount adds up (strTrattaSc "C").
+    ''' A net price (strPrzNet "S") takes no discounts.
+    ''' </summary>
+    Public Overridable Function CercaSconti(ByVal strDitta As String, ByVal strCodart As String, ByVal lConto As Integer, _
+                                            ByVal nClscar As Integer, ByVal nClscan As Integer, ByVal strTipoval As String, _
+                                            ByVal bConspromo As Boolean, ByVal nCodpromoin As Integer, ByVal dtDatdoc As Date, _
+                                            ByVal dQuant As Decimal, ByRef dSc1 As Decimal, ByRef dSc2 As Decimal, _
+                                            ByRef dSc3 As Decimal, ByRef dSc4 As Decimal, ByRef dSc5 As Decimal, _
+                                            ByRef dSc6 As Decimal, ByRef nPromo As Integer, ByVal strPrzNet As String, _
+                                            ByRef nPerqta As Integer, ByRef dDaQuant As Decimal, ByRef dAquant As Decimal, _
+                                            ByRef strUnmisout As String, ByRef strTipovalout As String, ByRef dtDaData As Date, _
+                                            ByRef dtAData As Date, ByVal lDestdiv As Integer) As Boolean
+        Dim oCond As New NTSCondCommerciali
+        Try
+            With oCond
+                .Input.strDitta = strDitta
+                .Input.strCodart = CercaCondCommerciali_CercaSconti_PerVariante(strDitta, strCodart)
+                .Input.lConto = lConto
+                .Input.lConto = CercaCondCommerciali_ContoFatturazione(oCond)
+                .Input.lDestdiv = lDestdiv
+                .Input.nClscar = nClscar
+                .Input.nClscan = nClscan
+                .Input.strTipoval = strTipoval
+                .Input.bConspromo = bConspromo
+                .Input.nCodpromo = nCodpromoin
+                If nCodpromoin = -1 Then
+                    .Input.nCodpromo = 0
+                    .Input.bRetail = True
+                End If
+                .Input.dtDatdoc = dtDatdoc
+                .Input.dQuant = Math.Abs(dQuant)
+
+                If strPrzNet <> "S" Then
+                    With oApp.oGvar
+                        Dim bCumulativi As Boolean = .strTrattaSc1 = "C" Or .strTrattaSc2 = "C" Or .strTrattaSc3 = "C" Or _
+                                                     .strTrattaSc4 = "C" Or .strTrattaSc5 = "C" Or .strTrattaSc6 = "C"
+                        CercaCondCommerciali_CercaSconti_EseguiA(oCond, CercaCondCommerciali_RitornaListaSconti(oCond), bCumulativi)
+                    End With
+                End If
+
+                dSc1 = .OutputSconti.dSconto1
+                dSc2 = .OutputSconti.dSconto2
+                dSc3 = .OutputSconti.dSconto3
+                dSc4 = .OutputSconti.dSconto4
+                dSc5 = .OutputSconti.dSconto5
+                dSc6 = .OutputSconti.dSconto6
+                nPromo = .OutputSconti.nPromo
+                nPerqta = .OutputSconti.nPerqta
+                dDaQuant = .OutputSconti.dDaQuant
+                dAquant = .OutputSconti.dAquant
+                strUnmisout = .OutputSconti.strUnmis
+                strTipovalout = .OutputSconti.strTipoval
+                dtDaData = .OutputSconti.dtDaData
+                dtAData = .OutputSconti.dtAData
+            End With
+            Return True
         Catch ex As Exception
             Throw New NTSException(CLN__STD.GestError(ex, Me, , oApp.InfoError))
         End Try
