@@ -78,7 +78,7 @@ Partial Public Class CLDLBMENU
                 ' begin with " AND", and may refer to artico, plus listsar when lListaSel is set.
                 strQuery = strQuery & " WHERE listini.codditt = " & CStrSQL(.Input.strDitta) & _
                                 " AND lc_listino IN (0, " & .Input.nListino & ") AND lc_conto IN (0, " & .Input.lConto & ")" & _
-                                " AND lc_coddest = " & .Input.lDestdiv & _
+                                " AND lc_coddest IN (0, " & .Input.lDestdiv & ")" & _
                                 " AND lc_codlavo = " & .Input.nCodlavo & _
                                 " AND lc_codvalu IN (0, " & .Input.nCodvalu & ")" & _
                                 " AND " & CDataSQL(.Input.dtDatdoc) & " BETWEEN lc_datagg AND lc_datscad " & _

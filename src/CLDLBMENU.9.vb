@@ -185,7 +185,7 @@ Partial Public Class CLDLBMENU
             With oCondCommerciali
 
                 'e' abilitato il trattamento E
-                If oApp.oGvar.strTrattaScA <> "E" Then
+                If oApp.oGvar.strTrattaScE <> "N" Then
                     Row = dttSconti.Select("so_codart = " & CStrSQL(.Input.strCodart) & " AND so_conto = 0 " & _
                                                 " AND so_coddest = 0 " & _
                                                 " AND so_clscan = 0 " & _

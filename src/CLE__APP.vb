@@ -50,6 +50,7 @@ Public Class CLE__APP
     Public strTrattaScB As String = "S"
     Public strTrattaScC As String = "S"
     Public strTrattaScD As String = "S"
+    Public strTrattaScE As String = "S"
     Public strTrattaScF As String = "S"
     Public strTrattaSc1 As String = "S"
     Public strTrattaSc2 As String = "S"

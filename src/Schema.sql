@@ -270,3 +270,43 @@ CREATE TABLE sconti (
   so_unmis varchar(3) NOT NULL DEFAULT ' ',
   PRIMARY KEY (codditt, so_codart, so_conto, so_coddest, so_clscar, so_clscan, so_codtpro, so_datagg, so_daquant)
 );
+CREATE TABLE tabcage (
+  codditt varchar(12) NOT NULL,
+  tb_codcage int NOT NULL,
+  tb_tiptab varchar(1) NOT NULL DEFAULT 'S',
+  tb_agetipodir int NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, tb_codcage)
+);
+CREATE TABLE perprov (
+  codditt varchar(12) NOT NULL,
+  per_codcage int NOT NULL DEFAULT 0,
+  per_codart varchar(50) NOT NULL DEFAULT ' ',
+  per_conto int NOT NULL DEFAULT 0,
+  per_coddest int NOT NULL DEFAULT 0,
+  per_clprar int NOT NULL DEFAULT 0,
+  per_clpran int NOT NULL DEFAULT 0,
+  per_codtpro int NOT NULL DEFAULT 0,
+  per_datagg datetime NOT NULL DEFAULT '1900-01-01T00:00:00',
+  per_datscad datetime NOT NULL DEFAULT '2099-12-31T00:00:00',
+  per_provv decimal(18,6) NOT NULL DEFAULT 0,
+  per_vprovv decimal(18,6) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, per_codcage, per_codart, per_conto, per_coddest, per_clprar, per_clpran, per_codtpro, per_datagg)
+);
+CREATE TABLE tabscpr (
+  codditt varchar(12) NOT NULL,
+  tb_codscpr int NOT NULL,
+  tb_lisscpr int NOT NULL DEFAULT 0,
+  tb_dasco_1 decimal(18,6) NOT NULL DEFAULT 0, tb_asco_1 decimal(18,6) NOT NULL DEFAULT 0, tb_pprov_1 decimal(18,6) NOT NULL DEFAULT 0, tb_pripa_1 decimal(18,6) NOT NULL DEFAULT 0,
+  tb_dasco_2 decimal(18,6) NOT NULL DEFAULT 0, tb_asco_2 decimal(18,6) NOT NULL DEFAULT 0, tb_pprov_2 decimal(18,6) NOT NULL DEFAULT 0, tb_pripa_2 decimal(18,6) NOT NULL DEFAULT 0,
+  tb_dasco_3 decimal(18,6) NOT NULL DEFAULT 0, tb_asco_3 decimal(18,6) NOT NULL DEFAULT 0, tb_pprov_3 decimal(18,6) NOT NULL DEFAULT 0, tb_pripa_3 decimal(18,6) NOT NULL DEFAULT 0,
+  tb_dasco_4 decimal(18,6) NOT NULL DEFAULT 0, tb_asco_4 decimal(18,6) NOT NULL DEFAULT 0, tb_pprov_4 decimal(18,6) NOT NULL DEFAULT 0, tb_pripa_4 decimal(18,6) NOT NULL DEFAULT 0,
+  tb_dasco_5 decimal(18,6) NOT NULL DEFAULT 0, tb_asco_5 decimal(18,6) NOT NULL DEFAULT 0, tb_pprov_5 decimal(18,6) NOT NULL DEFAULT 0, tb_pripa_5 decimal(18,6) NOT NULL DEFAULT 0,
+  tb_dasco_6 decimal(18,6) NOT NULL DEFAULT 0, tb_asco_6 decimal(18,6) NOT NULL DEFAULT 0, tb_pprov_6 decimal(18,6) NOT NULL DEFAULT 0, tb_pripa_6 decimal(18,6) NOT NULL DEFAULT 0,
+  tb_dasco_7 decimal(18,6) NOT NULL DEFAULT 0, tb_asco_7 decimal(18,6) NOT NULL DEFAULT 0, tb_pprov_7 decimal(18,6) NOT NULL DEFAULT 0, tb_pripa_7 decimal(18,6) NOT NULL DEFAULT 0,
+  tb_dasco_8 decimal(18,6) NOT NULL DEFAULT 0, tb_asco_8 decimal(18,6) NOT NULL DEFAULT 0, tb_pprov_8 decimal(18,6) NOT NULL DEFAULT 0, tb_pripa_8 decimal(18,6) NOT NULL DEFAULT 0,
+  tb_dasco_9 decimal(18,6) NOT NULL DEFAULT 0, tb_asco_9 decimal(18,6) NOT NULL DEFAULT 0, tb_pprov_9 decimal(18,6) NOT NULL DEFAULT 0, tb_pripa_9 decimal(18,6) NOT NULL DEFAULT 0,
+  tb_dasco_10 decimal(18,6) NOT NULL DEFAULT 0, tb_asco_10 decimal(18,6) NOT NULL DEFAULT 0, tb_pprov_10 decimal(18,6) NOT NULL DEFAULT 0, tb_pripa_10 decimal(18,6) NOT NULL DEFAULT 0,
+  tb_dasco_11 decimal(18,6) NOT NULL DEFAULT 0, tb_asco_11 decimal(18,6) NOT NULL DEFAULT 0, tb_pprov_11 decimal(18,6) NOT NULL DEFAULT 0, tb_pripa_11 decimal(18,6) NOT NULL DEFAULT 0,
+  tb_dasco_12 decimal(18,6) NOT NULL DEFAULT 0, tb_asco_12 decimal(18,6) NOT NULL DEFAULT 0, tb_pprov_12 decimal(18,6) NOT NULL DEFAULT 0, tb_pripa_12 decimal(18,6) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, tb_codscpr)
+);

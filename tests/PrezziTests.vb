@@ -7,6 +7,11 @@ Public Class PrezziTests
   Private dPrelist As Decimal, strTipovalout As String, nPerqta As Integer, dDaQuant As Decimal, strErr As String
 
   Public Sub New()
+    Dati(db)
+  End Sub
+
+  ' The rows the price and conditions tests share.
+  Friend Shared Sub Dati(ByVal db As TestDb)
     ' VITE: packs of 10 (CF), 4 per kg (KG); two warehouses: 1 own goods, 2 others' goods
     db.Exec("INSERT INTO artico (codditt, ar_codart, ar_unmis, ar_confez2, ar_qtacon2, ar_unmis2, ar_conver) VALUES ('PROVA', 'VITE', 'PZ', 'CF', 10, 'KG', 4);" &
             "INSERT INTO artico (codditt, ar_codart) VALUES ('PROVA', 'DADO');" &
@@ -21,12 +26,12 @@ Public Class PrezziTests
             "INSERT INTO tabcaum VALUES (1, 1, 1);" &
             "INSERT INTO artpro (codditt, ap_codart, ap_magaz, ap_esist) VALUES ('PROVA', 'VITE', 1, 10); INSERT INTO artpro (codditt, ap_codart, ap_magaz, ap_esist) VALUES ('PROVA', 'VITE', 2, 4)")
     ' loads: 8 at 12 (March, warehouse 1), 4 at 5 (April, warehouse 2), 6 at 10 (May, warehouse 1)
-    Carico(1, "2024-03-01", 1, 8, 96)
-    Carico(2, "2024-04-01", 2, 4, 20)
-    Carico(3, "2024-05-01", 1, 6, 60)
+    Carico(db, 1, "2024-03-01", 1, 8, 96)
+    Carico(db, 2, "2024-04-01", 2, 4, 20)
+    Carico(db, 3, "2024-05-01", 1, 6, 60)
   End Sub
 
-  Private Sub Carico(ByVal nDoc As Integer, ByVal strData As String, ByVal nMagaz As Integer, ByVal dQuant As Decimal, ByVal dValore As Decimal)
+  Private Shared Sub Carico(ByVal db As TestDb, ByVal nDoc As Integer, ByVal strData As String, ByVal nMagaz As Integer, ByVal dQuant As Decimal, ByVal dValore As Decimal)
     db.Exec(String.Format(Globalization.CultureInfo.InvariantCulture,
             "INSERT INTO keymag VALUES ('PROVA', 'A', 2024, ' ', {0}, 1, 'VITE', 0, {2}, '{1}T00:00:00', 1, 1);" &
             "INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_codart, mm_quant, mm_valore) VALUES ('PROVA', 'A', 2024, ' ', {0}, 1, 'VITE', {3}, {4})",
