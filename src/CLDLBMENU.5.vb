@@ -247,9 +247,8 @@ Partial Public Class CLDLBMENU
          lProgr = 0
 
          ' The article's units, for the costs
-         strSQL = "SELECT ar_confez2, ar_unmis2, ar_qtacon2, ar_conver, ar_perqta FROM artico" & _
-                  " WHERE codditt = " & CStrSQL(strDitta) & " AND ar_codart = " & CStrSQL(strCodart)
-         Dim dttArtico As DataTable = OpenRecordset(strSQL)
+         strSQL = "SELECT ar_confez2, ar_unmis2, ar_qtacon2, ar_conver, ar_perqta FROM artico WHERE codditt = @p0 AND ar_codart = @p1"
+         Dim dttArtico As DataTable = Leggi(Nothing, strSQL, strDitta, strCodart)
          Dim dtrArtico As DataRow = If(dttArtico.Rows.Count > 0, dttArtico.Rows(0), dttArtico.NewRow)
 
          CercaPrezzo_PreList(strDitta, dsTableInMem, bNoPrelist, nListino, strCodart, nCodlavo, nFase, dtDatdoc, dQuantabs, _

@@ -159,7 +159,8 @@ Public Class CLD__BASE
     End Try
   End Function
 
-  Private Function Leggi(ByVal dbConn As DbConnection, ByVal strSQL As String, ByVal ParamArray values() As Object) As DataTable
+  ''' <summary>The rows of a query whose values are the parameters @p0, @p1, ...</summary>
+  Protected Function Leggi(ByVal dbConn As DbConnection, ByVal strSQL As String, ByVal ParamArray values() As Object) As DataTable
     Dim bOwnConn As Boolean
     Return LeggiTabella(Parametri(NewCommand(strSQL, CLE__APP.DBTIPO.DBAZIENDA, dbConn, bOwnConn), values), bOwnConn, New DataTable)
   End Function
