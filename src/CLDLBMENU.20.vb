@@ -59,7 +59,7 @@ Partial Public Class CLDLBMENU
             ' UPDATE at the end sets it. This check reads the row fetched before the transaction
             ' started.
             If NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codart")) <> "" Then
-                strError = "Codice articolo |" & NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codartf")) & "| già importato."
+                strError = oApp.Tr(Me, 0, "Codice articolo |" & NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codartf")) & "| già importato.")
                 If IsInTrans Then AnnullaTrans()
                 cn.Close()
                 Return (False)
@@ -122,7 +122,7 @@ Partial Public Class CLDLBMENU
             ' A generated code longer than CodartMaxLen cannot be stored, so the import stops here
             ' rather than truncating it.
             If Len(strArticoCodArt) > CodartMaxLen Then
-                strError = "Codice: |" & strArticoCodArt & "| superiore ai |" & CodartMaxLen.ToString & "| caratteri" & vbCrLf & "Generazione articolo non possibile!"
+                strError = oApp.Tr(Me, 0, "Codice: |" & strArticoCodArt & "| superiore ai |" & CodartMaxLen.ToString & "| caratteri" & vbCrLf & "Generazione articolo non possibile!")
                 If IsInTrans Then AnnullaTrans()
                 cn.Close()
                 Return (False)
@@ -134,7 +134,7 @@ Partial Public Class CLDLBMENU
             If ValCodiceDb(strArticoCodArt, strDitta, "ARTICO", "S", "", Nothing, "", "", "") Then
                 'Se il codice generato esiste già non continuo.
                 'Caso poco probabile...ma per sicurezza...
-                strError = "Codice articolo |" & strArticoCodArt & "| già esistente."
+                strError = oApp.Tr(Me, 0, "Codice articolo |" & strArticoCodArt & "| già esistente.")
                 If IsInTrans Then AnnullaTrans()
                 cn.Close()
                 Return (False)
@@ -526,8 +526,8 @@ Partial Public Class CLDLBMENU
                             " AND codditt = " & CStrSQL(strDitta)
                 dtsNewArtico = OpenRecordset(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, "BARCODE", Nothing, Nothing)
                 If dtsNewArtico.Tables("BARCODE").Rows.Count > 0 Then
-                    strError = "Codice barcode: |" & NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codeump")) & "| già presente per la ditta |" & strDitta & _
-                                        vbCrLf & "|Generazione articolo non possibile!"
+                    strError = oApp.Tr(Me, 0, "Codice barcode: |" & NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codeump")) & "| già presente per la ditta |" & strDitta & _
+                                        vbCrLf & "|Generazione articolo non possibile!")
                     If IsInTrans Then AnnullaTrans()
                     cn.Close()
                     Return (False)
@@ -572,8 +572,8 @@ Partial Public Class CLDLBMENU
                 strSQLsel &= " AND codditt = " & CStrSQL(strDitta)
                 dtsNewArtico = OpenRecordset(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, "BARCODE", Nothing, Nothing)
                 If dtsNewArtico.Tables("BARCODE").Rows.Count > 0 Then
-                    strError = "Codice barcode: |" & NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codeconf")) & "| già presente per la ditta |" & strDitta & _
-                                    vbCrLf & "|Generazione articolo non possibile!"
+                    strError = oApp.Tr(Me, 0, "Codice barcode: |" & NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codeconf")) & "| già presente per la ditta |" & strDitta & _
+                                    vbCrLf & "|Generazione articolo non possibile!")
                     If IsInTrans Then AnnullaTrans()
                     cn.Close()
                     Return (False)

@@ -246,12 +246,13 @@ Partial Public Class CLDLBMENU
                         If nDime = NTSCInt(drDwfilt("fi_coddimd")) Then
 
                             ' Reopens the bracket that the previous filter on this dimension
-                            ' closed. That clause ended in " ) ", and cutting its last two
-                            ' characters drops the parenthesis. Example: " AND (cod = 1 ) "
-                            ' becomes " AND (cod = 1 ", so " OR cod = 2" and the later " ) " fall
-                            ' inside the same group.
+                            ' closed. That clause ended in its NULL alternatives and " ) ", and
+                            ' cutting them and the last two characters drops the parenthesis.
+                            ' Example: " AND (cod = 1 ) " becomes " AND (cod = 1 ", so " OR cod = 2",
+                            ' this row's NULL alternatives and the later " ) " fall inside the
+                            ' same group, and the alternatives come out once.
                             If Len(LeggidttPar(dttPar, "strWHERE2")) > 0 Then
-                                ScrividttPar(dttPar, "strWHERE2", Left(LeggidttPar(dttPar, "strWHERE2"), Len(LeggidttPar(dttPar, "strWHERE2")) - 2))
+                                ScrividttPar(dttPar, "strWHERE2", Left(LeggidttPar(dttPar, "strWHERE2"), Len(LeggidttPar(dttPar, "strWHERE2")) - 2 - Len(sWhereDettNull)))
 
                             End If
                             ' Alternatives on one dimension are joined with OR, but "<>" filters
@@ -324,17 +325,6 @@ Partial Public Class CLDLBMENU
 
                         End If
 
-                        ' A repeated dimension leaves its group open so the IS NULL alternatives
-                        ' can go in before the closing parenthesis. A new dimension's group is
-                        ' closed at once and may be reopened by the next row.
-                        If nDime = NTSCInt(drDwfilt("fi_coddimd")) Then
-                            openpar = True
-
-                        Else
-                            StrCampoWhere = StrCampoWhere & " ) "
-                        End If
-
-                        nDime = NTSCInt(drDwfilt("fi_coddimd"))
                         ' With fi_null = "S" the dimension also accepts NULL and empty-string
                         ' values.
                         If NTSCStr(drDwfilt("fi_null")) = "S" Then
@@ -342,6 +332,19 @@ Partial Public Class CLDLBMENU
                         Else
                             sWhereDettNull = ""
                         End If
+
+                        ' A repeated dimension leaves its group open so the IS NULL alternatives
+                        ' can go in before the closing parenthesis. A new dimension's group is
+                        ' closed at once, after its IS NULL alternatives, and may be reopened
+                        ' by the next row.
+                        If nDime = NTSCInt(drDwfilt("fi_coddimd")) Then
+                            openpar = True
+
+                        Else
+                            StrCampoWhere = StrCampoWhere & sWhereDettNull & " ) "
+                        End If
+
+                        nDime = NTSCInt(drDwfilt("fi_coddimd"))
 
                     End If
 

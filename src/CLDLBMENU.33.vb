@@ -53,7 +53,7 @@ Partial Public Class CLDLBMENU
                         If dttPar Is Nothing Then
                             strErrore = oApp.Tr(Me, 129228798831185876, "Non è stato possibile tradurre la data '|" & strData & "|'")
                         Else
-                            Call AccodadttPar(dttPar, "strErr", "Non è stato possibile tradurre la data '|" & strData & "|'" & vbCrLf)
+                            Call AccodadttPar(dttPar, "strErr", oApp.Tr(Me, 129228798831185876, "Non è stato possibile tradurre la data '|" & strData & "|'") & vbCrLf)
                         End If
 
 

@@ -91,9 +91,9 @@ Public Class CLE__APP
   Public FormatQta As String = "#,##0.000"
   Public FormatSconti As String = "#,##0.00"
 
-  ''' <summary>The program's text for a message: the program speaks Italian, as written.</summary>
+  ''' <summary>The program's text for a message: the program speaks Italian, as written, without the | marks around its values.</summary>
   Public Function Tr(ByVal oObj As Object, ByVal lId As Long, ByVal strText As String) As String
-    Return strText
+    Return strText.Replace("|", "")
   End Function
 
 End Class

@@ -86,12 +86,12 @@ Namespace MSScriptControl
       End Function
 
       Private Function Product() As Double
-        Dim d As Double = Power()
+        Dim d As Double = Unary()
         Do
           If Accept("*") Then
-            d *= Power()
+            d *= Unary()
           ElseIf Accept("/") Then
-            Dim r As Double = Power()
+            Dim r As Double = Unary()
             If r = 0 Then Throw New DivideByZeroException("Division by zero")
             d /= r
           Else
@@ -100,15 +100,20 @@ Namespace MSScriptControl
         Loop
       End Function
 
-      Private Function Power() As Double
-        Dim d As Double = Unary()
-        If Accept("^") Then d = Math.Pow(d, Power())
-        Return d
-      End Function
-
       Private Function Unary() As Double
         If Accept("-") Then Return -Unary()
         If Accept("+") Then Return Unary()
+        Return Power()
+      End Function
+
+      ' "^" binds tighter than a leading sign and works from left to right, as in VBScript.
+      Private Function Power() As Double
+        Dim d As Double = Primary()
+        While Accept("^") : d = Math.Pow(d, If(Accept("-"), -Primary(), Primary())) : End While
+        Return d
+      End Function
+
+      Private Function Primary() As Double
         If Accept("(") Then
           Dim d As Double = Comparison()
           If Not Accept(")") Then Throw New Exception("Expected ')'")

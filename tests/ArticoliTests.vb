@@ -201,7 +201,7 @@ Public Class ArticoliTests
     Assert.False(Crea("x-1", 2, strCodart, strErr))
     Assert.Contains("già importato", strErr)
     Assert.False(Crea(New String("z"c, 49), 0, strCodart, strErr))
-    Assert.Contains("superiore ai |50|", strErr)
+    Assert.Contains("superiore ai 50", strErr)
     Assert.Equal("1", Lista("SELECT COUNT(*) FROM artico"))
     Assert.False(db.Menu.IsInTrans)
   End Sub
@@ -222,7 +222,7 @@ Public Class ArticoliTests
     db.Exec("INSERT INTO barcode (codditt, bc_code, bc_codart, bc_unmis, bc_quant) VALUES ('PROVA', '8011', 'VITE', 'PZ', 1)")
     Dim strCodart As String = "", strErr As String = ""
     Assert.False(Crea("x-1", 2, strCodart, strErr))
-    Assert.Contains("|8011| già presente", strErr)
+    Assert.Contains("8011 già presente", strErr)
     Assert.Equal("0", Lista("SELECT COUNT(*) FROM artico WHERE ar_codart = '000042'"))
     Assert.Equal("0", Lista("SELECT COUNT(*) FROM barcode WHERE bc_code = '8010'"))
     Assert.Equal("41", Lista("SELECT tb_numprog FROM tabnuma WHERE tb_numtipo = 'AA'"))

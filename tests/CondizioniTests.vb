@@ -158,7 +158,7 @@ Public Class CondizioniTests
     Dim oOut As NTSCondCommerciali.DatiOutputSconti = Sconti(o, True)
     Assert.Equal(18D, oOut.dSconto1)               ' 3 + 10 (A) + 5 (E)
     Assert.Equal("A", oOut.strTipoval)
-    Assert.Equal("10% specifico cliente\articolo + 5% generico per l'articolo, per lo scaglione di quantità da |1| a |50|", oOut.strDescrCalcoloScont1)
+    Assert.Equal("10% specifico cliente\articolo + 5% generico per l'articolo, per lo scaglione di quantità da 1 a 50", oOut.strDescrCalcoloScont1)
     Assert.Equal(10D, Sconti(Cond(), False).dSconto1)   ' not cumulative: the first level found
     db.App.oGvar.strSconSpecNoCum = "S"
     Assert.Equal(10D, Sconti(Cond(), True).dSconto1)    ' an account/article discount ends the search
@@ -296,7 +296,7 @@ Public Class CondizioniTests
     Assert.Contains("non ammesso", strErr)
     Opzscpr("CodiceAgente")
     Provv(14, strError:=strErr)
-    Assert.Contains("|14| non trovato: codice agente", strErr)
+    Assert.Contains("14 non trovato: codice agente", strErr)
     Opzscpr("AgenteClasseArticolo")
     db.Exec("UPDATE tabscpr SET tb_asco_1 = 12")
     Assert.Equal(0D, Provv(14, strError:=strErr))

@@ -100,6 +100,12 @@ Public Class DatawarehouseTests
   End Sub
 
   <Fact>
+  Public Sub CreaQuery_FiltroNulliSoloSullaDimensione()
+    Filtro(3, 1, " = ", "2", strNull:="S")
+    Assert.Equal("0|***; 30|0002 - Sud", Righe(Analizza(Modello(1, "Zona", "Valore"), Parametri(1))))
+  End Sub
+
+  <Fact>
   Public Sub CreaQuery_FiltroMisuraNonPrendeINulliDellaDimensione()
     Filtro(3, 1, " = ", "2")
     Filtro(3, 2, " = ", "9", strNull:="S")
@@ -416,9 +422,9 @@ Public Class DatawarehouseTests
     Assert.Equal(Today.AddYears(-1).ToShortDateString, db.Menu.ConvertiInData(dtt, "-1 anno", strErr))
     Assert.Equal("15/03/2023", db.Menu.ConvertiInData(dtt, "15/03/2023", strErr))
     Assert.Equal(Today.ToShortDateString, db.Menu.ConvertiInData(dtt, "-3 settimane", strErr))
-    Assert.Equal("Non è stato possibile tradurre la data '|-3 settimane|'" & vbCrLf, db.Menu.LeggidttPar(dtt, "strErr"))
+    Assert.Equal("Non è stato possibile tradurre la data '-3 settimane'" & vbCrLf, db.Menu.LeggidttPar(dtt, "strErr"))
     db.Menu.ConvertiInData(Nothing, "2 weeks", strErr)
-    Assert.Equal("Non è stato possibile tradurre la data '|2 weeks|'", strErr)
+    Assert.Equal("Non è stato possibile tradurre la data '2 weeks'", strErr)
   End Sub
 
   <Fact>
