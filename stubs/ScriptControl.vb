@@ -100,16 +100,17 @@ Namespace MSScriptControl
         Loop
       End Function
 
-      Private Function Unary() As Double
-        If Accept("-") Then Return -Unary()
-        If Accept("+") Then Return Unary()
-        Return Power()
+      ' "^" binds tighter than a leading sign and works from left to right, as in VBScript: a sign
+      ' after "^" takes only the next operand.
+      Private Function Unary(Optional ByVal bPower As Boolean = True) As Double
+        If Accept("-") Then Return -Unary(bPower)
+        If Accept("+") Then Return Unary(bPower)
+        Return If(bPower, Power(), Primary())
       End Function
 
-      ' "^" binds tighter than a leading sign and works from left to right, as in VBScript.
       Private Function Power() As Double
         Dim d As Double = Primary()
-        While Accept("^") : d = Math.Pow(d, If(Accept("-"), -Primary(), Primary())) : End While
+        While Accept("^") : d = Math.Pow(d, Unary(False)) : End While
         Return d
       End Function
 
