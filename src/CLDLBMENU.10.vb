@@ -478,7 +478,7 @@ Partial Public Class CLDLBMENU
             With oCondCommerciali
                 lAgente = CercaCondCommerciali_CercaProvvigioni_RitornaAgenteCorrente(oCondCommerciali, lPos)
 
-                If oApp.oGvar.strTrattaPrE <> "N" And .Input.strCodart <> " " Then
+                If oApp.oGvar.strTrattaPrE <> "N" And .Input.strCodart.Trim <> "" Then
                     rowsRes = dttProvvigioni.Select("(per_codcage = " & lAgente & " OR per_codcage = 0)" & _
                                                     " AND per_codart = " & CLN__STD.CStrSQL(.Input.strCodart) & _
                                                     " AND per_clprar = 0 " & _

@@ -542,8 +542,8 @@ ExitProc:
             End If
 
             ' Without a custom override, the call passes to the seven-argument overload with the
-            ' last two arguments as Nothing.
-            Return CercaCostoMedioPond(strDitta, strCodart, nFase, nCodmaga, dPerqta, Nothing, Nothing)
+            ' last argument as Nothing.
+            Return CercaCostoMedioPond(strDitta, strCodart, nFase, nCodmaga, dPerqta, dsTableInMem, Nothing)
 
         Catch Err As Exception
             Throw New NTSException(GestError(Err, Me))

@@ -451,7 +451,7 @@ PrC:
 
 PrD:
                             If (oApp.oGvar.strTrattaPrE <> "N") _
-                                And (strCodart <> " ") Then
+                                And (Trim(strCodart) <> "") Then
 
                                 ' Level E is the article alone, with both classes and the customer
                                 ' set to 0 in the rule.

@@ -536,6 +536,7 @@ Partial Public Class CLDLBMENU
             ' such as a missing TABPECG row, have nothing to roll back.
             rs.Clear()
             If IsInTrans Then Call AnnullaTrans()
+            If cn IsNot Nothing Then cn.Close()
             ' The SQL text last built is passed along with the error.
             Throw New NTSException(GestError(exc, Me, strSQL, oApp.InfoError, "", False))
         End Try

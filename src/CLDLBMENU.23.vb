@@ -447,6 +447,7 @@ Partial Public Class CLDLBMENU
 
         Catch excp As Exception
             If IsInTrans Then AnnullaTrans()
+            If dbConn IsNot Nothing Then dbConn.Close()
             Throw New NTSException(GestError(excp, Me, sSQL, oApp.InfoError))
         End Try
     End Function
@@ -523,6 +524,7 @@ Partial Public Class CLDLBMENU
         Catch excp As Exception
             ' Rolls back the tabpick entry, header and rows together.
             If IsInTrans Then AnnullaTrans()
+            If dbConn IsNot Nothing Then dbConn.Close()
             Throw New NTSException(GestError(excp, Me, sSQL, oApp.InfoError))
         End Try
     End Function

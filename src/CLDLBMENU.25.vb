@@ -685,7 +685,7 @@ Partial Public Class CLDLBMENU
 
                         strSQL = strSQL & " FROM ((cicli INNER JOIN artico ON cicli.codditt = artico.codditt AND cicli.dd_coddb = artico.ar_coddb)" & _
                                           " INNER JOIN distbas ON distbas.codditt = cicli.codditt AND distbas.db_coddb = cicli.dd_coddb)" & _
-                                          " LEFT JOIN artfasi ON cicli.codditt = artfasi.codditt AND cicli.dd_coddb = artfasi.af_codart AND cicli.dd_fase = artfasi.af_fase" & _
+                                          " LEFT JOIN artfasi ON cicli.codditt = artfasi.codditt AND artico.ar_codart = artfasi.af_codart AND cicli.dd_fase = artfasi.af_fase" & _
                                           " WHERE artico.codditt = " & CStrSQL(strDitta) & _
                                           " AND artico.ar_codart = " & CStrSQL(strCodart) & _
                                           " AND cicli.dd_fase = " & nFaseNoRoot

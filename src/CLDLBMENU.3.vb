@@ -81,7 +81,7 @@ Partial Public Class CLDLBMENU
 
             If Not oScriptFormulaNet Is Nothing And strFormulaNetFormula.ToLower = strFormula.ToLower Then
                 Dim dtDiff As TimeSpan = Date.Now.Subtract(dtLastScriptNet)
-                If dtDiff.Seconds > 10 Then
+                If dtDiff.TotalSeconds > 10 Then
                     oScriptFormulaNet = Nothing
                 Else
                     GoTo CalcoloAttuale

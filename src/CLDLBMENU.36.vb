@@ -377,6 +377,7 @@ Partial Public Class CLDLBMENU
 
 		Catch ex As Exception
 			If IsInTrans Then AnnullaTrans()
+			If dbTemp IsNot Nothing Then dbTemp.Close()
 			Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError))
 		End Try
 

@@ -69,6 +69,10 @@ Partial Public Class CLDLBMENU
                 strUPD &= "co_datnasc = " & CDataSQL(NTSCDate(dtrOrganig("og_datnasc"))) & ", "
             End If
 
+            If NTSCStr(dtrOrganig("og_sesso")) <> "" And NTSCStr(dtrContatto("co_sesso")).Trim = "" Then
+                strUPD &= "co_sesso = " & CStrSQL(dtrOrganig("og_sesso")) & ", "
+            End If
+
             If NTSCStr(dtrOrganig("og_coperat")) <> "" And NTSCStr(dtrContatto("co_coperat")).Trim = "" Then
                 strUPD &= "co_coperat = " & CStrSQL(dtrOrganig("og_coperat")) & ", "
             End If
@@ -159,6 +163,7 @@ Partial Public Class CLDLBMENU
             ' IsInTrans guards the case where the failure happened before ApriTrans, for example
             ' in ApriDB.
             If IsInTrans() Then AnnullaTrans()
+            If dbConn IsNot Nothing Then dbConn.Close()
             Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError))
         End Try
 
@@ -230,6 +235,7 @@ Partial Public Class CLDLBMENU
 
         Catch ex As Exception
             If IsInTrans() Then AnnullaTrans()
+            If oConn IsNot Nothing Then oConn.Close()
             Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError))
         End Try
 

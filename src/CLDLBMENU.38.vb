@@ -134,6 +134,7 @@ Partial Public Class CLDLBMENU
     Catch ex As Exception
       ' Rolls back both inserts if any step fails after the transaction opened.
       If IsInTrans Then AnnullaTrans()
+      If conn IsNot Nothing Then conn.Close()
       Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError, "", False))
     End Try
   End Function
@@ -264,6 +265,7 @@ Partial Public Class CLDLBMENU
 
     Catch ex As Exception
       If IsInTrans Then AnnullaTrans()
+      If conn IsNot Nothing Then conn.Close()
       Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError, "", False))
     End Try
   End Function

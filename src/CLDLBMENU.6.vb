@@ -389,7 +389,7 @@ Partial Public Class CLDLBMENU
                 If Not dtrow Is Nothing Then
                     'Ricavo la quantità limite per i listini
 
-                    dPrezzo = ArrDbl(NTSCDec(dtrow.Item("lc_prezzo")), TrovaNdecSuPrzUn(nCodValu))
+                    dPrezzo = ArrDbl(NTSCDec(dtrow.Item("lc_prezzo")), TrovaNdecSuPrzUn(0))
                     nCodpromo = NTSCInt(dtrow.Item("lc_codtpro"))
                     strPrzNet = dtrow.Item("lc_netto").ToString()
                     If NTSCDec(dtrow.Item("lc_daquant")) <> 0 Or _

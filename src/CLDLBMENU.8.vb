@@ -259,7 +259,7 @@ Partial Public Class CLDLBMENU
                     ' lc_conto is not read here, so OutputPrezzo.strTipoval keeps whatever it held
                     ' before.
                     If dtrListini IsNot Nothing Then
-                        .OutputPrezzo.dPrezzo = ArrDbl(NTSCDec(dtrListini("lc_prezzo")), Me.TrovaNdecSuPrzUn(.Input.nCodvalu))
+                        .OutputPrezzo.dPrezzo = ArrDbl(NTSCDec(dtrListini("lc_prezzo")), Me.TrovaNdecSuPrzUn(0))
                         .OutputPrezzo.nCodpromo = NTSCInt(dtrListini("lc_codtpro"))
                         .OutputPrezzo.strPrzNet = dtrListini("lc_netto").ToString()
                         If Not (NTSCDec(dtrListini("lc_daquant")) = 0 And NTSCDec(dtrListini("lc_aquant")) = 9999999999D) Then

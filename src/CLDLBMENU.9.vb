@@ -235,9 +235,12 @@ Partial Public Class CLDLBMENU
                     End If
                 End If
 
-                ' F does not check Input.strTipoval or bCumulativi. In the ACBDFE order E still
-                ' runs after it and makes those checks; in the other order F is the last step.
-                If oApp.oGvar.strPriorSconti = "ACBDFE" Then
+                ' In the ACBDFE order E runs after F; in the other order F is the last step.
+                If .Input.strTipoval = "F" Then
+                    Return True
+                ElseIf oCondCommerciali.OutputSconti.strTipoval <> " " And bCumulativi = False Then
+                    Return True
+                ElseIf oApp.oGvar.strPriorSconti = "ACBDFE" Then
                     Return CercaCondCommerciali_CercaSconti_EseguiE(oCondCommerciali, dttSconti, bCumulativi)
                 Else
                     Return True

@@ -63,7 +63,7 @@ Partial Public Class CLDLBMENU
             End If
 
             ' inizializzazione output
-            strErr = ""
+            If strErr IsNot Nothing Then strErr = ""
             dValoretot = 0
 
 

@@ -54,6 +54,12 @@ Public Class CondizioniTests
     Assert.True(db.Menu.CercaCondCommerciali_Listino(o, dtrArtico, "", Nothing))   ' no USD row
     db.Menu.CercaCondCommerciali_Valuta(o, dtrArtico, "", Nothing)
     Assert.Equal(22D, o.OutputPrezzo.dPrezzo)
+    db.Exec("INSERT INTO tabvalu (tb_codvalu, tb_desvalu, tb_ndecpru) VALUES (2, 'JPY', 0); INSERT INTO cambi (ca_codvalu, ca_data, ca_cambio) VALUES (2, '2024-01-01T00:00:00', 150);" &
+            "UPDATE listini SET lc_prezzo = 20.4 WHERE lc_progr = 4")
+    o = Cond(2002, 2)
+    o.Input.nCodvalu = 2
+    db.Menu.CercaCondCommerciali_Valuta(o, dtrArtico, "", Nothing)
+    Assert.Equal(3060D, o.OutputPrezzo.dPrezzo)   ' the euro price converted whole
     o = Cond(2002, -4)
     o.Input.nCodvalu = 1
     o.Input.strUnmis = "CF"
@@ -84,6 +90,7 @@ Public Class CondizioniTests
     Assert.True(db.Menu.CercaCondCommerciali_PreparaDatatableCostoMedioPond(Cond(), ds))
     db.Exec("DELETE FROM artpro; DELETE FROM keymag")
     Assert.Equal(10.8D, db.Menu.CercaCostoMedioPond(TestDb.Ditta, "VITE", 0, -1, 1, ds, ""))
+    Assert.Equal(10.8D, db.Menu.CercaCostoMedioPond(TestDb.Ditta, "VITE", 0, -1, 1, ds))
   End Sub
 
   <Fact>
@@ -141,6 +148,12 @@ Public Class CondizioniTests
     o.Input.strTipoval = "D"
     Assert.Equal(" ", Sconti(o, False).strTipoval)   ' the search ends at D
     Assert.Equal("E", Sconti(Cond(), False).strTipoval)
+    db.App.oGvar.strPriorSconti = "ACBDFE"
+    db.App.oGvar.strTrattaSc1 = "C"
+    o = Cond()
+    o.Input.strTipoval = "F"
+    Assert.Equal({6D, 6D, 11D}, {Sconti(o, True).dSconto1, Sconti(Cond(), False).dSconto1, Sconti(Cond(), True).dSconto1})   ' F stops as D does
+    db.App.oGvar.strPriorSconti = "ABCDEF"
     db.App.oGvar.strTrattaScE = "N"
     Assert.Equal("F", Sconti(Cond(), False).strTipoval)
   End Sub
@@ -240,6 +253,10 @@ Public Class CondizioniTests
     o.Input.strTipoval = "D"
     db.Menu.CercaCondCommerciali_CercaProvvigioni(o)
     Assert.Equal(4D, o.OutputProvvAgente1.dProvv)
+    o = Cond()
+    o.Input.strCodart = "" : o.Input.nClprar = 0 : o.Input.nClpran = 0 : o.Input.nCodage1 = 12
+    db.Menu.CercaCondCommerciali_CercaProvvigioni(o)
+    Assert.Equal("F", o.OutputProvvAgente1.strTipoval)   ' a line with no article skips level E
   End Sub
 
   <Fact>
@@ -272,6 +289,9 @@ Public Class CondizioniTests
     db.Exec("DELETE FROM perprov WHERE per_provv = 4")
     Assert.Equal(0D, Provv(12, "D", strTv))   ' only the level asked for is searched
     Assert.Equal(" ", strTv)
+    Dim dProvvSenzaArticolo As Decimal
+    db.Menu.CercaProvv(TestDb.Ditta, "", 1001, 0, 0, "", False, 5, dtOggi, 12, 0, 0, 0, 0, 0, 0, 0, 0, 10, "", 5, dProvvSenzaArticolo, "", 0, 0, strTv)
+    Assert.Equal("F", strTv)   ' a line with no article skips level E
   End Sub
 
   <Theory>

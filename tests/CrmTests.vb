@@ -69,7 +69,7 @@ Public Class CrmTests
   <Fact>
   Public Sub CollegaOrganizzazioneAContatto_RiempieVuotiEPropaga()
     ' the placeholder lead organisation of contact 7 goes once a real one is linked
-    db.Exec("INSERT INTO organig (codditt, og_progr, og_contatto, og_codlead) VALUES ('PROVA', 4, 7, -1)")
+    db.Exec("INSERT INTO organig (codditt, og_progr, og_contatto, og_codlead) VALUES ('PROVA', 4, 7, -1); UPDATE organig SET og_sesso = 'F' WHERE og_progr = 2")
     Dim dttCo As DataTable = db.Menu.OpenRecordset("SELECT * FROM contatti WHERE co_progr = 7")
     Assert.True(db.Menu.CollegaOrganizzazioneAContatto(Organig(2), dttCo.Rows(0)))
     Dim co As DataRow = db.Rows("SELECT * FROM contatti WHERE co_progr = 7")(0)
@@ -77,6 +77,7 @@ Public Class CrmTests
     Assert.Equal("20100", co("co_cap"))
     ' the contact's values go back to every organisation linked to it
     Assert.Equal("Rossi", Organig(2)("og_descont"))
+    Assert.Equal("F", Organig(2)("og_sesso"))
     Assert.Equal("Milano", Organig(1)("og_citta"))
     Assert.Equal(0, db.Rows("SELECT * FROM organig WHERE og_progr = 4").Count)
   End Sub

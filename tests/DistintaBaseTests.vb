@@ -130,6 +130,9 @@ Public Class DistintaBaseTests
     Assert.Equal("B,M", Col(dtt, "MakeBuyFiglio"))
     Assert.Equal("10,20", Col(dtt, "md_fasefigli"))
     Assert.Equal("C,M", Col(dtt, "TipRiga"))
+    db.Exec("INSERT INTO artico (codditt, ar_codart, ar_coddb, ar_unmis, ar_gesvar, ar_tipoopz, ar_tipo, ar_makebuy, ar_gesfasi) VALUES ('PROVA', 'PADRE2', 'PADRE', 'PZ', 'N', ' ', ' ', 'M', 'N');" &
+            "INSERT INTO artfasi (codditt, af_codart, af_fase, af_makebuy) VALUES ('PROVA', 'PADRE2', 10, 'M')")
+    Assert.Equal("M,M", Col(Figli("PADRE2", bFase:=True, nFase:=20), "MakeBuyFiglio"))   ' the phase of the article, not of its bill
     Assert.Equal("1,3", Col(Figli("PADRE", bFase:=True, nFase:=10), "md_riga"))
     ' a customer's phase takes the place of the generic one
     Cicli(C("PADRE", 3, 15, lClie:=7))

@@ -82,6 +82,10 @@ Public Class PrezziTests
     ' a USD row of the list is taken as it is, at the 3 decimals of USD
     db.Exec("INSERT INTO listini (codditt, lc_progr, lc_codart, lc_listino, lc_codvalu, lc_prezzo) VALUES ('PROVA', 5, 'VITE', 2, 1, 12.3456)")
     Assert.Equal(12.346D, Prezzo("VITE", 2002, 2, 1, 1))
+    ' a currency with fewer decimals converts the list's euro price whole
+    db.Exec("INSERT INTO tabvalu (tb_codvalu, tb_desvalu, tb_ndecpru) VALUES (2, 'JPY', 0); INSERT INTO cambi (ca_codvalu, ca_data, ca_cambio) VALUES (2, '2024-01-01T00:00:00', 150);" &
+            "UPDATE listini SET lc_prezzo = 20.4 WHERE lc_progr = 4")
+    Assert.Equal(3060D, Prezzo("VITE", 2002, 2, 1, 2))
   End Sub
 
   <Fact>
@@ -214,6 +218,9 @@ Public Class PrezziTests
     Assert.Contains("superiore alla giacenza", strMsg)
     db.Menu.CercaPrezzoFifo(TestDb.Ditta, "VITE", 0, 0, "", 0, 0, dValore, strMsg)
     Assert.Contains("uguale a zero o negativa", strMsg)
+    ' with no holder for the message, both are thrown
+    Assert.Throws(Of NTSException)(Function() db.Menu.CercaPrezzoFifo(TestDb.Ditta, "VITE", 0, 0, "", 20, 0, dValore, Nothing))
+    Assert.Throws(Of NTSException)(Function() db.Menu.CercaPrezzoFifo(TestDb.Ditta, "VITE", 0, 0, "", 0, 0, dValore, Nothing))
   End Sub
 
   <Fact>
