@@ -54,8 +54,7 @@ Public Class CondizioniTests
     Assert.True(db.Menu.CercaCondCommerciali_Listino(o, dtrArtico, "", Nothing))   ' no USD row
     db.Menu.CercaCondCommerciali_Valuta(o, dtrArtico, "", Nothing)
     Assert.Equal(22D, o.OutputPrezzo.dPrezzo)
-    db.Exec("INSERT INTO tabvalu (tb_codvalu, tb_desvalu, tb_ndecpru) VALUES (2, 'JPY', 0); INSERT INTO cambi (ca_codvalu, ca_data, ca_cambio) VALUES (2, '2024-01-01T00:00:00', 150);" &
-            "UPDATE listini SET lc_prezzo = 20.4 WHERE lc_progr = 4")
+    db.Exec("UPDATE listini SET lc_prezzo = 20.4 WHERE lc_progr = 4")
     o = Cond(2002, 2)
     o.Input.nCodvalu = 2
     db.Menu.CercaCondCommerciali_Valuta(o, dtrArtico, "", Nothing)

@@ -16,6 +16,7 @@ Public Class PrezziTests
     db.Exec("INSERT INTO artico (codditt, ar_codart, ar_unmis, ar_confez2, ar_qtacon2, ar_unmis2, ar_conver) VALUES ('PROVA', 'VITE', 'PZ', 'CF', 10, 'KG', 4);" &
             "INSERT INTO artico (codditt, ar_codart) VALUES ('PROVA', 'DADO');" &
             "INSERT INTO tabvalu (tb_codvalu, tb_desvalu, tb_ndecpru) VALUES (0, 'EUR', 2); INSERT INTO tabvalu (tb_codvalu, tb_desvalu, tb_ndecpru) VALUES (1, 'USD', 3);" &
+            "INSERT INTO tabvalu (tb_codvalu, tb_desvalu, tb_ndecpru) VALUES (2, 'JPY', 0); INSERT INTO cambi (ca_codvalu, ca_data, ca_cambio) VALUES (2, '2024-01-01T00:00:00', 150);" &
             "INSERT INTO cambi (ca_codvalu, ca_data, ca_cambio) VALUES (1, '2024-01-01T00:00:00', 1.1);" &
             "INSERT INTO listini (codditt, lc_progr, lc_codart, lc_listino, lc_aquant, lc_prezzo) VALUES ('PROVA', 1, 'VITE', 1, 99.999, 10);" &
             "INSERT INTO listini (codditt, lc_progr, lc_codart, lc_listino, lc_daquant, lc_prezzo) VALUES ('PROVA', 2, 'VITE', 1, 100, 9);" &
@@ -82,9 +83,8 @@ Public Class PrezziTests
     ' a USD row of the list is taken as it is, at the 3 decimals of USD
     db.Exec("INSERT INTO listini (codditt, lc_progr, lc_codart, lc_listino, lc_codvalu, lc_prezzo) VALUES ('PROVA', 5, 'VITE', 2, 1, 12.3456)")
     Assert.Equal(12.346D, Prezzo("VITE", 2002, 2, 1, 1))
-    ' a currency with fewer decimals converts the list's euro price whole
-    db.Exec("INSERT INTO tabvalu (tb_codvalu, tb_desvalu, tb_ndecpru) VALUES (2, 'JPY', 0); INSERT INTO cambi (ca_codvalu, ca_data, ca_cambio) VALUES (2, '2024-01-01T00:00:00', 150);" &
-            "UPDATE listini SET lc_prezzo = 20.4 WHERE lc_progr = 4")
+    ' a currency with fewer decimals (JPY) converts the list's euro price whole
+    db.Exec("UPDATE listini SET lc_prezzo = 20.4 WHERE lc_progr = 4")
     Assert.Equal(3060D, Prezzo("VITE", 2002, 2, 1, 2))
   End Sub
 
