@@ -319,9 +319,8 @@ Partial Public Class CLDLBMENU
             Return GestioneUMPrezzo
 
         Catch ex As Exception
-            Dim obj As Object = Me
             ' Any failure is rethrown as an NTSException carrying the SQL text.
-            Throw New NTSException(GestError(ex, obj, m_Sql, oApp.InfoError, "", False))
+            Throw New NTSException(GestError(ex, Me, m_Sql, oApp.InfoError, "", False))
         End Try
 
     End Function
@@ -355,9 +354,8 @@ Partial Public Class CLDLBMENU
 
 
         Catch ex As Exception
-            Dim obj As Object = Me
             ' Failures are rethrown as an NTSException carrying the query.
-            Throw New NTSException(GestError(ex, obj, m_Sql, oApp.InfoError, "", False))
+            Throw New NTSException(GestError(ex, Me, m_Sql, oApp.InfoError, "", False))
         End Try
 
 
@@ -508,9 +506,8 @@ Partial Public Class CLDLBMENU
             Return True
 
         Catch ex As Exception
-            Dim obj As Object = Me
             ' The error context carries the article code and the formula, not the SQL text.
-            Throw New NTSException(GestError(ex, obj, strCodart & " - " & strFormula, oApp.InfoError, "", False))
+            Throw New NTSException(GestError(ex, Me, strCodart & " - " & strFormula, oApp.InfoError, "", False))
         End Try
 
     End Function
