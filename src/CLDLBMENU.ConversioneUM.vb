@@ -361,7 +361,7 @@ Partial Public Class CLDLBMENU
                                             , ByVal dMis1 As Decimal, ByVal dMis2 As Decimal, ByVal dMis3 As Decimal _
                                             , ByRef dQtaUM2 As Decimal, Optional ByVal nRound As Integer = 3) As Boolean
 
-        Dim dSql As String = ""
+        Dim strSQL As String = ""
         Dim ds As New DataTable
         Dim strUMintra2 As String
         Dim dQtacon2 As Decimal
@@ -391,8 +391,8 @@ Partial Public Class CLDLBMENU
                 Return True
             End If
 
-            dSql = "SELECT ar_unmis, ar_confez2, ar_qtacon2, ar_unmis2, ar_conver, ar_umintra2, ar_formula, ar_um4 FROM artico WHERE codditt = " & CStrSQL(strDitta) & " AND ar_codart = " & CStrSQL(strCodart)
-            ds = OpenRecordset(dSql)
+            strSQL = "SELECT ar_unmis, ar_confez2, ar_qtacon2, ar_unmis2, ar_conver, ar_umintra2, ar_formula, ar_um4 FROM artico WHERE codditt = " & CStrSQL(strDitta) & " AND ar_codart = " & CStrSQL(strCodart)
+            ds = OpenRecordset(strSQL)
 
             ' Unlike ConvQuantUM, a missing article here raises an exception instead of returning
             ' False.
@@ -503,7 +503,7 @@ Partial Public Class CLDLBMENU
 
         Catch ex As Exception
             'Splitto le eventuali eccezioni dell'applicazione dal resto delle eccezioni
-            Throw New NTSException(GestError(ex, Me, dSql, oApp.InfoError))
+            Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError))
 
         Finally
             ' Finally also runs on the early Return paths and when an exception is thrown.
