@@ -13,7 +13,7 @@ Partial Public Class CLDLBMENU
         Dim bOldMetodo As Boolean
 
 
-        Dim lRisNum As New Decimal
+        Dim dRisNum As New Decimal
         Dim scrScript As MSScriptControl.ScriptControl = Nothing
         Dim objRet As Object = Nothing
         Dim strLog As String
@@ -49,12 +49,12 @@ Partial Public Class CLDLBMENU
             End Try
             If objRet.GetType.ToString.ToLower = "system.double" Or objRet.GetType.ToString.ToLower = "system.long" Or objRet.GetType.ToString.ToLower = "system.integer" Or objRet.GetType.ToString.ToLower = "system.decimal" Or objRet.GetType.ToString.ToLower = "system.int16" Or objRet.GetType.ToString.ToLower = "system.int32" Then
                 '21-08-2018: 12- aggiustamento sulle misure
-                lRisNum = NTSCDec(objRet)
+                dRisNum = NTSCDec(objRet)
             Else
                 Throw New NTSException(oApp.Tr(Me, 130415203587786867, "Errore : risultato formula non numerico , verificatosi quando era corrente la Formula |" & strFormula & vbNewLine & strLog & "|"))
 
             End If
-            val = lRisNum
+            val = dRisNum
 
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, "°°°Errore verificatosi in fase di valutazione Formula '" & strFormula & "'" & vbNewLine & strLog, oApp.InfoError, ""))
@@ -67,7 +67,7 @@ Partial Public Class CLDLBMENU
     Public Overridable Function FormulaValNET(ByVal strFormula As String, ByVal dMisura1 As Decimal, ByVal dMisura2 As Decimal, ByVal dMisura3 As Decimal, ByVal dNpezzi As Decimal, ByVal dConver As Decimal) As Decimal
         Dim Res As Object
         Dim strLog As String
-        Dim dblRis As Decimal = 0
+        Dim dRis As Decimal = 0
 
         ' TEST DELLA FORMULA'
         Res = Nothing
@@ -130,13 +130,13 @@ Partial Public Class CLDLBMENU
                     Throw New Exception(strErr & vbCrLf & EvalCode)
                 End If
 
-                Dim linit As Object
+                Dim oTipoFormula As Object
                 If cr.Errors.Count = 0 And Not cr.CompiledAssembly Is Nothing Then
-                    linit = cr.CompiledAssembly.GetType("FORMULAEVAL")
+                    oTipoFormula = cr.CompiledAssembly.GetType("FORMULAEVAL")
 
                     Try
 
-                        oScriptFormulaNet = System.Activator.CreateInstance(linit)
+                        oScriptFormulaNet = System.Activator.CreateInstance(oTipoFormula)
 
                     Catch ex As Exception
                         Throw ex
@@ -151,13 +151,13 @@ CalcoloAttuale:
             dtLastScriptNet = Now
 
             If Res.GetType.ToString.ToLower = "system.double" Or Res.GetType.ToString.ToLower = "system.long" Or Res.GetType.ToString.ToLower = "system.integer" Or Res.GetType.ToString.ToLower = "system.decimal" Or Res.GetType.ToString.ToLower = "system.int16" Or Res.GetType.ToString.ToLower = "system.int32" Then
-                dblRis = NTSCDec(Res)
+                dRis = NTSCDec(Res)
             Else
                 Throw New NTSException(oApp.Tr(Me, 127791221367187500, "Errore : risultato formula non numerico , verificatosi quando era corrente la Formula |" & strFormula & vbNewLine & strLog & "|"))
 
             End If
 
-            Return dblRis
+            Return dRis
         Catch ex As Exception
 
             Throw New NTSException(GestError(ex, Me, "°°°Errore verificatosi in fase di valutazione Formula '" & strFormula & "'" & vbNewLine & strLog, oApp.InfoError, ""))
