@@ -327,7 +327,7 @@ CalcoloAttuale:
     End Function
 
     Public Overridable Function TrovaCodartDaCodarfo(ByVal strCodarfo As String, ByVal lContoCli As Integer, ByVal strDitta As String, ByRef strError As String) As String
-        Dim dsBarcode As DataSet
+        Dim dsCodarfo As DataSet
         Dim strCodart As String = ""
         Dim strSQL As String = ""
 
@@ -339,12 +339,12 @@ CalcoloAttuale:
                    + " and caf_conto = " & lContoCli
 
 
-            dsBarcode = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "CODARFO")
+            dsCodarfo = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "CODARFO")
 
-            If dsBarcode.Tables("CODARFO").Rows.Count = 0 Then
+            If dsCodarfo.Tables("CODARFO").Rows.Count = 0 Then
                 strError = oApp.Tr(Me, 127792189506250000, "Codice art. del cliente/forn. inserito non presente o articolo associato al codice cliente inesistente ")
             Else
-                strCodart = dsBarcode.Tables("CODARFO").Rows(0)("caf_codart").ToString
+                strCodart = dsCodarfo.Tables("CODARFO").Rows(0)("caf_codart").ToString
             End If
 
             Return strCodart
@@ -387,7 +387,7 @@ CalcoloAttuale:
 
     End Function
     Public Overridable Function TrovaCodarfoDaCodart(ByVal strCodArt As String, ByVal lContoCli As Integer, ByVal strDitta As String, ByVal bCodarfoDaBarcode As Boolean, ByVal strBarcode As String) As String
-        Dim dsBarcode As DataSet
+        Dim dsCodarfo As DataSet
         Dim strCodarfo As String = ""
         Dim strSQL As String = ""
 
@@ -403,10 +403,10 @@ CalcoloAttuale:
             End If
 
 
-            dsBarcode = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "CODARFO")
+            dsCodarfo = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, "CODARFO")
 
-            If dsBarcode.Tables("CODARFO").Rows.Count > 0 Then
-                strCodarfo = dsBarcode.Tables("CODARFO").Rows(0)("caf_codarfo").ToString
+            If dsCodarfo.Tables("CODARFO").Rows.Count > 0 Then
+                strCodarfo = dsCodarfo.Tables("CODARFO").Rows(0)("caf_codarfo").ToString
             End If
             If strCodarfo = "" Then
                 strCodarfo = " "
