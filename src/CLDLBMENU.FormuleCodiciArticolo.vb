@@ -29,7 +29,7 @@ Partial Public Class CLDLBMENU
             scrScript = New MSScriptControl.ScriptControl
             scrScript.AllowUI = True
             scrScript.Language = "VBScript"
-            strLog = "a (misura1) = " & CDblSQL(dMisura1.ToString).ToString & vbNewLine & "b (misura2) = " & CDblSQL(dMisura2.ToString).ToString & vbNewLine & "c (misura3) = " & CDblSQL(dMisura3.ToString).ToString & vbNewLine & "n (colli) = " & CDblSQL(dNpezzi.ToString).ToString & vbNewLine & "k (Anag.artic. MU second.) = " & CDblSQL(dConver.ToString).ToString & vbNewLine & "Verrà impostato come risultato formula 0°°°"
+            strLog = "a (misura1) = " & CDblSQL(dMisura1.ToString) & vbNewLine & "b (misura2) = " & CDblSQL(dMisura2.ToString) & vbNewLine & "c (misura3) = " & CDblSQL(dMisura3.ToString) & vbNewLine & "n (colli) = " & CDblSQL(dNpezzi.ToString) & vbNewLine & "k (Anag.artic. MU second.) = " & CDblSQL(dConver.ToString) & vbNewLine & "Verrà impostato come risultato formula 0°°°"
             scrScript.AddCode("Function NTSIIf(i, j, k)" & vbCrLf & "If i Then NTSIIf = j Else NTSIIf = k" & vbCrLf & "End Function")
 
             scrScript.AddCode("a=" & CDblSQL(dMisura1.ToString))
@@ -77,7 +77,7 @@ Partial Public Class CLDLBMENU
 
 
         Try
-            strLog = "a (misura1) = " & CDec(dMisura1.ToString).ToString & vbNewLine & "b (misura2) = " & CDec(dMisura2.ToString).ToString & vbNewLine & "c (misura3) = " & CDec(dMisura3.ToString).ToString & vbNewLine & "n (colli) = " & CDec(dNpezzi.ToString).ToString & vbNewLine & "k (Anag.artic. MU second.) = " & CDec(dConver.ToString).ToString & vbNewLine & "Verrà impostato come risultato formula 0°°°"
+            strLog = "a (misura1) = " & dMisura1.ToString & vbNewLine & "b (misura2) = " & dMisura2.ToString & vbNewLine & "c (misura3) = " & dMisura3.ToString & vbNewLine & "n (colli) = " & dNpezzi.ToString & vbNewLine & "k (Anag.artic. MU second.) = " & dConver.ToString & vbNewLine & "Verrà impostato come risultato formula 0°°°"
 
             If Not oScriptFormulaNet Is Nothing And strFormulaNetFormula.ToLower = strFormula.ToLower Then
                 Dim dtDiff As TimeSpan = Date.Now.Subtract(dtLastScriptNet)
