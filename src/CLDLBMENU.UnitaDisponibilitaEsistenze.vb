@@ -15,7 +15,7 @@ Partial Public Class CLDLBMENU
                                                  ByVal strCodart As String) As String
 
         Dim strSQLcode As String = ""
-        Dim dtsCodArf As DataSet
+        Dim dsArtico As DataSet
         Dim strUnmis As String = ""
         Dim dttBuffer As New DataTable
         Dim drwBuffer As DataRow = Nothing
@@ -42,26 +42,26 @@ Partial Public Class CLDLBMENU
                              " FROM artico WHERE codditt = " & CStrSQL(strDitta) & _
                              " AND ar_codart = " & CStrSQL(strCodart)
 
-            dtsCodArf = Me.OpenRecordset(strSQLcode, DBTIPO.DBAZIENDA, "CODARFO")
+            dsArtico = Me.OpenRecordset(strSQLcode, DBTIPO.DBAZIENDA, "CODARFO")
 
             ' An unknown article raises an error here. This differs from the "D"/"M" path, which
             ' never looks the article up.
-            If dtsCodArf.Tables("CODARFO").Rows.Count = 0 Then
+            If dsArtico.Tables("CODARFO").Rows.Count = 0 Then
                 Throw New NTSException(oApp.Tr(Me, 127791221367343750, "Codice articolo '|" & strCodart & "|' non presente nella ditta '|" & strDitta & "|'"))
             End If
 
             'Restituisco le unità di misura dell'articolo
-            If dtsCodArf.Tables("CODARFO").Rows(0).Item("ar_unmis").ToString <> "" Then _
-                strUnmis = strUnmis & dtsCodArf.Tables("CODARFO").Rows(0).Item("ar_unmis").ToString & "§"
+            If dsArtico.Tables("CODARFO").Rows(0).Item("ar_unmis").ToString <> "" Then _
+                strUnmis = strUnmis & dsArtico.Tables("CODARFO").Rows(0).Item("ar_unmis").ToString & "§"
             ' Blank unit fields are skipped, so the result holds only the units that are set, from
             ' one to four. For example, "PZ§CF" comes back when only the first and third fields
             ' are set.
-            If dtsCodArf.Tables("CODARFO").Rows(0).Item("ar_unmis2").ToString <> "" Then _
-                        strUnmis = strUnmis & dtsCodArf.Tables("CODARFO").Rows(0).Item("ar_unmis2").ToString & "§"
-            If dtsCodArf.Tables("CODARFO").Rows(0).Item("ar_confez2").ToString <> "" Then _
-                        strUnmis = strUnmis & dtsCodArf.Tables("CODARFO").Rows(0).Item("ar_confez2").ToString & "§"
-            If dtsCodArf.Tables("CODARFO").Rows(0).Item("ar_um4").ToString <> "" Then _
-                        strUnmis = strUnmis & dtsCodArf.Tables("CODARFO").Rows(0).Item("ar_um4").ToString & "§"
+            If dsArtico.Tables("CODARFO").Rows(0).Item("ar_unmis2").ToString <> "" Then _
+                        strUnmis = strUnmis & dsArtico.Tables("CODARFO").Rows(0).Item("ar_unmis2").ToString & "§"
+            If dsArtico.Tables("CODARFO").Rows(0).Item("ar_confez2").ToString <> "" Then _
+                        strUnmis = strUnmis & dsArtico.Tables("CODARFO").Rows(0).Item("ar_confez2").ToString & "§"
+            If dsArtico.Tables("CODARFO").Rows(0).Item("ar_um4").ToString <> "" Then _
+                        strUnmis = strUnmis & dsArtico.Tables("CODARFO").Rows(0).Item("ar_um4").ToString & "§"
 
             If strUnmis.Length > 0 Then
                 strUnmis = strUnmis.Substring(0, strUnmis.Length - 1)
@@ -116,23 +116,23 @@ Partial Public Class CLDLBMENU
         Dim nFase As Integer = 0
         Dim strSelect As String = ""
         Dim strUbic As String = ""
-        Dim dtbPHmp As New DataTable
+        Dim dttBuffer As New DataTable
 
         Try
 
             ' The location is keyed by the article's last phase. If the article is not found,
             ' phase 0 is used.
-            If ValCodiceDb(strCodart, strDitta, "ARTICO", "S", , dtbPHmp) Then nFase = NTSCInt(dtbPHmp.Rows(0).Item("ar_ultfase"))
+            If ValCodiceDb(strCodart, strDitta, "ARTICO", "S", , dttBuffer) Then nFase = NTSCInt(dttBuffer.Rows(0).Item("ar_ultfase"))
 
             strSelect = "SELECT am_ubicaz FROM artmaga WHERE codditt = " & CStrSQL(strDitta) & _
                             " AND am_codart = " & CStrSQL(strCodart) & _
                             " AND am_codmaga = " & nMagaz.ToString & _
                             " AND am_fase = " & nFase & " ORDER BY codditt, am_codart, am_codmaga, am_fase"
 
-            dtbPHmp = Me.OpenRecordset(strSelect)
+            dttBuffer = Me.OpenRecordset(strSelect)
             ' When no row matches, the function ends without a Return and so yields Nothing.
-            If dtbPHmp.Rows.Count > 0 Then
-                Return NTSCStr(dtbPHmp.Rows(0).Item("am_ubicaz"))
+            If dttBuffer.Rows.Count > 0 Then
+                Return NTSCStr(dttBuffer.Rows(0).Item("am_ubicaz"))
             End If
 
         Catch ex As Exception
@@ -140,8 +140,8 @@ Partial Public Class CLDLBMENU
 
         Finally
             ' This runs on every exit path, including the Return above.
-            dtbPHmp.Clear()
-            dtbPHmp.Dispose()
+            dttBuffer.Clear()
+            dttBuffer.Dispose()
 
         End Try
 
