@@ -442,7 +442,7 @@ Partial Public Class CLDLBMENU
                " INNER JOIN listsar ON artico.codditt = listsar.codditt AND artico.ar_codart = listsar.lsa_codart "
             End If
 
-            strSQL = strSQL & " WHERE km_aammgg > " & CDataSQL(dtData.ToString) & _
+            strSQL = strSQL & " WHERE km_aammgg > " & CDataSQL(dtData) & _
                             " AND keymag.codditt = " & CStrSQL(strDitta) & _
                             strWhereArtico & _
                             "GROUP BY km_codart, km_fase"
@@ -487,7 +487,7 @@ Partial Public Class CLDLBMENU
                             " AND keymag.km_carscar > 0 " & _
                             strWhereArtico
          If dtData <> "" Then
-            strSQL = strSQL & " AND km_aammgg <= " & CDataSQL(dtData.ToString)
+            strSQL = strSQL & " AND km_aammgg <= " & CDataSQL(dtData)
          End If
          ' Same-day movements are ordered by document number and then row, both descending, so the
          ' sequence is fixed even for equal dates.
