@@ -381,9 +381,9 @@ Partial Public Class CLDLBMENU
                             & " AND lc_codlavo = " & nCodlavo _
                             & " AND lc_codcas = " & CStrSQL(strCodCas) _
                             & " ORDER BY " & strSortListini
-                    Dim dtLISTINI As DataSet = OpenRecordset(strCmd, DBTIPO.DBAZIENDA, "LISTINI", Nothing, Nothing)
-                    If dtLISTINI.Tables("LISTINI").Rows.Count > 0 Then
-                        dtrow = dtLISTINI.Tables("LISTINI").Rows(0)
+                    Dim dsListini As DataSet = OpenRecordset(strCmd, DBTIPO.DBAZIENDA, "LISTINI", Nothing, Nothing)
+                    If dsListini.Tables("LISTINI").Rows.Count > 0 Then
+                        dtrow = dsListini.Tables("LISTINI").Rows(0)
                     End If
                 End If
                 If Not dtrow Is Nothing Then
@@ -510,9 +510,9 @@ Partial Public Class CLDLBMENU
                              & " FROM artprox WHERE " & strSQLArtprox
                 ' The result table is named LISTINI even though it holds ARTPROX columns, and the
                 ' lookup below must use that name.
-                Dim dtARTPROX As DataSet = OpenRecordset(strCmd, DBTIPO.DBAZIENDA, "LISTINI", Nothing, Nothing)
-                If dtARTPROX.Tables("LISTINI").Rows.Count > 0 Then
-                    dtrow = dtARTPROX.Tables("LISTINI").Rows(0)
+                Dim dsArtprox As DataSet = OpenRecordset(strCmd, DBTIPO.DBAZIENDA, "LISTINI", Nothing, Nothing)
+                If dsArtprox.Tables("LISTINI").Rows.Count > 0 Then
+                    dtrow = dsArtprox.Tables("LISTINI").Rows(0)
                 End If
             End If
 
