@@ -12,7 +12,7 @@ Partial Public Class CLDLBMENU
         Dim strSQL As String = ""
         Dim strSQLFasi As String
         Dim dtrListiniRecord As DataRow
-        Dim dtrListini As DataTable = New DataTable()
+        Dim dttListini As DataTable = New DataTable()
         Dim strOrderBy As String
         Dim drArray As DataRow() = Nothing
         Dim oListini As System.Data.DataRow()
@@ -39,11 +39,11 @@ Partial Public Class CLDLBMENU
                         oListini = dsTableInMem.Tables("LISTINI").Select(strSQLFasi, strOrderBy)
                         If oListini.Length > 0 Then
                             ' Clone gives an empty table with the LISTINI columns so the copied
-                            ' rows can be selected again below. With no match dtrListini stays a
+                            ' rows can be selected again below. With no match dttListini stays a
                             ' table with no rows and the lookup ends.
-                            dtrListini = dsTableInMem.Tables("LISTINI").Clone
+                            dttListini = dsTableInMem.Tables("LISTINI").Clone
                             For Each dtrListiniRecord In oListini
-                                dtrListini.Rows.Add(dtrListiniRecord.ItemArray)
+                                dttListini.Rows.Add(dtrListiniRecord.ItemArray)
                             Next
                         End If
                     Else
@@ -59,24 +59,24 @@ Partial Public Class CLDLBMENU
                                          " AND lc_codlavo = " & .Input.nCodlavo & _
                                          " ORDER BY " & strOrderBy
 
-                        dtrListini = OpenRecordset(strSQL)
+                        dttListini = OpenRecordset(strSQL)
                     End If
-                    If dtrListini.Rows.Count > 0 Then
+                    If dttListini.Rows.Count > 0 Then
                         ' "G" keeps only generic rows (lc_conto = 0) and "S" only customer rows.
                         ' Any other value takes both, and only there are zero prices optionally
                         ' dropped.
                         If .Input.strTipoval = "G" Then
                             'cerco i prezzi generici
-                            drArray = dtrListini.Select("lc_conto = 0", "lc_conto DESC, lc_coddest DESC, lc_codtpro DESC, lc_datagg DESC, lc_daquant")
+                            drArray = dttListini.Select("lc_conto = 0", "lc_conto DESC, lc_coddest DESC, lc_codtpro DESC, lc_datagg DESC, lc_daquant")
                         ElseIf .Input.strTipoval = "S" Then
                             'cerco prezzi specifici
-                            drArray = dtrListini.Select("lc_conto <> 0", "lc_conto DESC, lc_coddest DESC, lc_codtpro DESC, lc_datagg DESC, lc_daquant")
+                            drArray = dttListini.Select("lc_conto <> 0", "lc_conto DESC, lc_coddest DESC, lc_codtpro DESC, lc_datagg DESC, lc_daquant")
                         Else
                             'cerco tutti i prezzi (solo quelli diversi da 0 se bCercaPrezzoSoloPrezziDiversiDa0 è impostato)
                             If oApp.oGvar.bCercaPrezzoSoloPrezziDiversiDa0 = True Then
-                                drArray = dtrListini.Select("lc_prezzo <> 0", "lc_conto DESC, lc_coddest DESC, lc_codtpro DESC, lc_datagg DESC, lc_daquant")
+                                drArray = dttListini.Select("lc_prezzo <> 0", "lc_conto DESC, lc_coddest DESC, lc_codtpro DESC, lc_datagg DESC, lc_daquant")
                             Else
-                                drArray = dtrListini.Select(Nothing, "lc_conto DESC, lc_coddest DESC, lc_codtpro DESC, lc_datagg DESC, lc_daquant")
+                                drArray = dttListini.Select(Nothing, "lc_conto DESC, lc_coddest DESC, lc_codtpro DESC, lc_datagg DESC, lc_daquant")
                             End If
                         End If
 
@@ -378,7 +378,7 @@ Partial Public Class CLDLBMENU
     ''' </summary>
     Public Overridable Function CercaCondCommerciali_CercaSconti_PerVariante(ByVal strDitta As String, ByVal strCodart As String) As String
         Dim strSQL As String = ""
-        Dim dtrArtico As DataTable = Nothing
+        Dim dttArtico As DataTable = Nothing
         Try
             If Not strCodart = "" Then
                 strSQL = "SELECT ar_gesvar, ar_prevar, ar_codroot, ar_codvar1 " & _
@@ -386,22 +386,22 @@ Partial Public Class CLDLBMENU
                                 " WHERE ar_codart = " & CStrSQL(strCodart) & _
                                 "   AND codditt = " & CStrSQL(strDitta)
 
-                dtrArtico = Me.OpenRecordset(strSQL)
-                If dtrArtico.Rows.Count > 0 Then
+                dttArtico = Me.OpenRecordset(strSQL)
+                If dttArtico.Rows.Count > 0 Then
                     ' Only items with ar_gesvar "S" are redirected. ar_prevar "N" uses ar_codroot,
                     ' "S" the item itself, and "1" ar_codroot followed by ar_codvar1, so "ABC" and
                     ' "01" give "ABC01".
-                    If NTSCStr(dtrArtico.Rows(0).Item("ar_gesvar")) = "S" Then
+                    If NTSCStr(dttArtico.Rows(0).Item("ar_gesvar")) = "S" Then
                         'Controllo su prevar dell'articolo
-                        Select Case NTSCStr(dtrArtico.Rows(0).Item("ar_prevar"))
+                        Select Case NTSCStr(dttArtico.Rows(0).Item("ar_prevar"))
                             'in base a padre/figlio/padrefiglio
                             Case "N"
                                 'Vado sul padre
-                                Return NTSCStr(dtrArtico.Rows(0).Item("ar_codroot"))
+                                Return NTSCStr(dttArtico.Rows(0).Item("ar_codroot"))
                             Case "S"
                                 Return strCodart
                             Case "1"
-                                Return NTSCStr(dtrArtico.Rows(0).Item("ar_codroot")) & NTSCStr(dtrArtico.Rows(0).Item("ar_codvar1"))
+                                Return NTSCStr(dttArtico.Rows(0).Item("ar_codroot")) & NTSCStr(dttArtico.Rows(0).Item("ar_codvar1"))
                         End Select
                     End If
                 End If
