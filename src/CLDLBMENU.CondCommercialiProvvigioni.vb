@@ -259,7 +259,7 @@ Partial Public Class CLDLBMENU
         Dim strSQL As String = ""
         Dim rowsRes() As System.Data.DataRow
         Dim lAgente As Integer
-        Dim SerialeProvv As String = ""
+        Dim strTipoTrovato As String = ""
 
         Try
 
@@ -281,7 +281,7 @@ Partial Public Class CLDLBMENU
                                                     "per_codcage DESC, per_codtpro DESC, per_coddest DESC, per_datagg DESC")
                     If rowsRes.Length > 0 Then
                         Call CercaCondCommerciali_CercaProvvigioni_ImpostaValoriRitorno(oCondCommerciali, lPos, rowsRes(0), "A")
-                        SerialeProvv = "A"
+                        strTipoTrovato = "A"
                     End If
                 End If
 
@@ -289,7 +289,7 @@ Partial Public Class CLDLBMENU
                 ' when a row matched here.
                 If .Input.strTipoval = "A" Then
                     Return True
-                ElseIf SerialeProvv = "A" Then
+                ElseIf strTipoTrovato = "A" Then
                     Return True
                 End If
 
@@ -319,7 +319,7 @@ Partial Public Class CLDLBMENU
         Dim strSQL As String = ""
         Dim rowsRes() As System.Data.DataRow
         Dim lAgente As Integer
-        Dim SerialeProvv As String = ""
+        Dim strTipoTrovato As String = ""
 
         Try
 
@@ -335,14 +335,14 @@ Partial Public Class CLDLBMENU
 
                     If rowsRes.Length > 0 Then
                         Call CercaCondCommerciali_CercaProvvigioni_ImpostaValoriRitorno(oCondCommerciali, lPos, rowsRes(0), "B")
-                        SerialeProvv = "B"
+                        strTipoTrovato = "B"
                     End If
 
                 End If
 
                 If .Input.strTipoval = "B" Then
                     Return True
-                ElseIf SerialeProvv = "B" Then
+                ElseIf strTipoTrovato = "B" Then
                     Return True
                 End If
 
@@ -369,7 +369,7 @@ Partial Public Class CLDLBMENU
         Dim strSQL As String = ""
         Dim rowsRes() As System.Data.DataRow
         Dim lAgente As Integer
-        Dim SerialeProvv As String = ""
+        Dim strTipoTrovato As String = ""
 
         Try
 
@@ -387,14 +387,14 @@ Partial Public Class CLDLBMENU
 
                     If rowsRes.Length > 0 Then
                         Call CercaCondCommerciali_CercaProvvigioni_ImpostaValoriRitorno(oCondCommerciali, lPos, rowsRes(0), "C")
-                        SerialeProvv = "C"
+                        strTipoTrovato = "C"
                     End If
 
                 End If
 
                 If .Input.strTipoval = "C" Then
                     Return True
-                ElseIf SerialeProvv = "C" Then
+                ElseIf strTipoTrovato = "C" Then
                     Return True
                 End If
 
@@ -421,7 +421,7 @@ Partial Public Class CLDLBMENU
         Dim strSQL As String = ""
         Dim rowsRes() As System.Data.DataRow
         Dim lAgente As Integer
-        Dim SerialeProvv As String = ""
+        Dim strTipoTrovato As String = ""
 
         Try
 
@@ -438,14 +438,14 @@ Partial Public Class CLDLBMENU
 
                     If rowsRes.Length > 0 Then
                         Call CercaCondCommerciali_CercaProvvigioni_ImpostaValoriRitorno(oCondCommerciali, lPos, rowsRes(0), "D")
-                        SerialeProvv = "D"
+                        strTipoTrovato = "D"
                     End If
 
                 End If
 
                 If .Input.strTipoval = "D" Then
                     Return True
-                ElseIf SerialeProvv = "D" Then
+                ElseIf strTipoTrovato = "D" Then
                     Return True
                 End If
 
@@ -471,7 +471,7 @@ Partial Public Class CLDLBMENU
         Dim strSQL As String = ""
         Dim rowsRes() As System.Data.DataRow
         Dim lAgente As Integer
-        Dim SerialeProvv As String = ""
+        Dim strTipoTrovato As String = ""
 
         Try
 
@@ -487,13 +487,13 @@ Partial Public Class CLDLBMENU
                                                     "per_codcage DESC, per_codtpro DESC, per_datagg DESC")
                     If rowsRes.Length > 0 Then
                         Call CercaCondCommerciali_CercaProvvigioni_ImpostaValoriRitorno(oCondCommerciali, lPos, rowsRes(0), "E")
-                        SerialeProvv = "E"
+                        strTipoTrovato = "E"
                     End If
                 End If
 
                 If .Input.strTipoval = "E" Then
                     Return True
-                ElseIf SerialeProvv = "E" Then
+                ElseIf strTipoTrovato = "E" Then
                     Return True
                 End If
 
@@ -520,7 +520,7 @@ Partial Public Class CLDLBMENU
         Dim strSQL As String = ""
         Dim rowsRes() As System.Data.DataRow
         Dim lAgente As Integer
-        Dim SerialeProvv As String = ""
+        Dim strTipoTrovato As String = ""
 
         Try
 
@@ -537,13 +537,13 @@ Partial Public Class CLDLBMENU
                                                    " per_codcage DESC, per_codtpro DESC, per_coddest DESC, per_datagg DESC")
                     If rowsRes.Length > 0 Then
                         Call CercaCondCommerciali_CercaProvvigioni_ImpostaValoriRitorno(oCondCommerciali, lPos, rowsRes(0), "F")
-                        SerialeProvv = "F"
+                        strTipoTrovato = "F"
                     End If
                 End If
 
                 If .Input.strTipoval = "F" Then
                     Return True
-                ElseIf SerialeProvv = "F" Then
+                ElseIf strTipoTrovato = "F" Then
                     Return True
                 End If
 
