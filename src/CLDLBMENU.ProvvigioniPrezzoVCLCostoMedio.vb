@@ -7,7 +7,7 @@ Partial Public Class CLDLBMENU
                                                                                ByVal lPos As Integer,
                                                                                ByVal strTipo As String,
                                                                                ByVal dttProvvigioni As DataTable) As Boolean
-        Dim dttSortRows() As DataRow
+        Dim dtrSortRows() As DataRow
         Dim lProgAttuale As Integer, strSQL As String = ""
         Dim strTipoval As String = ""
 
@@ -16,13 +16,13 @@ Partial Public Class CLDLBMENU
                 lProgAttuale = CercaCondCommerciali_CercaProvvigioni_RitornaAgenteCorrente(oCondCommerciali, lPos)
 
                 'GESTIONE PER CONTO
-                dttSortRows = dttProvvigioni.Select("per_codcage = " & lProgAttuale & " AND per_codart = ' '  AND per_clprar = 0  AND per_clpran = 0  AND per_conto = 0 ",
+                dtrSortRows = dttProvvigioni.Select("per_codcage = " & lProgAttuale & " AND per_codart = ' '  AND per_clprar = 0  AND per_clpran = 0  AND per_conto = 0 ",
                                                     "per_codcage DESC, per_codtpro DESC, per_datagg DESC")
 
-                If dttSortRows.Length > 0 Then
+                If dtrSortRows.Length > 0 Then
                     ' The type is always written as "G" whatever strTipo holds. With no matching
                     ' row, the agent's output is left untouched.
-                    Call CercaCondCommerciali_CercaProvvigioni_ImpostaValoriRitorno(oCondCommerciali, lPos, dttSortRows(0), "G")
+                    Call CercaCondCommerciali_CercaProvvigioni_ImpostaValoriRitorno(oCondCommerciali, lPos, dtrSortRows(0), "G")
 
                     strTipoval = "G"
                 End If
@@ -37,7 +37,7 @@ Partial Public Class CLDLBMENU
     Public Overridable Function CercaCondCommerciali_CercaProvvigioni_RelScPr(ByVal oCondCommerciali As NTSCondCommerciali, ByVal lPos As Integer, ByVal strSQLUM As String) As Boolean
         Dim dSconto As Decimal, dPrezzo As Decimal, dProvv As Decimal
         Dim tbProsco As DataTable, tbPrezzo As DataTable
-        Dim lProgAttuale As Integer, lVal As Integer
+        Dim lProgAttuale As Integer, nListinoScpr As Integer
         Dim strChiaveProw As String = ""
         Dim strMsg As String, strOpzione As String
         Dim strSQL As String = ""
@@ -122,13 +122,13 @@ Partial Public Class CLDLBMENU
 
                 If tbProsco.Rows.Count > 0 Then
                     '********** LISTINO SULL'ARTICOLO PER IL CALCOLO DELLA PERCENTUALE DI SCONTO AFFERRENTE 
-                    lVal = NTSCInt(tbProsco.Rows(0).Item("tb_lisscpr"))
+                    nListinoScpr = NTSCInt(tbProsco.Rows(0).Item("tb_lisscpr"))
 
                     ' With this global flag, the document price itself is the reference, and no
                     ' list or cost lookup is made.
                     If oApp.oGvar.bProvvRelazScontiNoListino Then
                         dPrezzo = .Input.dPrezzo
-                    ElseIf lVal > 0 Then
+                    ElseIf nListinoScpr > 0 Then
                         With .Input
                             ' The band is matched on the absolute quantity, so return lines use
                             ' the same band as sales. Unlike CercaPrezzoVCL, a zero quantity is
@@ -142,7 +142,7 @@ Partial Public Class CLDLBMENU
                             strSQL = "SELECT TOP 1 lc_prezzo FROM listini " _
                                         & " WHERE lc_codart = " & CStrSQL(.strCodart) _
                                         & "   AND lc_conto = 0    AND lc_coddest = 0    AND lc_codvalu = 0    AND lc_codtpro = 0 " _
-                                        & "   AND lc_listino = " & lVal _
+                                        & "   AND lc_listino = " & nListinoScpr _
                                         & "   AND lc_datagg <= " & CDataSQL(.dtDatdoc) _
                                         & "   AND lc_datscad >= " & CDataSQL(.dtDatdoc) _
                                         & "   AND lc_daquant <= " & CDblSQL(dQtaTestScaglione) _
