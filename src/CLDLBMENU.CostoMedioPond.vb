@@ -20,7 +20,7 @@ Partial Public Class CLDLBMENU
       Dim dCostoMedio As Decimal
       Dim i As Integer = 0
       Dim dsDati As DataSet
-      Dim rwDoct As DataRow
+      Dim rwArtprox As DataRow
       Dim rwArtde As DataRow
       Dim drDati() As DataRow
       Dim dtUltChiu As Date
@@ -108,12 +108,12 @@ Partial Public Class CLDLBMENU
                               "AND apx_fase = " & CStr(nFase)
             dsDati = OpenRecordset(strSQL, , "ARTPROX")
             If dsDati.Tables("ARTPROX").Rows.Count > 0 Then
-               rwDoct = dsDati.Tables("ARTPROX").Rows(0)
-               dCostoMedio = ArrDbl(NTSCDec(rwDoct.Item("apx_ultcos")), TrovaNdecSuPrzUn(0))
-               If dCostoMedio = 0 And NTSCDec(rwDoct.Item("apx_giaini")) <> 0 Then
-                  dCostoMedio = ArrDbl((NTSCDec(rwDoct.Item("apx_vgiaini")) / NTSCDec(rwDoct.Item("apx_giaini"))) * dPerqta, TrovaNdecSuPrzUn(0))
+               rwArtprox = dsDati.Tables("ARTPROX").Rows(0)
+               dCostoMedio = ArrDbl(NTSCDec(rwArtprox.Item("apx_ultcos")), TrovaNdecSuPrzUn(0))
+               If dCostoMedio = 0 And NTSCDec(rwArtprox.Item("apx_giaini")) <> 0 Then
+                  dCostoMedio = ArrDbl((NTSCDec(rwArtprox.Item("apx_vgiaini")) / NTSCDec(rwArtprox.Item("apx_giaini"))) * dPerqta, TrovaNdecSuPrzUn(0))
                End If
-               rwDoct = Nothing
+               rwArtprox = Nothing
             End If
             dsDati.Tables.Clear()
             Return dCostoMedio
