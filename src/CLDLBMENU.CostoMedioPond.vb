@@ -178,7 +178,7 @@ Partial Public Class CLDLBMENU
                   dQtaDocum = 0
                Else
                   dValoreDocum = dValoreDocum + NTSCDec(drDati(i).item("Valore"))
-                  dQtaDocum = ArrDbl(NTSCDec(dQtaDocum) - NTSCDec(drDati(i).item("Quant")), oApp.NDecQta)
+                  dQtaDocum = ArrDbl(dQtaDocum - NTSCDec(drDati(i).item("Quant")), oApp.NDecQta)
                End If
                i = i + 1
             Loop
