@@ -32,7 +32,7 @@ Partial Public Class CLDLBMENU
         Dim dSqta As Decimal
         Dim dSval As Decimal
         Dim dQtaRes As Decimal
-        Dim dRg As DataSet
+        Dim dsDati As DataSet
         Dim dCos As Decimal
         Dim i As Integer
         Dim dAux As Decimal
@@ -106,14 +106,14 @@ Partial Public Class CLDLBMENU
                 ' nCodmaga 0 adds no warehouse filter, so every warehouse is summed. -1 selects
                 ' own-goods warehouses, -2 selects third-party warehouses, and a positive value
                 ' selects that single warehouse.
-                dRg = OpenRecordset(strSQLGiac, , "ARTPRO")
+                dsDati = OpenRecordset(strSQLGiac, , "ARTPRO")
 
-                If dRg.Tables("ARTPRO").Rows.Count > 0 Then
-                    If IsNumeric(dRg.Tables("ARTPRO").Rows(0).Item("somma").ToString) Then
-                        dSval = CLN__STD.ArrDbl(CLN__STD.NTSCDec(dRg.Tables("ARTPRO").Rows(0).Item("somma")), oApp.NDecQta)
+                If dsDati.Tables("ARTPRO").Rows.Count > 0 Then
+                    If IsNumeric(dsDati.Tables("ARTPRO").Rows(0).Item("somma").ToString) Then
+                        dSval = CLN__STD.ArrDbl(CLN__STD.NTSCDec(dsDati.Tables("ARTPRO").Rows(0).Item("somma")), oApp.NDecQta)
                     End If
                 End If
-                dRg.Tables.Clear()
+                dsDati.Tables.Clear()
                 '//////////////////////
             End If
 
@@ -147,16 +147,16 @@ Partial Public Class CLDLBMENU
                     If nCodmaga > 0 Then strSQLGiac = strSQLGiac & " AND keymag.km_magaz = " & nCodmaga & ""
 
                     ' registrazione precedente alla data di valorizzazione
-                    dRg = OpenRecordset(strSQLGiac, , "snaMovm")
-                    If dRg.Tables("snaMovm").Rows.Count > 0 Then
-                        If IsNumeric(dRg.Tables("snaMovm").Rows(0).Item("diff").ToString) Then
+                    dsDati = OpenRecordset(strSQLGiac, , "snaMovm")
+                    If dsDati.Tables("snaMovm").Rows.Count > 0 Then
+                        If IsNumeric(dsDati.Tables("snaMovm").Rows(0).Item("diff").ToString) Then
                             ' Subtracting the signed movements after the date rolls stock back to
                             ' that date. Example: stock now 100, with +20 loaded and -5 issued
                             ' afterwards, gives diff 15 and dSval 85.
-                            dSval = CLN__STD.ArrDbl(dSval - CLN__STD.NTSCDec(dRg.Tables("snaMovm").Rows(0).Item("diff")), oApp.NDecQta)
+                            dSval = CLN__STD.ArrDbl(dSval - CLN__STD.NTSCDec(dsDati.Tables("snaMovm").Rows(0).Item("diff")), oApp.NDecQta)
                         End If
                     End If
-                    dRg.Tables.Clear()
+                    dsDati.Tables.Clear()
                     '//////////////////////
                 End If
 
@@ -210,8 +210,8 @@ Partial Public Class CLDLBMENU
                    & " ORDER BY keymag.km_aammgg DESC, keymag.km_numdoc DESC, keymag.km_riga DESC " ' 02/06/2010
                 ' Fine Modifica 08/01/2007
 
-                dRg = OpenRecordset(strSQL, , "snaFifo")
-                dataResFetch = dRg.Tables("snaFifo").Select()
+                dsDati = OpenRecordset(strSQL, , "snaFifo")
+                dataResFetch = dsDati.Tables("snaFifo").Select()
             End If
 
             If dataResFetch.Length > 0 Then
@@ -689,17 +689,17 @@ Partial Public Class CLDLBMENU
 
         Dim strSQL As String = ""
         Dim bCheck As Boolean = False
-        Dim dTab As DataTable
+        Dim dttTab As DataTable
 
         Try
             strSQL = "SELECT tb_tiptab FROM tabcage WHERE codditt = " & CLN__STD.CStrSQL(strDitta) _
                    & " AND tb_codcage = " & nCodage
-            dTab = OpenRecordset(strSQL, , "snaTmp").Tables(0)
+            dttTab = OpenRecordset(strSQL, , "snaTmp").Tables(0)
 
-            If dTab.Rows.Count > 0 Then
-                If dTab.Rows(0).Item("tb_tiptab").ToString = "T" Then bCheck = True
+            If dttTab.Rows.Count > 0 Then
+                If dttTab.Rows(0).Item("tb_tiptab").ToString = "T" Then bCheck = True
             End If
-            dTab.Clear()
+            dttTab.Clear()
 
             Return bCheck
 
