@@ -133,7 +133,7 @@ Partial Public Class CLDLBMENU
                     '//////////////////////
                     '  Quantit di magazzino dopo la dtData selezionata
                     strSQLGiac = "SELECT Sum(mm_quant*km_carscar) AS diff  FROM tabmaga INNER JOIN (movmag INNER JOIN keymag ON (movmag.mm_riga = keymag.km_riga) AND (movmag.mm_tipork = keymag.km_tipork) AND (movmag.mm_serie = keymag.km_serie) AND (movmag.mm_anno = keymag.km_anno) AND (movmag.mm_numdoc = keymag.km_numdoc) AND  (movmag.codditt = keymag.codditt)) ON tabmaga.tb_codmaga = keymag.km_magaz and tabmaga.codditt = keymag.codditt " _
-                  & " where km_aammgg > " & CLN__STD.CDataSQL(dtData.ToString) _
+                  & " where km_aammgg > " & CLN__STD.CDataSQL(dtData) _
                   & " AND keymag.codditt = " & CLN__STD.CStrSQL(strDitta) _
                   & " AND keymag.km_codart = " & CLN__STD.CStrSQL(strCodart) _
                   & " AND keymag.km_fase = " & nFase
@@ -202,7 +202,7 @@ Partial Public Class CLDLBMENU
                 ' This uses "<=" while the roll-back above uses ">", so every movement falls on
                 ' exactly one side of the date.
                 If dtData <> "" Then
-                    strSQL = strSQL & " AND km_aammgg <= " & CLN__STD.CDataSQL(dtData.ToString)
+                    strSQL = strSQL & " AND km_aammgg <= " & CLN__STD.CDataSQL(dtData)
                 End If
                 ' Newest first: the newest loads are the ones still in stock after a FIFO issue,
                 ' so the loop skips them before valuing.
