@@ -207,7 +207,7 @@ Partial Public Class CLDLBMENU
     Public Overridable Function CercaCondCommerciali_PreparaDatatableCostoMedioPond(ByVal oCondCommerciali As NTSCondCommerciali, ByRef dsTableInMem As DataSet) As Boolean
         Dim strQuery As String = ""
         Dim tb_dtulap As DateTime
-        Dim DT As DataTable
+        Dim dttTabanaz As DataTable
 
         Dim CMPMOD As Integer = oApp.oGvar.nCostoMedioPondTipoMagaz
 
@@ -218,11 +218,11 @@ Partial Public Class CLDLBMENU
                 If oApp.oGvar.bCostoMedioPondNoStorico Then
                     'Cerco ultima LAP
                     strQuery = "SELECT tb_dtulap FROM tabanaz WHERE codditt = " & CStrSQL(.Input.strDitta)
-                    DT = OpenRecordset(strQuery, DBTIPO.DBAZIENDA)
-                    If DT.Rows.Count > 0 Then
-                        tb_dtulap = NTSCDate(DT.Rows(0).Item("tb_dtulap"))
+                    dttTabanaz = OpenRecordset(strQuery, DBTIPO.DBAZIENDA)
+                    If dttTabanaz.Rows.Count > 0 Then
+                        tb_dtulap = NTSCDate(dttTabanaz.Rows(0).Item("tb_dtulap"))
                     End If
-                    DT.Clear()
+                    dttTabanaz.Clear()
                 Else
                     tb_dtulap = New DateTime(1900, 1, 1)
                 End If
