@@ -26,7 +26,7 @@ Partial Public Class CLDLBMENU
         Dim rs_tabcauc As New DataTable
         Dim nCliInsolu As Integer = 0
         Dim nCliDistinta As Integer = 0
-        Dim InsertDati As Integer
+        Dim nPass As Integer
         Dim strAutoIntegr As String = ""
         Dim strTipmov As String = ""
         Dim bRespinte As Boolean = False
@@ -391,16 +391,16 @@ Partial Public Class CLDLBMENU
             ' Pass 1 handles pn_tmtipreg 'F' and also resets tm_flcont; pass 2 handles 'I'; pass 3
             ' handles 'O'. Each pass clears the registration reference held in the matching
             ' testmag fields.
-            For InsertDati = 1 To 3
+            For nPass = 1 To 3
 
                 strSQL = "UPDATE testmag SET"
-                If InsertDati = 1 Then
+                If nPass = 1 Then
                     strSQL = strSQL & " tm_flcont = 'N', tm_datregef = NULL" & _
                             ", tm_numregef = 0"
-                ElseIf InsertDati = 2 Then
+                ElseIf nPass = 2 Then
                     strSQL = strSQL & " tm_datregin = NULL" & _
                             ", tm_numrgin = 0"
-                ElseIf InsertDati = 3 Then
+                ElseIf nPass = 3 Then
                     strSQL = strSQL & " tm_datregom = NULL" & _
                             ", tm_numregom = 0"
                 End If
@@ -426,11 +426,11 @@ Partial Public Class CLDLBMENU
                     " AND pn_numreg = " & lNumreg.ToString & IIf(bChiudiCG = False, " AND pn_tmnumdoc <> 0", "").ToString & _
                     " AND pn_tmtipreg = "
 
-                If InsertDati = 1 Then
+                If nPass = 1 Then
                     strSQL = strSQL & "'F'"
-                ElseIf InsertDati = 2 Then
+                ElseIf nPass = 2 Then
                     strSQL = strSQL & "'I'"
-                ElseIf InsertDati = 3 Then
+                ElseIf nPass = 3 Then
                     strSQL = strSQL & "'O'"
                 End If
 
@@ -440,10 +440,10 @@ Partial Public Class CLDLBMENU
             Next
 
             ' testpar receives only the 'F' and 'I' passes; it has no 'O' fields here.
-            For InsertDati = 1 To 2
+            For nPass = 1 To 2
 
                 strSQL = "UPDATE testpar SET"
-                If InsertDati = 1 Then
+                If nPass = 1 Then
                     strSQL = strSQL & " tm_flcont = 'N', tm_datregef = NULL" & _
                             ", tm_numregef = 0"
                 Else
@@ -473,7 +473,7 @@ Partial Public Class CLDLBMENU
                     " AND pn_numreg = " & lNumreg.ToString & IIf(bChiudiCG = False, " AND pn_tmnumdoc <> 0", "").ToString & _
                     "AND pn_tmtipreg = "
 
-                If InsertDati = 1 Then
+                If nPass = 1 Then
                     strSQL = strSQL & "'F'"
                 Else
                     strSQL = strSQL & "'I'"
