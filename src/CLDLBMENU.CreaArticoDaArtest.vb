@@ -30,7 +30,7 @@ Partial Public Class CLDLBMENU
 
         Dim cn As DbConnection = Nothing
 
-        Dim dtsTmpArtest As DataSet = Nothing, dtsNewArtico As DataSet = Nothing
+        Dim dtsTmpArtest As DataSet = Nothing, dtsBarcode As DataSet = Nothing
         Dim strSostituito As String = "", strSostituisce As String = ""
         Dim i As Integer, nCodIva As Integer, lNewNuma As Integer
         Dim strSigla As String, strSuffisso As String, strCodArt As String, strNewUma As String
@@ -524,8 +524,8 @@ Partial Public Class CLDLBMENU
                             "FROM barcode " & _
                             "WHERE bc_code = " & CStrSQL(NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codeump"))) & _
                             " AND codditt = " & CStrSQL(strDitta)
-                dtsNewArtico = OpenRecordset(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, "BARCODE", Nothing, Nothing)
-                If dtsNewArtico.Tables("BARCODE").Rows.Count > 0 Then
+                dtsBarcode = OpenRecordset(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, "BARCODE", Nothing, Nothing)
+                If dtsBarcode.Tables("BARCODE").Rows.Count > 0 Then
                     strError = oApp.Tr(Me, 0, "Codice barcode: |" & NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codeump")) & "| già presente per la ditta |" & strDitta & _
                                         vbCrLf & "|Generazione articolo non possibile!")
                     If IsInTrans Then AnnullaTrans()
@@ -570,8 +570,8 @@ Partial Public Class CLDLBMENU
                             "FROM barcode " & _
                             "WHERE bc_code = " & CStrSQL(NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codeconf")))
                 strSQLsel &= " AND codditt = " & CStrSQL(strDitta)
-                dtsNewArtico = OpenRecordset(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, "BARCODE", Nothing, Nothing)
-                If dtsNewArtico.Tables("BARCODE").Rows.Count > 0 Then
+                dtsBarcode = OpenRecordset(strSQLsel, CLE__APP.DBTIPO.DBAZIENDA, "BARCODE", Nothing, Nothing)
+                If dtsBarcode.Tables("BARCODE").Rows.Count > 0 Then
                     strError = oApp.Tr(Me, 0, "Codice barcode: |" & NTSCStr(dtsTmpArtest.Tables("ARTEST").Rows(0)("ae_codeconf")) & "| già presente per la ditta |" & strDitta & _
                                     vbCrLf & "|Generazione articolo non possibile!")
                     If IsInTrans Then AnnullaTrans()
