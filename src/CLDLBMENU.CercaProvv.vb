@@ -46,7 +46,7 @@ Partial Public Class CLDLBMENU
         Dim dSconto_netto As Decimal
         Dim dPrezzoListino As Decimal
         Dim dTbPercRip As Decimal
-        Dim bApplROv As Boolean
+        Dim bFasciaTrovata As Boolean
         Dim dTbRipartizione As Decimal
         Dim strWHSconti As String
         Dim strTipoTabella As String
@@ -747,7 +747,7 @@ GTTab:
                     dTbPercRip = 0
                 End If
 
-                bApplROv = False
+                bFasciaTrovata = False
 
                 ' The first of the twelve bands whose inclusive range holds the percentage wins,
                 ' so a value on a shared boundary takes the lower-numbered band.
@@ -773,7 +773,7 @@ GTTab:
                             End If
                         End If
 
-                        bApplROv = True
+                        bFasciaTrovata = True
 
                         Exit For
 
@@ -783,7 +783,7 @@ GTTab:
 
                 ' When no band matches, strError is set and the function returns True with dProvv
                 ' 0.
-                If Not bApplROv Then
+                If Not bFasciaTrovata Then
                     strError = oApp.Tr(Me, 130553515675485195, "La percentuale di sconto netta applicata (|" & Format(dTbPercRip, oApp.FormatSconti) & "| %) non rientra in una delle fasce di sconto per il calcolo della provvigione (codice tabella relazione sconti-provvigioni |" & strCodTabScpr & "|).")
                     dProvv = 0
                     Return True
