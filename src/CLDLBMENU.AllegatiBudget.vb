@@ -179,7 +179,7 @@ Partial Public Class CLDLBMENU
     Public Overridable Function GeneraNumcommeca_CreaBudget(ByVal strDitta As String, ByVal lComme As Integer) As Boolean
         Dim idx As Integer = 0
         Dim strSQL As String = ""
-        Dim t As New DataTable
+        Dim dtt As New DataTable
         Try
             'Le righe che ho inserito,
             'devono essermi associate il numero commessa che mi è ritornato
@@ -188,12 +188,12 @@ Partial Public Class CLDLBMENU
                 "WHERE pb_tipork = 'C' AND codditt = " & CStrSQL(strDitta) _
                 & " ORDER BY codditt, pb_tipork, pb_riga"
 
-            t = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
-            If t.Rows.Count > 0 Then
+            dtt = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
+            If dtt.Rows.Count > 0 Then
                 idx = 0
-                For idx = 0 To t.Rows.Count - 1
+                For idx = 0 To dtt.Rows.Count - 1
 
-                    Dim rigaB As DataRow = t.Rows(idx)
+                    Dim rigaB As DataRow = dtt.Rows(idx)
 
                     strSQL = "INSERT INTO budget (codditt, bu_tipork, bu_escomp, bu_commeca, bu_codcena, bu_codcfam, bu_riga, bu_subcommeca, bu_conto, bu_origine, bu_darave, bu_unmis) VALUES (" & _
                         CStrSQL(strDitta) & " " & _
@@ -222,19 +222,19 @@ Partial Public Class CLDLBMENU
 
                 Next
             End If
-            ' The first table is released before t is reused for the detail rows; the Finally
+            ' The first table is released before dtt is reused for the detail rows; the Finally
             ' releases the second one.
-            t.Clear()
-            t.Dispose()
+            dtt.Clear()
+            dtt.Dispose()
             strSQL = "SELECT * " & _
                "FROM probudgetd WHERE pbd_tipork = 'C' AND codditt = " & CStrSQL(strDitta)
 
-            t = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
-            If t.Rows.Count > 0 Then
+            dtt = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
+            If dtt.Rows.Count > 0 Then
                 idx = 0
-                For idx = 0 To t.Rows.Count - 1
+                For idx = 0 To dtt.Rows.Count - 1
 
-                    Dim rigaB As DataRow = t.Rows(idx)
+                    Dim rigaB As DataRow = dtt.Rows(idx)
 
                     strSQL = "INSERT INTO budgetd (codditt, bud_tipork, bud_escomp, bud_commeca, bud_codcena, bud_codcfam, bud_riga, bud_rigaa, bud_codart, bud_desart, bud_codlavo, bud_deslavo, bud_unmis) VALUES (" & _
                         CStrSQL(strDitta) & _
@@ -266,8 +266,8 @@ Partial Public Class CLDLBMENU
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError, "", False))
         Finally
-            t.Clear()
-            t.Dispose()
+            dtt.Clear()
+            dtt.Dispose()
         End Try
     End Function
 End Class
