@@ -65,7 +65,7 @@ Partial Public Class CLDLBMENU
     Public Overridable Function CancellaRegistrazione(strDitta As String, strDatreg As String, lNumreg As Integer, strPnInt As String) As Boolean
 
         Dim Params As System.Collections.ArrayList
-        Dim x As Object = Nothing
+        Dim objRet As Object = Nothing
         Dim args() As Object
 
         Try
@@ -76,8 +76,8 @@ Partial Public Class CLDLBMENU
 
             ' If the customer-specific class handles this method, its result is returned as a
             ' Boolean and the standard deletion never runs.
-            If CLN__STD.CheckInvokeCustomFunction(Me.CustomClass, Me, MethodBase.GetCurrentMethod(), Params, x) Then
-                Return CBool(x)
+            If CLN__STD.CheckInvokeCustomFunction(Me.CustomClass, Me, MethodBase.GetCurrentMethod(), Params, objRet) Then
+                Return CBool(objRet)
             End If
 
             Return CancellaRegistrazione(strDitta, strDatreg, lNumreg, strPnInt, False)
