@@ -252,7 +252,7 @@ Partial Public Class CLDLBMENU
                 If dtDataScad.Rows.Count > 0 Then
                     ' An equal price is reused: its lc_progr is returned, nothing is inserted, no
                     ' earlier period is closed and the account timestamp is not touched.
-                    If NTSCDec(dtDataScad.Rows(0).Item("lc_prezzo")) = NTSCDec(dPrezzo) Then
+                    If NTSCDec(dtDataScad.Rows(0).Item("lc_prezzo")) = dPrezzo Then
                         nRetVal = NTSCInt(dtDataScad.Rows(0).Item("lc_progr"))
                         dtDataScad.Clear()
                         ' The matching price is kept as it is, and its progressive is returned.
@@ -345,7 +345,7 @@ Partial Public Class CLDLBMENU
 
             ' This runs after the INSERT, so the new row already exists. The strict "<" on
             ' lc_datagg in the UPDATE below keeps the new row out of it.
-            strDataScadenza = DateAdd("d", -1, NTSCDate(dtDatAgg)).ToShortDateString
+            strDataScadenza = DateAdd("d", -1, dtDatAgg).ToShortDateString
             ' Every older price for the same key that starts before dtDatAgg and is still valid on
             ' or after it gets its expiry moved to the day before dtDatAgg. For example, with a
             ' new price from 01/06 and an older one valid to 31/12/2099, the older one ends on
@@ -360,11 +360,11 @@ Partial Public Class CLDLBMENU
                      " AND lc_codvalu = " & nCodvalu & _
                      " AND lc_codtpro = " & nCodtpro & _
                      " AND lc_listino = " & nListino & _
-                     " AND lc_datagg < " & CDataSQL(NTSCDate(dtDatAgg)) & _
+                     " AND lc_datagg < " & CDataSQL(dtDatAgg) & _
                      " AND lc_daquant = " & CDblSQL(dDaQuant) & _
                      " AND lc_unmis = " & CStrSQL(strUnmis) & _
                      " AND lc_fase = " & nFase & _
-                     " AND lc_datscad >= " & CDataSQL(NTSCDate(dtDatAgg)) & _
+                     " AND lc_datscad >= " & CDataSQL(dtDatAgg) & _
                      " AND lc_codcas = ' '"
             Execute(strSQL, , dbConn)
 

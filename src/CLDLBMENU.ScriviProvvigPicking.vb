@@ -177,7 +177,7 @@ Partial Public Class CLDLBMENU
                 Call Me.Execute(sSQL, , dbConn)
 
                 ' aggiorno la scadenza del provvigione che andavo ad estendere ...
-                dScadOld = DateAdd("d", -1, NTSCDate(dtDatAgg)).ToShortDateString
+                dScadOld = DateAdd("d", -1, dtDatAgg).ToShortDateString
                 ' Closes the period that was running on dtDatAgg, e.g. an existing 01/01 to
                 ' 31/12/2099 row becomes 01/01 to 09/03 when the new rate starts 10/03.
                 sSQL = "UPDATE perprov SET per_datscad = " & CDataSQL(dScadOld) & ", per_ultagg = " & CDataOraSQL(Now()) & _
@@ -191,8 +191,8 @@ Partial Public Class CLDLBMENU
                 sSQL = sSQL & " AND per_codtpro = " & nCodtpro
 
                 ' aggiorna le date con la scadenza, cosi non si sovrappongono
-                sSQL = sSQL & " AND per_datagg < " & CDataSQL(NTSCDate(dtDatAgg))
-                sSQL = sSQL & " AND per_datscad >= " & CDataSQL(NTSCDate(dtDatAgg))
+                sSQL = sSQL & " AND per_datagg < " & CDataSQL(dtDatAgg)
+                sSQL = sSQL & " AND per_datscad >= " & CDataSQL(dtDatAgg)
 
                 Call Me.Execute(sSQL, , dbConn)
 

@@ -141,7 +141,7 @@ Partial Public Class CLDLBMENU
 
                 ' Earlier rules still valid on dtDatAgg are closed the day before it. For example,
                 ' a new rule from 01/04 closes them on 31/03.
-                dtDatAggPromo = DateAdd("d", -1, CLN__STD.NTSCDate(dtDatAgg))
+                dtDatAggPromo = DateAdd("d", -1, dtDatAgg)
                 strDatscadPrec = dtDatAggPromo.ToShortDateString()
 
 
@@ -151,8 +151,8 @@ Partial Public Class CLDLBMENU
                 " AND so_codart = " & CLN__STD.CStrSQL(strCodart) & " AND so_fase = " & nFase _
                 & " AND so_clscan = " & nClscan & " AND so_clscar = " & nClscar & " AND so_conto = " & lConto _
                 & " AND so_coddest = " & lCoddest & " AND so_codtpro = " & nCodtpro _
-                & " AND so_datagg < " & CLN__STD.CDataSQL(CLN__STD.NTSCDate(dtDatAgg)) & " AND so_daquant = " & CLN__STD.CDblSQL(dDaQuant) & _
-                " AND so_datscad >= " & CLN__STD.CDataSQL(CLN__STD.NTSCDate(dtDatAgg))
+                & " AND so_datagg < " & CLN__STD.CDataSQL(dtDatAgg) & " AND so_daquant = " & CLN__STD.CDblSQL(dDaQuant) & _
+                " AND so_datscad >= " & CLN__STD.CDataSQL(dtDatAgg)
                 Execute(strSql, , dbConn)
 
                 Return True
