@@ -131,9 +131,9 @@ Partial Public Class CLDLBMENU
         Dim nRetVal As Integer = 0
         Dim strSQL As String = ""
         Dim strDataScadenza As String = ""
-        Dim dtDataScad As DataTable
+        Dim dttListini As DataTable
 
-        dtDataScad = New DataTable
+        dttListini = New DataTable
 
         Try
             Dim arrArgs As System.Collections.ArrayList
@@ -184,18 +184,18 @@ Partial Public Class CLDLBMENU
                     " AND lc_unmis = " & CStrSQL(strUnmis) & _
                     " AND lc_fase = " & nFase & _
                     " AND lc_codcas = ' '"
-            dtDataScad = OpenRecordset(strSQL, , dbConn)
-            If dtDataScad.Rows.Count > 0 Then
-                nRetVal = NTSCInt(dtDataScad.Rows(0).Item("lc_progr"))
+            dttListini = OpenRecordset(strSQL, , dbConn)
+            If dttListini.Rows.Count > 0 Then
+                nRetVal = NTSCInt(dttListini.Rows(0).Item("lc_progr"))
                 ' If a row with this exact key exists, its lc_progr is returned either way. With
                 ' bUpdateexistingrk False, nothing is written at all.
                 If Not bUpdateexistingrk Then
                     '--- Non devo aggiornare il prezzo esistente
-                    dtDataScad.Clear()
+                    dttListini.Clear()
                     ' Exit Try still runs Finally, and then nRetVal is returned.
                     Exit Try
                 Else
-                    dtDataScad.Clear()
+                    dttListini.Clear()
                     ' Only the price, the net flag and the last-update stamp change. Expiry,
                     ' notes, type, quantity range and per-quantity stay as they were.
                     strSQL = "UPDATE listini SET lc_prezzo = " & CDblSQL(dPrezzo) & _
@@ -227,7 +227,7 @@ Partial Public Class CLDLBMENU
             End If
 
             ' The table is reused for each query, so it is emptied before the next read.
-            dtDataScad.Clear()
+            dttListini.Clear()
             '--- Devo saltare automaticamente se i prezzi sono uguali ?
             If CBool(GetSettingBusDitt(strDitta, "BSMGELAR", "OPZIONI", ".", "SaltaPrezzoUguale", "0", " ", "0")) Then
                 ' Finds a price for the same key that is already valid on dtDatAgg, meaning it
@@ -248,18 +248,18 @@ Partial Public Class CLDLBMENU
                             " AND lc_unmis = " & CStrSQL(strUnmis) & _
                             " AND lc_fase = " & nFase & _
                             " AND lc_codcas = ' '"
-                dtDataScad = OpenRecordset(strSQL, , dbConn)
-                If dtDataScad.Rows.Count > 0 Then
+                dttListini = OpenRecordset(strSQL, , dbConn)
+                If dttListini.Rows.Count > 0 Then
                     ' An equal price is reused: its lc_progr is returned, nothing is inserted, no
                     ' earlier period is closed and the account timestamp is not touched.
-                    If NTSCDec(dtDataScad.Rows(0).Item("lc_prezzo")) = dPrezzo Then
-                        nRetVal = NTSCInt(dtDataScad.Rows(0).Item("lc_progr"))
-                        dtDataScad.Clear()
+                    If NTSCDec(dttListini.Rows(0).Item("lc_prezzo")) = dPrezzo Then
+                        nRetVal = NTSCInt(dttListini.Rows(0).Item("lc_progr"))
+                        dttListini.Clear()
                         ' The matching price is kept as it is, and its progressive is returned.
                         Exit Try
                     End If
                 End If
-                dtDataScad.Clear()
+                dttListini.Clear()
             End If
 
             ' The account timestamp is refreshed only when an account is set and a new row is
@@ -292,11 +292,11 @@ Partial Public Class CLDLBMENU
                             " AND lc_codcas = ' ' " & _
                             "ORDER BY codditt, lc_codart, lc_codlavo, lc_conto, lc_coddest, lc_codvalu, " & _
                             "lc_codtpro, lc_listino, lc_datagg ASC, lc_daquant, lc_unmis, lc_fase"
-            dtDataScad = OpenRecordset(strSQL, , dbConn)
-            If dtDataScad.Rows.Count > 0 Then
+            dttListini = OpenRecordset(strSQL, , dbConn)
+            If dttListini.Rows.Count > 0 Then
                 ' For example, if the next price starts on 15/03, the new price gets 14/03 as its
                 ' expiry.
-                strDataScadenza = DateAdd("d", -1, NTSCDate(dtDataScad.Rows(0).Item("lc_datagg"))).ToShortDateString
+                strDataScadenza = DateAdd("d", -1, NTSCDate(dttListini.Rows(0).Item("lc_datagg"))).ToShortDateString
             Else
                 ' When there is no later price, the list expiry passed by the caller is used. The
                 ' overloads without that argument pass "", which falls through to the fixed
@@ -315,7 +315,7 @@ Partial Public Class CLDLBMENU
                 strDataScadenza = dtDatscadPromo.ToShortDateString
             End If
 
-            dtDataScad.Clear()
+            dttListini.Clear()
             ' lc_progr is not supplied here, so it is read back after the insert. The blank
             ' lc_codcas matches the filter used by all the lookups.
             strSQL = "INSERT INTO listini (codditt, lc_codart, lc_codlavo, lc_conto," & _
@@ -383,13 +383,13 @@ Partial Public Class CLDLBMENU
                     " AND lc_unmis = " & CStrSQL(strUnmis) & _
                     " AND lc_fase = " & nFase & _
                     " AND lc_codcas = ' '"
-            dtDataScad = OpenRecordset(strSQL, , dbConn)
+            dttListini = OpenRecordset(strSQL, , dbConn)
 
-            If dtDataScad.Rows.Count > 0 Then
-                nRetVal = NTSCInt(dtDataScad.Rows(0).Item("lc_progr"))
+            If dttListini.Rows.Count > 0 Then
+                nRetVal = NTSCInt(dttListini.Rows(0).Item("lc_progr"))
             End If
 
-            dtDataScad.Clear()
+            dttListini.Clear()
             Exit Try
 
         Catch Err As Exception
@@ -398,7 +398,7 @@ Partial Public Class CLDLBMENU
             Throw New NTSException(GestError(Err, Me, strSQL))
         Finally
             ' This runs on every exit path, including the early Exit Try paths.
-            dtDataScad.Clear()
+            dttListini.Clear()
         End Try
         Return nRetVal
 
