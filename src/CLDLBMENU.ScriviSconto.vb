@@ -5,13 +5,13 @@ Partial Public Class CLDLBMENU
                                          ByVal dtDatAgg As Date, ByVal dtDatscadPromo As Date, ByVal strUnmis As String, _
                                          ByVal dScont1 As Decimal, ByVal dScont2 As Decimal, ByVal dScont3 As Decimal, ByVal dScont4 As Decimal, ByVal dScont5 As Decimal, ByVal dScont6 As Decimal, ByVal bUpdateexistingrk As Boolean, ByVal lCoddest As Integer, Optional ByVal dbConn As System.Data.Common.DbConnection = Nothing) As Boolean
         Dim strSql As String = ""
-        Dim dtrstPrz As DataTable
+        Dim dttSconti As DataTable
         Dim strDatscadPrec As String
-        Dim dtDatAggPromo As Date
+        Dim dtDatscadPrec As Date
 
         strDatscadPrec = ""
 
-        dtrstPrz = New DataTable
+        dttSconti = New DataTable
 
 
         Try
@@ -37,18 +37,18 @@ Partial Public Class CLDLBMENU
                 & " AND so_clscan = " & nClscan & " AND so_clscar = " & nClscar & " AND so_conto = " & lConto _
                 & " AND so_coddest = " & lCoddest & " AND so_codtpro = " & nCodtpro _
                 & " AND so_datagg = " & CLN__STD.CDataSQL(dtDatAgg) & " AND so_daquant = " & CLN__STD.CDblSQL(dDaQuant)
-            dtrstPrz = OpenRecordset(strSql, , dbConn)
+            dttSconti = OpenRecordset(strSql, , dbConn)
             
             ' Same key, same start date and same from-quantity means the same rule, so it is
             ' rewritten in place rather than duplicated.
-            If dtrstPrz.Rows.Count > 0 Then         'sono sovrapposte
+            If dttSconti.Rows.Count > 0 Then         'sono sovrapposte
                 ' Without the update flag the existing row is kept and the call still reports
                 ' success.
                 If Not bUpdateexistingrk Then
-                    dtrstPrz.Clear()
+                    dttSconti.Clear()
                     Return True 'Quella vecchia è più forte, nn aggiorno
                 End If
-                dtrstPrz.Clear()
+                dttSconti.Clear()
 
                 'Aggiornamento degli sconti della stessa riga rk
                 strSql = "UPDATE sconti SET so_scont1 = " & CLN__STD.CDblSQL(dScont1) & _
@@ -73,7 +73,7 @@ Partial Public Class CLDLBMENU
 
             Else 'Nessuna sovrapposizione
 
-                dtrstPrz.Clear()
+                dttSconti.Clear()
                 ' With the SaltaScontiUguali option on, a rule whose six discounts equal those of
                 ' the row in force on dtDatAgg is not written, and the account timestamp is not
                 ' touched.
@@ -86,12 +86,12 @@ Partial Public Class CLDLBMENU
                     & " AND so_clscan = " & nClscan & " AND so_clscar = " & nClscar & " AND so_conto = " & lConto _
                     & " AND so_coddest = " & lCoddest & " AND so_codtpro = " & nCodtpro _
                     & " AND so_datagg <= " & CLN__STD.CDataSQL(dtDatAgg) & " AND so_datscad >= " & CLN__STD.CDataSQL(dtDatAgg) & " AND so_daquant = " & CLN__STD.CDblSQL(dDaQuant)
-                    dtrstPrz = OpenRecordset(strSql, , dbConn)
-                    If dtrstPrz.Rows.Count > 0 Then
+                    dttSconti = OpenRecordset(strSql, , dbConn)
+                    If dttSconti.Rows.Count > 0 Then
 
                         'Lo script deve scrivere solo gli sconti non identici tra loro
-                        If CLN__STD.NTSCDec(dtrstPrz.Rows(0).Item("so_scont1")) = dScont1 And CLN__STD.NTSCDec(dtrstPrz.Rows(0).Item("so_scont2")) = dScont2 And CLN__STD.NTSCDec(dtrstPrz.Rows(0).Item("so_scont3")) = dScont3 And CLN__STD.NTSCDec(dtrstPrz.Rows(0).Item("so_scont4")) = dScont4 And CLN__STD.NTSCDec(dtrstPrz.Rows(0).Item("so_scont5")) = dScont5 And CLN__STD.NTSCDec(dtrstPrz.Rows(0).Item("so_scont6")) = dScont6 Then
-                            dtrstPrz.Clear()
+                        If CLN__STD.NTSCDec(dttSconti.Rows(0).Item("so_scont1")) = dScont1 And CLN__STD.NTSCDec(dttSconti.Rows(0).Item("so_scont2")) = dScont2 And CLN__STD.NTSCDec(dttSconti.Rows(0).Item("so_scont3")) = dScont3 And CLN__STD.NTSCDec(dttSconti.Rows(0).Item("so_scont4")) = dScont4 And CLN__STD.NTSCDec(dttSconti.Rows(0).Item("so_scont5")) = dScont5 And CLN__STD.NTSCDec(dttSconti.Rows(0).Item("so_scont6")) = dScont6 Then
+                            dttSconti.Clear()
                             Return True 'Se ci sono degli sconti uguali per stesso codditta-codart-fase-categoria scrivo solo l'ultima
                         End If
                     End If
@@ -114,10 +114,10 @@ Partial Public Class CLDLBMENU
                 & " AND so_datagg > " & CLN__STD.CDataSQL(dtDatAgg) & " AND so_daquant = " & CLN__STD.CDblSQL(dDaQuant) & _
                 " ORDER BY codditt, so_codart, so_conto, so_clscan, so_clscar, so_codtpro, so_datagg ASC, so_daquant, so_unmis, so_fase"
 
-                dtrstPrz = OpenRecordset(strSql, , dbConn)
-                If dtrstPrz.Rows.Count > 0 Then
-                    dtDatAggPromo = DateAdd("d", -1, CLN__STD.NTSCDate(dtrstPrz.Rows(0).Item("so_datagg")))
-                    strDatscadPrec = dtDatAggPromo.ToShortDateString()
+                dttSconti = OpenRecordset(strSql, , dbConn)
+                If dttSconti.Rows.Count > 0 Then
+                    dtDatscadPrec = DateAdd("d", -1, CLN__STD.NTSCDate(dttSconti.Rows(0).Item("so_datagg")))
+                    strDatscadPrec = dtDatscadPrec.ToShortDateString()
                 Else
                     ' With no later rule the new row stays open-ended.
                     strDatscadPrec = CLN__STD.IntSetDate("31/12/2099")
@@ -127,7 +127,7 @@ Partial Public Class CLDLBMENU
                 'Se il record è di tipo promo
                 If nCodtpro > 0 Then strDatscadPrec = dtDatscadPromo.ToShortDateString()
 
-                dtrstPrz.Clear()
+                dttSconti.Clear()
 
                 strSql = "INSERT INTO sconti (" & _
                 "codditt, so_codart, so_conto, so_clscan, so_clscar, " & _
@@ -141,8 +141,8 @@ Partial Public Class CLDLBMENU
 
                 ' Earlier rules still valid on dtDatAgg are closed the day before it. For example,
                 ' a new rule from 01/04 closes them on 31/03.
-                dtDatAggPromo = DateAdd("d", -1, dtDatAgg)
-                strDatscadPrec = dtDatAggPromo.ToShortDateString()
+                dtDatscadPrec = DateAdd("d", -1, dtDatAgg)
+                strDatscadPrec = dtDatscadPrec.ToShortDateString()
 
 
                 'Modifica del record
@@ -163,7 +163,7 @@ Partial Public Class CLDLBMENU
             Throw New NTSException(CLN__STD.GestError(ex, Me, strSql, oApp.InfoError, "", False))
         Finally
             ' Runs on every exit, including the early returns.
-            dtrstPrz.Clear()
+            dttSconti.Clear()
         End Try
 
     End Function
