@@ -23,19 +23,19 @@ Partial Public Class CLDLBMENU
 
         Dim sSQL As String = ""
         Dim dttAppo As DataTable
-        Dim dScadOld As String = ""
+        Dim strDatscad As String = ""
 
         dttAppo = New DataTable
         Try
             ' Arguments are listed in parameter order. Keep this list in step with the signature
             ' if parameters change.
             Dim ar As New ArrayList(New Object() {strDitta, strCodart, lCodcage, lConto, nClpran, nClprar, nCodtpro, dtDatAgg, dtDatscadPromo, dProvv, dVprovv, strUnmis, bUpdateexistingrk, lCoddest, dbConn})
-            Dim Pars As Object = Nothing
+            Dim oRetVal As Object = Nothing
 
-            ' When CheckInvokeCustomFunction returns True, the value it placed in Pars is returned
+            ' When CheckInvokeCustomFunction returns True, the value it placed in oRetVal is returned
             ' and none of the steps below run.
-            If CLN__STD.CheckInvokeCustomFunction(Me.CustomClass, Me, System.Reflection.MethodBase.GetCurrentMethod(), ar, Pars) Then
-                Return CType(Pars, Boolean)
+            If CLN__STD.CheckInvokeCustomFunction(Me.CustomClass, Me, System.Reflection.MethodBase.GetCurrentMethod(), ar, oRetVal) Then
+                Return CType(oRetVal, Boolean)
             End If
 
             ' A destination is only kept together with an account. With no account every lookup
@@ -127,7 +127,7 @@ Partial Public Class CLDLBMENU
                     Call Me.UpdateTimeStampConto(strDitta, lConto, dbConn)
                 End If
 
-                dScadOld = ""
+                strDatscad = ""
 
                 ' Finds the nearest period starting after dtDatAgg. Every other ORDER BY column is
                 ' fixed by the WHERE, so the order is effectively per_datagg ascending and TOP 1
@@ -152,15 +152,15 @@ Partial Public Class CLDLBMENU
                 If dttAppo.Rows.Count > 0 Then
                     ' The new period ends the day before the next one starts, e.g. new start 10/03
                     ' and next start 01/06 gives per_datscad 31/05.
-                    dScadOld = DateAdd("d", -1, NTSCDate(dttAppo.Rows(0)("per_datagg"))).ToShortDateString()
+                    strDatscad = DateAdd("d", -1, NTSCDate(dttAppo.Rows(0)("per_datagg"))).ToShortDateString()
                 Else
                     ' No later period, so the new one stays open until this far date.
-                    dScadOld = IntSetDate("31/12/2099")
+                    strDatscad = IntSetDate("31/12/2099")
                 End If
 
                 ' For a promotion the supplied promo expiry replaces the computed end date.
                 If nCodtpro > 0 Then
-                    dScadOld = dtDatscadPromo.ToShortDateString()
+                    strDatscad = dtDatscadPromo.ToShortDateString()
                 End If
 
                 dttAppo.Clear()
@@ -170,17 +170,17 @@ Partial Public Class CLDLBMENU
                 CStrSQL(strDitta) & ", " & lCodcage & ", " & CStrSQL(strCodart) & ", " & _
                 lConto & ", " & nClpran & ", " & _
                 nClprar & ", " & _
-                CDblSQL(dProvv) & ", " & CDataSQL(dtDatAgg) & ", " & CDataSQL(dScadOld) & ", " & _
+                CDblSQL(dProvv) & ", " & CDataSQL(dtDatAgg) & ", " & CDataSQL(strDatscad) & ", " & _
                 nCodtpro & ", " & CDblSQL(dVprovv) & ", " & CStrSQL(strUnmis) & ", " & _
                 CDataOraSQL(Now()) & "," & lCoddest & ")"
 
                 Call Me.Execute(sSQL, , dbConn)
 
                 ' aggiorno la scadenza del provvigione che andavo ad estendere ...
-                dScadOld = DateAdd("d", -1, dtDatAgg).ToShortDateString
+                strDatscad = DateAdd("d", -1, dtDatAgg).ToShortDateString
                 ' Closes the period that was running on dtDatAgg, e.g. an existing 01/01 to
                 ' 31/12/2099 row becomes 01/01 to 09/03 when the new rate starts 10/03.
-                sSQL = "UPDATE perprov SET per_datscad = " & CDataSQL(dScadOld) & ", per_ultagg = " & CDataOraSQL(Now()) & _
+                sSQL = "UPDATE perprov SET per_datscad = " & CDataSQL(strDatscad) & ", per_ultagg = " & CDataOraSQL(Now()) & _
                        " WHERE codditt = " & CStrSQL(strDitta) & " AND per_codart = " & CStrSQL(strCodart)
 
                 sSQL = sSQL & " AND per_codcage = " & lCodcage
