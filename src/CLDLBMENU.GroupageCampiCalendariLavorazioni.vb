@@ -8,27 +8,27 @@ Partial Public Class CLDLBMENU
 	
 	Public Overridable Function CraePickingGroupage(ByVal strDitta As String, ByVal lIdPick As Integer) As Boolean
 		
-		Dim aStrgMySql As String = ""
+		Dim strSQL As String = ""
 		
 		Try
 			
-			aStrgMySql = "UPDATE testpic SET tp_tiporkp = " & CStrSQL("G")
-			aStrgMySql = aStrgMySql & " WHERE codditt = " & CStrSQL(strDitta)
-			aStrgMySql = aStrgMySql & " AND tp_idpick = " & lIdPick
+			strSQL = "UPDATE testpic SET tp_tiporkp = " & CStrSQL("G")
+			strSQL = strSQL & " WHERE codditt = " & CStrSQL(strDitta)
+			strSQL = strSQL & " AND tp_idpick = " & lIdPick
 			
-			Execute(aStrgMySql)
+			Execute(strSQL)
 			
 			' Returns True even when no picking list matches.
 			CraePickingGroupage = True
 			
 		Catch ex As System.Exception
-			Throw New NTSException(GestError(ex, Me, aStrgMySql, oApp.InfoError))
+			Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError))
 		End Try
 		
 	End Function
 	
 	Public Overridable Function LeggiCampiPerHlvl(ByVal strTabella As String, ByRef dttOut As DataTable) As Boolean
-		Dim aStr As String = ""
+		Dim strSQL As String = ""
 		Try
 			
 			Select Case oApp.User.Lingua
@@ -37,17 +37,17 @@ Partial Public Class CLDLBMENU
 					' Drops the table name plus three more characters from the description: with a
 					' 6-letter table name, the label starts at character 10. Fields of type 11 are
 					' left out.
-					aStr = "SELECT cb_nomcampo, substring(cb_descampo, len(cb_nomtab) + 4, len(cb_descampo) - (len(cb_nomtab) + 3)) as xx_nome, cb_tipocampo, cb_size, '' as xx_valoreda, '' as xx_valorea " & "FROM CAMPI WHERE cb_nomtab = " & CStrSQL(strTabella) & " AND cb_tipocampo <> 11 ORDER BY xx_nome"
+					strSQL = "SELECT cb_nomcampo, substring(cb_descampo, len(cb_nomtab) + 4, len(cb_descampo) - (len(cb_nomtab) + 3)) as xx_nome, cb_tipocampo, cb_size, '' as xx_valoreda, '' as xx_valorea " & "FROM CAMPI WHERE cb_nomtab = " & CStrSQL(strTabella) & " AND cb_tipocampo <> 11 ORDER BY xx_nome"
 					
 				Case Else
 					
 					' The user's translation is used only when it is present and not empty;
 					' otherwise the label is the trimmed description.
-					aStr = "SELECT CAMPI.cb_nomcampo, CASE WHEN CAMPLIN.cb_descampo IS NOT NULL AND CAMPLIN.cb_descampo <> '' THEN  CAMPLIN.cb_descampo  " & " ELSE substring(CAMPI.cb_descampo, len(cb_nomtab) + 4, len(CAMPI.cb_descampo) - (len(cb_nomtab) + 3)) " & " END AS xx_nome, cb_tipocampo, cb_size, '' as xx_valoreda, '' as xx_valorea " & "FROM CAMPI LEFT JOIN CAMPLIN ON CAMPI.cb_nomcampo = CAMPLIN.cb_nomcampo AND CAMPLIN.cb_codling = " & oApp.User.Lingua & " WHERE cb_nomtab = " & CStrSQL(strTabella) & " AND cb_tipocampo <> 11 ORDER BY xx_nome "
+					strSQL = "SELECT CAMPI.cb_nomcampo, CASE WHEN CAMPLIN.cb_descampo IS NOT NULL AND CAMPLIN.cb_descampo <> '' THEN  CAMPLIN.cb_descampo  " & " ELSE substring(CAMPI.cb_descampo, len(cb_nomtab) + 4, len(CAMPI.cb_descampo) - (len(cb_nomtab) + 3)) " & " END AS xx_nome, cb_tipocampo, cb_size, '' as xx_valoreda, '' as xx_valorea " & "FROM CAMPI LEFT JOIN CAMPLIN ON CAMPI.cb_nomcampo = CAMPLIN.cb_nomcampo AND CAMPLIN.cb_codling = " & oApp.User.Lingua & " WHERE cb_nomtab = " & CStrSQL(strTabella) & " AND cb_tipocampo <> 11 ORDER BY xx_nome "
 					
 			End Select
 			
-			dttOut = OpenRecordset(aStr)
+			dttOut = OpenRecordset(strSQL)
 			
 			Return True
 			
@@ -61,7 +61,7 @@ Partial Public Class CLDLBMENU
 	' funzione che restituisce la data nel calendario dello stabilimento dopo la data
 	' iniziale in base al numero di giorni speficiati
 	Public Overridable Function CaricaCalCentro(ByVal strDitta As String, ByVal nCodCentro As Integer, ByVal lNumber As Integer, ByVal dtData As Date, ByRef dtTemp As Date) As Boolean
-		Dim aStr As String = ""
+		Dim strSQL As String = ""
 		
 		Dim rs As DataTable = New DataTable
 		Dim rsCalendDataTable As DataTable = New DataTable
@@ -75,8 +75,8 @@ Partial Public Class CLDLBMENU
 		
 		Try
 			
-			aStr = "SELECT tb_codcale FROM tabcent WHERE tb_codcent = " & nCodCentro & " AND codditt = " & CStrSQL(strDitta) & " ORDER BY tb_codcale"
-			rs = OpenRecordset(aStr)
+			strSQL = "SELECT tb_codcale FROM tabcent WHERE tb_codcent = " & nCodCentro & " AND codditt = " & CStrSQL(strDitta) & " ORDER BY tb_codcale"
+			rs = OpenRecordset(strSQL)
 
             If rs.Rows.Count = 0 Then
                 nCodCal = 1
@@ -90,8 +90,8 @@ Partial Public Class CLDLBMENU
 				' Takes the newest calendar year not later than the start date. A missing calendar
 				' falls back once to calendar 1; the loop ends once rows are found or calendar 1
 				' is already in use.
-				aStr = "SELECT * FROM calop WHERE tb_codcal = " & nCodCal & " AND codditt = " & CStrSQL(strDitta) & " AND tb_anno <= " & Year(dtData) & " ORDER BY tb_anno DESC"
-				rsCalendDataTable = OpenRecordset(aStr)
+				strSQL = "SELECT * FROM calop WHERE tb_codcal = " & nCodCal & " AND codditt = " & CStrSQL(strDitta) & " AND tb_anno <= " & Year(dtData) & " ORDER BY tb_anno DESC"
+				rsCalendDataTable = OpenRecordset(strSQL)
 				
 				If (rsCalendDataTable.Rows.Count = 0 And (nCodCal <> 1)) Then
 					nCodCal = 1
@@ -143,9 +143,9 @@ Partial Public Class CLDLBMENU
 					' only if neither calendar nor the weekday flag marks it "F"; a day with no
 					' calend row counts unless its weekday is "F".
 					If Not bCodCalSup Then
-						aStr = "SELECT ca_tipogio FROM calend WHERE ca_codcal = " & nCodCal & " AND ca_mese = " & Month(dtTemp) & " AND ca_giorno = " & dtTemp.Day & " AND ca_anno = " & NTSCInt(rsCalendDataTable.Rows(0).Item("tb_anno"))
-						aStr = aStr & " and codditt = " & CStrSQL(strDitta)
-						rsCalendGiornDinamData = OpenRecordset(aStr)
+						strSQL = "SELECT ca_tipogio FROM calend WHERE ca_codcal = " & nCodCal & " AND ca_mese = " & Month(dtTemp) & " AND ca_giorno = " & dtTemp.Day & " AND ca_anno = " & NTSCInt(rsCalendDataTable.Rows(0).Item("tb_anno"))
+						strSQL = strSQL & " and codditt = " & CStrSQL(strDitta)
+						rsCalendGiornDinamData = OpenRecordset(strSQL)
 						If rsCalendGiornDinamData.Rows.Count > 0 Then
 							If rsCalendGiornDinamData.Rows(0).Item("ca_tipogio").ToString = "F" Then
 								rsCalendGiornDinamData.Clear()
@@ -156,9 +156,9 @@ Partial Public Class CLDLBMENU
 						rsCalendGiornDinamData.Clear()
 					End If
 					
-					aStr = "SELECT ca_tipogio FROM calend WHERE ca_codcal = " & nCodCal & " AND ca_mese = " & Month(dtTemp) & " AND ca_giorno = " & dtTemp.Day & " AND ca_anno = " & Year(dtTemp)
-					aStr = aStr & " and codditt = " & CStrSQL(strDitta)
-					rsCalendGiornDinamData = OpenRecordset(aStr)
+					strSQL = "SELECT ca_tipogio FROM calend WHERE ca_codcal = " & nCodCal & " AND ca_mese = " & Month(dtTemp) & " AND ca_giorno = " & dtTemp.Day & " AND ca_anno = " & Year(dtTemp)
+					strSQL = strSQL & " and codditt = " & CStrSQL(strDitta)
+					rsCalendGiornDinamData = OpenRecordset(strSQL)
 					If rsCalendGiornDinamData.Rows.Count > 0 Then
 						If rsCalendGiornDinamData.Rows(0).Item("ca_tipogio").ToString = "F" Then
 							rsCalendGiornDinamData.Clear()
@@ -182,7 +182,7 @@ Partial Public Class CLDLBMENU
 			Next nCont
 			Return True
 		Catch ex As System.Exception
-			Throw New NTSException(GestError(ex, Me, aStr, oApp.InfoError))
+			Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError))
 		End Try
 		
 	End Function
