@@ -64,8 +64,8 @@ Partial Public Class CLDLBMENU
 		Dim strSQL As String = ""
 		
 		Dim rs As DataTable = New DataTable
-		Dim rsCalendDataTable As DataTable = New DataTable
-		Dim rsCalendGiornDinamData As DataTable = New DataTable
+		Dim dttCalop As DataTable = New DataTable
+		Dim dttCalend As DataTable = New DataTable
 		Dim nCont As Integer = 0
 		Dim nInc As Integer = 0
 		Dim nGiorno As Integer = 0
@@ -91,23 +91,23 @@ Partial Public Class CLDLBMENU
 				' falls back once to calendar 1; the loop ends once rows are found or calendar 1
 				' is already in use.
 				strSQL = "SELECT * FROM calop WHERE tb_codcal = " & nCodCal & " AND codditt = " & CStrSQL(strDitta) & " AND tb_anno <= " & Year(dtData) & " ORDER BY tb_anno DESC"
-				rsCalendDataTable = OpenRecordset(strSQL)
+				dttCalop = OpenRecordset(strSQL)
 				
-				If (rsCalendDataTable.Rows.Count = 0 And (nCodCal <> 1)) Then
+				If (dttCalop.Rows.Count = 0 And (nCodCal <> 1)) Then
 					nCodCal = 1
-					rsCalendDataTable.Clear()
+					dttCalop.Clear()
 				Else
 					Exit Do
 				End If
 			Loop
 			
 			' Returns False without assigning dtTemp.
-			If rsCalendDataTable.Rows.Count = 0 Then
+			If dttCalop.Rows.Count = 0 Then
 				CaricaCalCentro = False
 				Exit Function
 			End If
 			
-			If rsCalendDataTable.Rows(0).Item("tb_calbase").ToString = "N" Then
+			If dttCalop.Rows(0).Item("tb_calbase").ToString = "N" Then
 				bCodCalSup = False
 			Else
 				bCodCalSup = True
@@ -130,9 +130,9 @@ Partial Public Class CLDLBMENU
 			' Sunday flagged "F", lNumber 2 gives Tuesday.
 			For nCont = 1 To Math.Abs(lNumber)
 				Do While True
-					nCodCal = rsCalendDataTable.Rows(0).Item("tb_codcal")
+					nCodCal = dttCalop.Rows(0).Item("tb_codcal")
 					If Not bCodCalSup Then
-						nCodStdColl = CInt(rsCalendDataTable.Rows(0).Item("tb_calstdcoll"))
+						nCodStdColl = CInt(dttCalop.Rows(0).Item("tb_calstdcoll"))
 					Else
 						nCodStdColl = 0
 					End If
@@ -143,29 +143,29 @@ Partial Public Class CLDLBMENU
 					' only if neither calendar nor the weekday flag marks it "F"; a day with no
 					' calend row counts unless its weekday is "F".
 					If Not bCodCalSup Then
-						strSQL = "SELECT ca_tipogio FROM calend WHERE ca_codcal = " & nCodCal & " AND ca_mese = " & Month(dtTemp) & " AND ca_giorno = " & dtTemp.Day & " AND ca_anno = " & NTSCInt(rsCalendDataTable.Rows(0).Item("tb_anno"))
+						strSQL = "SELECT ca_tipogio FROM calend WHERE ca_codcal = " & nCodCal & " AND ca_mese = " & Month(dtTemp) & " AND ca_giorno = " & dtTemp.Day & " AND ca_anno = " & NTSCInt(dttCalop.Rows(0).Item("tb_anno"))
 						strSQL = strSQL & " and codditt = " & CStrSQL(strDitta)
-						rsCalendGiornDinamData = OpenRecordset(strSQL)
-						If rsCalendGiornDinamData.Rows.Count > 0 Then
-							If rsCalendGiornDinamData.Rows(0).Item("ca_tipogio").ToString = "F" Then
-								rsCalendGiornDinamData.Clear()
+						dttCalend = OpenRecordset(strSQL)
+						If dttCalend.Rows.Count > 0 Then
+							If dttCalend.Rows(0).Item("ca_tipogio").ToString = "F" Then
+								dttCalend.Clear()
 								GoTo Prox
 							End If
 						End If
 						nCodCal = nCodStdColl
-						rsCalendGiornDinamData.Clear()
+						dttCalend.Clear()
 					End If
 					
 					strSQL = "SELECT ca_tipogio FROM calend WHERE ca_codcal = " & nCodCal & " AND ca_mese = " & Month(dtTemp) & " AND ca_giorno = " & dtTemp.Day & " AND ca_anno = " & Year(dtTemp)
 					strSQL = strSQL & " and codditt = " & CStrSQL(strDitta)
-					rsCalendGiornDinamData = OpenRecordset(strSQL)
-					If rsCalendGiornDinamData.Rows.Count > 0 Then
-						If rsCalendGiornDinamData.Rows(0).Item("ca_tipogio").ToString = "F" Then
-							rsCalendGiornDinamData.Clear()
+					dttCalend = OpenRecordset(strSQL)
+					If dttCalend.Rows.Count > 0 Then
+						If dttCalend.Rows(0).Item("ca_tipogio").ToString = "F" Then
+							dttCalend.Clear()
 							GoTo Prox
 						End If
 					End If
-					rsCalendGiornDinamData.Clear()
+					dttCalend.Clear()
 					
 					nGiorno = Weekday(dtTemp, vbSunday)
 					nGiorno = nGiorno - 1
@@ -175,7 +175,7 @@ Partial Public Class CLDLBMENU
 					
 					' Weekday with vbSunday gives Sunday 1 to Saturday 7; after the shift Monday
 					' is 1 and Sunday is 7, so tb_giorno1 to tb_giorno7 run Monday to Sunday.
-					If rsCalendDataTable.Rows(0).Item("tb_giorno" & nGiorno).ToString = "F" Then GoTo Prox
+					If dttCalop.Rows(0).Item("tb_giorno" & nGiorno).ToString = "F" Then GoTo Prox
 					Exit Do
 				Prox: 
 				Loop 
