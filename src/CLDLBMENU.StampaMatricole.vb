@@ -18,22 +18,22 @@ Partial Public Class CLDLBMENU
         Dim strFrom As String
         Dim strSQL As String
         Dim strWhere As String
-        Dim indici As ArrayList
-        Dim indLocal As Object = Nothing
+        Dim arrArgs As ArrayList
+        Dim oRetVal As Object = Nothing
 
         Try
 
             ' Inizializzazioni
-            indici = New ArrayList(New Object() {strDitta, strSTMTTStMatr, lSTMIITTStMatr, strSTMDaMatr, strSTMAMatr, strSTMDatIni, strSTMDatFin, nSTMDaMagaz, nSTMAMagaz, strSTMDaCodart,
+            arrArgs = New ArrayList(New Object() {strDitta, strSTMTTStMatr, lSTMIITTStMatr, strSTMDaMatr, strSTMAMatr, strSTMDatIni, strSTMDatFin, nSTMDaMagaz, nSTMAMagaz, strSTMDaCodart,
                                                  strSTMACodart, nSTMDaFase, nSTMAFase, lSTMDaConto, lSTMAConto, strSTMTipork, strSTMSerie, nSTMCausale, nSTMGruppo, nSTMSotGru,
                                                  nSTMCodmarcini, nSTMCodmarcfin, strSTMCodcfam, nSTMQualeMatr, strError, strQuery, strClassificazioneLivello1, strClassificazioneLivello2,
                                                  strClassificazioneLivello3, strClassificazioneLivello4, strClassificazioneLivello5, strCodart, nCodlsar, strConto, nCodlsel})
             'per db personalizzato solo se la funzione non esiste altrimenti esegue alla fine il codice standard
-            If CheckInvokeCustomFunction(CustomClass, Me, System.Reflection.MethodBase.GetCurrentMethod(), indici, indLocal) Then
-                ' Slot 24 of indici holds strError, so an error set by the custom function is
+            If CheckInvokeCustomFunction(CustomClass, Me, System.Reflection.MethodBase.GetCurrentMethod(), arrArgs, oRetVal) Then
+                ' Slot 24 of arrArgs holds strError, so an error set by the custom function is
                 ' copied back to the ByRef argument.
-                strError = NTSCStr(indici(24))
-                Return indLocal
+                strError = NTSCStr(arrArgs(24))
+                Return oRetVal
             End If
 
             '
@@ -143,13 +143,13 @@ Partial Public Class CLDLBMENU
                 '
                 For i = 0 To rs.Tables("TEMP").Rows.Count - 1
                     '
-                    Dim dTemp As DataRow = rs.Tables("TEMP").Rows(i)
+                    Dim dtrTemp As DataRow = rs.Tables("TEMP").Rows(i)
                     '
-                    strSQL = "DELETE FROM " & strSTMTTStMatr & " WHERE codditt = " & CStrSQL(strDitta) & " AND instid = " & lSTMIITTStMatr & " AND tt_codart = " & CStrSQL(dTemp("tt_codart")) & " AND tt_magaz = " & NTSCStr(dTemp("tt_magaz")) & " AND tt_fase = " & NTSCStr(dTemp("tt_fase")) & " AND tt_matric = " & CStrSQL(dTemp("tt_matric"))
+                    strSQL = "DELETE FROM " & strSTMTTStMatr & " WHERE codditt = " & CStrSQL(strDitta) & " AND instid = " & lSTMIITTStMatr & " AND tt_codart = " & CStrSQL(dtrTemp("tt_codart")) & " AND tt_magaz = " & NTSCStr(dtrTemp("tt_magaz")) & " AND tt_fase = " & NTSCStr(dtrTemp("tt_fase")) & " AND tt_matric = " & CStrSQL(dtrTemp("tt_matric"))
                     ' Removes every row of that group, so a serial whose loads and unloads
                     ' cancel out leaves the report completely.
                     Execute(strSQL)
-                    dTemp = Nothing
+                    dtrTemp = Nothing
                     '
                 Next
 
@@ -165,13 +165,13 @@ Partial Public Class CLDLBMENU
             '
             For i = 0 To rs.Tables("TEMP").Rows.Count - 1
                 '
-                Dim dTemp As DataRow = rs.Tables("TEMP").Rows(i)
+                Dim dtrTemp As DataRow = rs.Tables("TEMP").Rows(i)
                 '
-                strSQL = "UPDATE " & strSTMTTStMatr & " SET tt_qtacar = " & CDblSQL(NTSCDec(dTemp("Quant"))) & ", tt_valcar = " & CDblSQL(NTSCDec(dTemp("Valcar"))) & " WHERE codditt = " & CStrSQL(strDitta) & " AND instid = " & lSTMIITTStMatr & " AND tt_codart = " & CStrSQL(dTemp("tt_codart")) & " AND tt_magaz = " & NTSCStr(dTemp("tt_magaz")) & " AND tt_fase = " & NTSCStr(dTemp("tt_fase")) & " AND tt_matric = " & CStrSQL(dTemp("tt_matric"))
+                strSQL = "UPDATE " & strSTMTTStMatr & " SET tt_qtacar = " & CDblSQL(NTSCDec(dtrTemp("Quant"))) & ", tt_valcar = " & CDblSQL(NTSCDec(dtrTemp("Valcar"))) & " WHERE codditt = " & CStrSQL(strDitta) & " AND instid = " & lSTMIITTStMatr & " AND tt_codart = " & CStrSQL(dtrTemp("tt_codart")) & " AND tt_magaz = " & NTSCStr(dtrTemp("tt_magaz")) & " AND tt_fase = " & NTSCStr(dtrTemp("tt_fase")) & " AND tt_matric = " & CStrSQL(dtrTemp("tt_matric"))
                 ' Writes the totals onto every row of that serial in this instance, unload
                 ' rows included, replacing the zeros set at insert.
                 Execute(strSQL)
-                dTemp = Nothing
+                dtrTemp = Nothing
                 '
             Next
 
@@ -221,19 +221,19 @@ Partial Public Class CLDLBMENU
     ''' runs the custom hook, then forwards with empty mode strings and zero list codes.
     ''' </summary>
     Public Overridable Function RiempiTTStMats(ByVal strDitta As String, ByVal strSTMTTStMats As String, ByVal lSTMIITTStMats As Integer, ByVal strSTMDaMatr As String, ByVal strSTMAMatr As String, ByVal strSTMDatIni As String, ByVal strSTMDatFin As String, ByVal nSTMDaMagaz As Integer, ByVal nSTMAMagaz As Integer, ByVal strSTMDaCodart As String, ByVal strSTMACodart As String, ByVal nSTMDaFase As Integer, ByVal nSTMAFase As Integer, ByVal lSTMDaConto As Integer, ByVal lSTMAConto As Integer, ByVal strSTMTipork As String, ByVal strSTMSerie As String, ByVal nSTMCausale As Integer, ByVal nSTMGruppo As Integer, ByVal nSTMSotGru As Integer, ByVal nSTMCodmarcini As Integer, ByVal nSTMCodmarcfin As Integer, ByVal strSTMCodcfam As String, ByVal nSTMQualeMatr As Integer, ByRef strError As String, ByVal strQuery As String, ByVal strClassificazioneLivello1 As String, ByVal strClassificazioneLivello2 As String, ByVal strClassificazioneLivello3 As String, ByVal strClassificazioneLivello4 As String, ByVal strClassificazioneLivello5 As String) As Boolean
-        Dim indici As ArrayList
-        Dim indLocal As Object = Nothing
+        Dim arrArgs As ArrayList
+        Dim oRetVal As Object = Nothing
         Try
-            indici = New ArrayList(New Object() _
+            arrArgs = New ArrayList(New Object() _
               {strDitta, strSTMTTStMats, lSTMIITTStMats, strSTMDaMatr, strSTMAMatr, strSTMDatIni, strSTMDatFin, nSTMDaMagaz,
                nSTMAMagaz, strSTMDaCodart, strSTMACodart, nSTMDaFase, nSTMAFase, lSTMDaConto, lSTMAConto, strSTMTipork, strSTMSerie, nSTMCausale, nSTMGruppo,
                nSTMSotGru, nSTMCodmarcini, nSTMCodmarcfin, strSTMCodcfam, nSTMQualeMatr, strError, strQuery, strClassificazioneLivello1,
                strClassificazioneLivello2, strClassificazioneLivello3, strClassificazioneLivello4, strClassificazioneLivello5})
             'per db personalizzato solo se la funzione non esiste altrimenti esegue alla fine il codice standard
-            If CheckInvokeCustomFunction(CustomClass, Me, System.Reflection.MethodBase.GetCurrentMethod(), indici, indLocal) Then
-                ' Slot 24 of indici holds strError, returned by the custom function.
-                strError = NTSCStr(indici(24))
-                Return indLocal
+            If CheckInvokeCustomFunction(CustomClass, Me, System.Reflection.MethodBase.GetCurrentMethod(), arrArgs, oRetVal) Then
+                ' Slot 24 of arrArgs holds strError, returned by the custom function.
+                strError = NTSCStr(arrArgs(24))
+                Return oRetVal
             End If
             ' The extra arguments are the item selection mode, item list code, account
             ' selection mode and account list code, passed as "", 0, "" and 0.
