@@ -11,7 +11,7 @@ Partial Public Class CLDLBMENU
     Public Overridable Function RiempiTTStMats(ByVal strDitta As String, ByVal strSTMTTStMats As String, ByVal lSTMIITTStMats As Integer, ByVal strSTMDaMatr As String, ByVal strSTMAMatr As String, ByVal strSTMDatIni As String, ByVal strSTMDatFin As String, ByVal nSTMDaMagaz As Integer, ByVal nSTMAMagaz As Integer, ByVal strSTMDaCodart As String, ByVal strSTMACodart As String, ByVal nSTMDaFase As Integer, ByVal nSTMAFase As Integer, ByVal lSTMDaConto As Integer, ByVal lSTMAConto As Integer, ByVal strSTMTipork As String, ByVal strSTMSerie As String, ByVal nSTMCausale As Integer, ByVal nSTMGruppo As Integer, ByVal nSTMSotGru As Integer, ByVal nSTMCodmarcini As Integer, ByVal nSTMCodmarcfin As Integer, ByVal strSTMCodcfam As String, ByVal nSTMQualeMatr As Integer, ByRef strError As String, ByVal strQuery As String, ByVal strClassificazioneLivello1 As String, ByVal strClassificazioneLivello2 As String, ByVal strClassificazioneLivello3 As String, ByVal strClassificazioneLivello4 As String, ByVal strClassificazioneLivello5 As String, ByVal strCodart As String, ByVal nCodlsar As Integer, ByVal strConto As String, ByVal nCodlsel As Integer) As Boolean
         Dim rsMatr As DataSet = Nothing
         Dim nIndice As Integer
-        Dim strJoinVar1 As String
+        Dim strFrom As String
         Dim strSql As String
         Dim strWhere As String
         Dim dtCheck As Date
@@ -39,7 +39,7 @@ Partial Public Class CLDLBMENU
             End If
 
             ' costruisce il join per i movimenti a magazzino
-            strJoinVar1 = CreaJoin()
+            strFrom = CreaJoin()
 
             'svuota solo i record dello scenario creato dall'utente
             strSql = "DELETE FROM " & strSTMTTStMats & " WHERE codditt = " & CStrSQL(strDitta) & _
@@ -146,7 +146,7 @@ Partial Public Class CLDLBMENU
                      "(codditt, instid, tt_codart, tt_magaz, tt_matric, tt_quant, tt_valore, tt_qtacar, tt_valcar, tt_fase) " & _
                      "SELECT " & CStrSQL(strDitta) & ", " & lSTMIITTStMats & ", km_codart, km_magaz, mma_matric, " & _
                      "Round((Sum(mma_quant * km_carscar)), 3), 0, 0, 0, km_fase " & _
-                     "FROM " & strJoinVar1 & strWhere & " " & _
+                     "FROM " & strFrom & strWhere & " " & _
                      "GROUP BY km_codart, km_fase, km_magaz, mma_matric"
 
             Execute(strSql, , Nothing)
@@ -155,7 +155,7 @@ Partial Public Class CLDLBMENU
             ' defined. Valcar spreads the row value over the serial quantity, e.g. value 100, row
             ' quantity 4, serial quantity 1 gives 25.
             strSql = "SELECT mma_quant As Qtacar, ((mm_valore * mma_quant) / mm_quant) As Valcar, movmatr.mma_matric, keymag.km_magaz, keymag.km_fase, keymag.km_codart " & _
-                     "FROM " & strJoinVar1 & strWhere & _
+                     "FROM " & strFrom & strWhere & _
                      " AND km_carscar = 1 AND mm_quant <> 0"
 
             rsMatr = OpenRecordset(strSql, , "TEMP")
