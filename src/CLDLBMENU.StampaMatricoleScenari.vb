@@ -216,13 +216,11 @@ Partial Public Class CLDLBMENU
     ''' RiempiTTStMats. Returns "" on error.
     ''' </summary>
     Public Overridable Function CreaJoin() As String
-        Dim strJoinVar As String
 
         Try
             ' join per i movimenti
-            strJoinVar = "(((testmag INNER JOIN movmag ON testmag.codditt = movmag.codditt AND testmag.tm_numdoc = movmag.mm_numdoc AND testmag.tm_serie = movmag.mm_serie AND testmag.tm_anno = movmag.mm_anno AND testmag.tm_tipork = movmag.mm_tipork) INNER JOIN keymag ON movmag.codditt = keymag.codditt AND movmag.mm_riga = keymag.km_riga AND movmag.mm_numdoc = keymag.km_numdoc AND movmag.mm_serie = keymag.km_serie AND movmag.mm_anno = keymag.km_anno AND movmag.mm_tipork = keymag.km_tipork) INNER JOIN movmatr ON keymag.codditt = movmatr.codditt AND keymag.km_riga = movmatr.mma_riga AND keymag.km_numdoc = movmatr.mma_numdoc AND keymag.km_serie = movmatr.mma_serie AND keymag.km_anno = movmatr.mma_anno AND keymag.km_tipork = movmatr.mma_tipork) INNER JOIN artico ON artico.codditt = movmag.codditt AND artico.ar_codart = movmag.mm_codart"
+            Return "(((testmag INNER JOIN movmag ON testmag.codditt = movmag.codditt AND testmag.tm_numdoc = movmag.mm_numdoc AND testmag.tm_serie = movmag.mm_serie AND testmag.tm_anno = movmag.mm_anno AND testmag.tm_tipork = movmag.mm_tipork) INNER JOIN keymag ON movmag.codditt = keymag.codditt AND movmag.mm_riga = keymag.km_riga AND movmag.mm_numdoc = keymag.km_numdoc AND movmag.mm_serie = keymag.km_serie AND movmag.mm_anno = keymag.km_anno AND movmag.mm_tipork = keymag.km_tipork) INNER JOIN movmatr ON keymag.codditt = movmatr.codditt AND keymag.km_riga = movmatr.mma_riga AND keymag.km_numdoc = movmatr.mma_numdoc AND keymag.km_serie = movmatr.mma_serie AND keymag.km_anno = movmatr.mma_anno AND keymag.km_tipork = movmatr.mma_tipork) INNER JOIN artico ON artico.codditt = movmag.codditt AND artico.ar_codart = movmag.mm_codart"
 
-            Return strJoinVar
 
         Catch ex As Exception
             GestError(ex, Me, "", oApp.InfoError, oApp.ErrorLogFile, True)
