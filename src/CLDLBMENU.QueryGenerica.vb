@@ -19,7 +19,7 @@ Partial Public Class CLDLBMENU
         Dim rr() As DataRow
         Dim rrDwselect() As DataRow
         Dim i As Integer
-        Dim wsp1 As String = ""
+        Dim strThisFunction As String = ""
         Dim rTabdime As DataRow
         Dim sTmpTipod As String
         Dim sTmpTipoCA As String
@@ -1352,7 +1352,7 @@ Partial Public Class CLDLBMENU
             ' Every failure ends up as an NTSException built by GestError. That includes a bad
             ' filter in DataTable.Select and a failed string-to-Boolean conversion. dttPar keeps
             ' whatever had been written before the failure.
-            Throw New NTSException(GestError(ex, Me, wsp1, oApp.InfoError, "", False))
+            Throw New NTSException(GestError(ex, Me, strThisFunction, oApp.InfoError, "", False))
         End Try
     End Function
 
