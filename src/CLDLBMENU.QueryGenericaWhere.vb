@@ -24,7 +24,7 @@ Partial Public Class CLDLBMENU
         Dim sWhereDett As String = ""
         Dim sWhereDettNull As String = ""
         Dim strData As String = ""
-        Dim strtab As String = ""
+        Dim sHaving As String = ""
         Dim dtrDwfilt() As DataRow
         Dim dtrCodDimd As DataRow()
         Dim DtrDwfiltAnag As DataRow()
@@ -47,7 +47,7 @@ Partial Public Class CLDLBMENU
             ' added because strStringaHaving is still exactly " HAVING ".
             ScrividttPar(dttPar, "strWHERE2", "")
 
-            strtab = ""
+            sHaving = ""
             nColonnadim = 0
             openpar = False
 
@@ -187,23 +187,23 @@ Partial Public Class CLDLBMENU
                             ' The text still being exactly " HAVING " means no measure condition
                             ' has been added yet, so the first one gets no connector.
                             If LeggidttPar(dttPar, "strStringaHaving") = " HAVING " Then
-                                strtab = " (SUM ("
+                                sHaving = " (SUM ("
                             Else
                                 ' Reopens the bracket that the previous filter on this measure closed.
                                 ScrividttPar(dttPar, "strStringaHaving", Left(LeggidttPar(dttPar, "strStringaHaving"), Len(LeggidttPar(dttPar, "strStringaHaving")) - 1))
                                 ' Same rule as for WHERE: repeated "<>" conditions on one measure
                                 ' are joined with AND, any other operator with OR.
                                 If Trim(StrOperatore) = "<>" Then
-                                    strtab = " AND SUM ("
+                                    sHaving = " AND SUM ("
                                 Else
-                                    strtab = " OR SUM ("
+                                    sHaving = " OR SUM ("
                                 End If
                             End If
                         Else
                             If LeggidttPar(dttPar, "strStringaHaving") = " HAVING " Then
-                                strtab = " (SUM ("
+                                sHaving = " (SUM ("
                             Else
-                                strtab = " AND (SUM ("
+                                sHaving = " AND (SUM ("
                             End If
 
                         End If
@@ -212,18 +212,18 @@ Partial Public Class CLDLBMENU
                         ' set, and single quotes are doubled: O'Neil becomes '%O''Neil%'.
                         If Trim(StrOperatore) = "Like" Or Trim(StrOperatore) = "Not Like" Then
 
-                            strCampoHaving = strtab & NTSCStr(dtrCodDimd(0)("tb_fieldname")) & ") " & StrOperatore & " '" & NTSCStr(IIf(Not CBool(LeggidttPar(dttPar, "bLikeNonOttimistico")), "%", "")) & Replace(NTSCStr(drDwfilt("fi_val1")), "'", "''") & NTSCStr(IIf(Not CBool(LeggidttPar(dttPar, "bLikeNonOttimistico")), "%", "")) & "'"
+                            strCampoHaving = sHaving & NTSCStr(dtrCodDimd(0)("tb_fieldname")) & ") " & StrOperatore & " '" & NTSCStr(IIf(Not CBool(LeggidttPar(dttPar, "bLikeNonOttimistico")), "%", "")) & Replace(NTSCStr(drDwfilt("fi_val1")), "'", "''") & NTSCStr(IIf(Not CBool(LeggidttPar(dttPar, "bLikeNonOttimistico")), "%", "")) & "'"
 
                         Else
                             ' Values are formatted by tb_tipo: N as a number, D through
                             ' ConvertiInData as a date, anything else as a string.
                             If NTSCStr(dtrCodDimd(0)("tb_tipo")) = "N" Then
-                                strCampoHaving = strtab & NTSCStr(dtrCodDimd(0)("tb_fieldname")) & ") " & StrOperatore & " " & CDblSQL(NTSCStr(drDwfilt("fi_val1")))
+                                strCampoHaving = sHaving & NTSCStr(dtrCodDimd(0)("tb_fieldname")) & ") " & StrOperatore & " " & CDblSQL(NTSCStr(drDwfilt("fi_val1")))
                             ElseIf NTSCStr(dtrCodDimd(0)("tb_tipo")) = "D" Then
                                 strData = ConvertiInData(dttPar, NTSCStr(drDwfilt("fi_val1")), "")
-                                strCampoHaving = strtab & NTSCStr(dtrCodDimd(0)("tb_fieldname")) & ") " & StrOperatore & " " & CDataSQL(strData)
+                                strCampoHaving = sHaving & NTSCStr(dtrCodDimd(0)("tb_fieldname")) & ") " & StrOperatore & " " & CDataSQL(strData)
                             Else
-                                strCampoHaving = strtab & NTSCStr(dtrCodDimd(0)("tb_fieldname")) & ") " & StrOperatore & " " & CStrSQL(NTSCStr(drDwfilt("fi_val1")))
+                                strCampoHaving = sHaving & NTSCStr(dtrCodDimd(0)("tb_fieldname")) & ") " & StrOperatore & " " & CStrSQL(NTSCStr(drDwfilt("fi_val1")))
                             End If
 
                             If Trim(StrOperatore) = "Between" Or Trim(StrOperatore) = "Not Between" Then
