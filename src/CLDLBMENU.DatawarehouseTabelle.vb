@@ -27,10 +27,10 @@ Partial Public Class CLDLBMENU
                 If arr.Length = 1 Then
                     Return strData
                 End If
-                Dim strMets As String = arr(1).ToLower
+                Dim strUnita As String = arr(1).ToLower
 
                 '-------------------
-                Select Case strMets
+                Select Case strUnita
 
                     ' Each unit list accepts the Italian and English forms, short letters and the
                     ' translated words, all compared in lower case.
