@@ -41,7 +41,7 @@ Partial Public Class CLDLBMENU
 
             ' When strAlimSolofsel is "N" every group-5 field is used, otherwise only the fields
             ' the user selected.
-            If CLN__STD.NTSCStr(LeggidttPar(dttPar, "strAlimSolofsel")) = "N" Then
+            If LeggidttPar(dttPar, "strAlimSolofsel") = "N" Then
                 dtrTmp = dsAggiorna.Tables("TABDIME").Select("tb_gruppo = 5")
             Else
                 dtrTmp = dsAggiorna.Tables("TABDIME").Select("xx_selez = 'S' AND tb_gruppo = 5") '''Seleziona solo i campi scelti dall'utente

@@ -230,7 +230,7 @@ Partial Public Class CLDLBMENU
                             AccodadttPar(dttPar, "strStringaOrderby", TestEsistenza(dttPar, "OB", NTSCStr(rTabdime!tb_fieldname) & " , "))
                         Else
                             ' check sulla visualizzazione tipo della combo
-                            rrDwselect = dsAggiorna.Tables("DWSELECT").Select("codditt = " & CStrSQL(LeggidttPar(dttPar, "strDitta")) & " AND ds_coddwim = " & NTSCStr(LeggidttPar(dttPar, "lCoddwim")) & " AND ds_coddimd = " & NTSCStr(rTabdime!tb_coddimd))
+                            rrDwselect = dsAggiorna.Tables("DWSELECT").Select("codditt = " & CStrSQL(LeggidttPar(dttPar, "strDitta")) & " AND ds_coddwim = " & LeggidttPar(dttPar, "lCoddwim") & " AND ds_coddimd = " & NTSCStr(rTabdime!tb_coddimd))
                             ' Without a DWSELECT row for this company, model and dimension, the
                             ' dimension gets no column and no order-by, only the tb_fieldname
                             ' group-by added above. strDitta is quoted through CStrSQL, while
