@@ -345,7 +345,7 @@ Partial Public Class CLDLBMENU
     Try
       strSQL = "SELECT listsar.* FROM listsar" & _
                " WHERE codditt = " & CStrSQL(strDitta) & _
-               " AND lsa_codlsar = " & NTSCInt(lCodlsar)
+               " AND lsa_codlsar = " & lCodlsar
 
       dttOut = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
       Return True

@@ -218,7 +218,7 @@ Partial Public Class CLDLBMENU
                      "                    co_referente = og_referente " & _
                      " FROM organig INNER JOIN contatti ON og_contatto = co_progr " & _
                      " WHERE codditt = " & CStrSQL(strDitta) & _
-                     "   AND og_progr = " & NTSCInt(lOrganig)
+                     "   AND og_progr = " & lOrganig
 
             Execute(strSQL, , oConn)
 

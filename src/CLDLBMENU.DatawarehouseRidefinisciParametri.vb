@@ -523,7 +523,7 @@ Partial Public Class CLDLBMENU
             drArrayPar = dttPar.Select("cod = " & CLNS.CStrSQL(strNomevar))
 
             If drArrayPar.Length > 0 Then
-                drArrayPar(0).Item("val") = CLNS.NTSCStr(drArrayPar(0).Item("val")) & CLNS.NTSCStr(strValorevar)
+                drArrayPar(0).Item("val") = CLNS.NTSCStr(drArrayPar(0).Item("val")) & strValorevar
                 Return True
             End If
 
