@@ -641,7 +641,7 @@ Partial Public Class CLDLBMENU
 
         Dim strSQL As String = ""
 
-        Dim mydttStoco As New DataTable
+        Dim mydttListini As New DataTable
         Try
 
             ' Only rows with lc_conto, lc_codtpro and lc_daquant equal to 0 are considered. Every
@@ -655,12 +655,12 @@ Partial Public Class CLDLBMENU
                      ", lc_daquant, lc_unmis, lc_fase"
             ' OpenRecordset returns a new table that replaces the one created above. The Finally
             ' releases whichever table the variable holds when the method exits.
-            mydttStoco = OpenRecordset(strSQL)
-            If mydttStoco.Rows.Count > 0 Then
+            mydttListini = OpenRecordset(strSQL)
+            If mydttListini.Rows.Count > 0 Then
                 ' Returns the day before the next later list date for the same key, so the current
                 ' price is valid up to that day. For example, a next row dated 15/03 gives 14/03.
                 ' ToString formats the date with the current culture.
-                Return (DateAdd("d", -1, CLNS.NTSCDate(mydttStoco.Rows(0)("lc_datagg")))).ToString
+                Return (DateAdd("d", -1, CLNS.NTSCDate(mydttListini.Rows(0)("lc_datagg")))).ToString
             Else
                 ' With no later row, the validity is left open up to 31/12/2099.
                 Return CLNS.IntSetDate("31/12/2099")
@@ -669,8 +669,8 @@ Partial Public Class CLDLBMENU
         Catch ex As System.Exception
             Throw (New NTSException(CLNS.GestError(ex, Me, strSQL, oApp.InfoError, "", False)))
         Finally
-            mydttStoco.Clear()
-            mydttStoco.Dispose()
+            mydttListini.Clear()
+            mydttListini.Dispose()
         End Try
 
     End Function
