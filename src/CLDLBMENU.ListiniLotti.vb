@@ -318,7 +318,7 @@ Partial Public Class CLDLBMENU
 
     Public Overridable Function CreaAnalottiDaLottoxDoc_GetProgr(ByVal strDitta As String, ByVal strPrefisso As String) As Integer
         Dim strSQL As String = ""
-        Dim objDttax1 As New DataTable
+        Dim dttLottox As New DataTable
         Dim nProgr As Integer = 1
         Try
 
@@ -332,20 +332,20 @@ Partial Public Class CLDLBMENU
             " AND len(alo_lottox) = " & (strPrefisso.Length + 5).ToString & _
             " AND artico.ar_geslotti = 'S' " & _
             " AND (tablotx.tb_tipocod1 = 'P' OR tablotx.tb_tipocod2 = 'P' OR tablotx.tb_tipocod3 = 'P' OR tablotx.tb_tipocod4 = 'P')"
-            objDttax1 = Me.OpenRecordset(strSQL)
-            If objDttax1.Rows.Count > 0 Then
-                If NTSCStr(objDttax1.Rows(0).Item("alo_lottox")) <> "" Then
+            dttLottox = Me.OpenRecordset(strSQL)
+            If dttLottox.Rows.Count > 0 Then
+                If NTSCStr(dttLottox.Rows(0).Item("alo_lottox")) <> "" Then
                     ' The number after the prefix plus one becomes the next progressive, e.g. a
                     ' maximum of "AB00042" with prefix "AB" gives 43. MAX compares strings, which
                     ' matches numeric order only while all suffixes are 5 digits.
-                    nProgr = NTSCInt(NTSCStr(objDttax1.Rows(0).Item("alo_lottox")).Substring(strPrefisso.Length)) + 1
+                    nProgr = NTSCInt(NTSCStr(dttLottox.Rows(0).Item("alo_lottox")).Substring(strPrefisso.Length)) + 1
                 End If
             End If
 
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError))
         Finally
-            objDttax1.Clear()
+            dttLottox.Clear()
         End Try
         ' When no matching code exists, 1 is returned.
         Return nProgr
