@@ -52,7 +52,7 @@ Partial Public Class CLDLBMENU
   End Function
 
   Public Overridable Function RitornaTipoAttivitaDefault(strDitta As String, strTipoAttivita As String) As Integer
-    Dim objDTRead As New DataTable
+    Dim dttTabtaco As New DataTable
     Dim strSQL As String = ""
 
     Try
@@ -64,9 +64,9 @@ Partial Public Class CLDLBMENU
                " WHERE codditt = " & CStrSQL(strDitta) & _
                "   AND tb_def" & strTipoAttivita & " = 'S'"
 
-      objDTRead = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
-      If objDTRead.Rows.Count > 0 Then
-        Return NTSCInt(objDTRead.Rows(0)("tb_codtaco"))
+      dttTabtaco = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
+      If dttTabtaco.Rows.Count > 0 Then
+        Return NTSCInt(dttTabtaco.Rows(0)("tb_codtaco"))
       End If
     Catch ex As Exception
       Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError, "", False))
