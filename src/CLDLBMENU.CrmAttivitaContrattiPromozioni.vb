@@ -273,7 +273,7 @@ Partial Public Class CLDLBMENU
   Public Overridable Function CaricaContrattiCliente(strDitta As String, lConto As Integer, lCoddest As Integer, dtDatPromo As Date, dOraPromo As Decimal) As DataTable
     Dim strSQL As String = ""
     Dim strDestinazione As String = ""
-    Dim dttContrattoFatt As DataTable
+    Dim dttContoFatt As DataTable
 
     Try
 
@@ -291,12 +291,12 @@ Partial Public Class CLDLBMENU
       ' account.
       If oApp.oGvar.bRilevaContrattiDaContoFatt AndAlso lConto > 0 Then
         strSQL = "SELECT an_contfatt FROM anagra WHERE codditt = " & CStrSQL(strDitta) & " AND an_conto = " & lConto
-        dttContrattoFatt = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
+        dttContoFatt = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZIENDA, Nothing)
         ' Se trovato il cliente
-        If dttContrattoFatt.Rows.Count > 0 Then
+        If dttContoFatt.Rows.Count > 0 Then
           ' Prendo il suo conto fatturazione
-          If NTSCInt(dttContrattoFatt.Rows(0)("an_contfatt")) > 0 Then
-            lConto = NTSCInt(dttContrattoFatt.Rows(0)("an_contfatt"))
+          If NTSCInt(dttContoFatt.Rows(0)("an_contfatt")) > 0 Then
+            lConto = NTSCInt(dttContoFatt.Rows(0)("an_contfatt"))
           End If
         End If
       End If
