@@ -221,8 +221,7 @@ Partial Public Class CLDLBMENU
                     ' 10/01 plus 30 days gives 09/02. ToShortDateString formats with the current
                     ' culture.
                     Dim dtmScad As DateTime = NTSCDate(strDatdoc)
-                    Dim dtmScadNew As DateTime = dtmScad.AddDays(nGgScad)
-                    strDatScad = dtmScadNew.ToShortDateString
+                    strDatScad = dtmScad.AddDays(nGgScad).ToShortDateString
                 End If
             End If
 
