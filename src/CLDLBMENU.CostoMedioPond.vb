@@ -25,7 +25,6 @@ Partial Public Class CLDLBMENU
       Dim drDati() As DataRow
       Dim dtUltChiu As Date
       Dim dQtaCarTot As Decimal
-      Dim dValTot As Decimal
       Dim strMsg As String
 
       Try

@@ -33,7 +33,7 @@ Partial Public Class CLDLBMENU
         Dim dtsTmpArtest As DataSet = Nothing, dtsBarcode As DataSet = Nothing
         Dim strSostituito As String = "", strSostituisce As String = ""
         Dim i As Integer, nCodIva As Integer, lNewNuma As Integer
-        Dim strSigla As String, strSuffisso As String, strCodArt As String, strNewUma As String
+        Dim strSigla As String, strSuffisso As String, strCodArt As String
 
 
         Try

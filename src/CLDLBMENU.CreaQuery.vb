@@ -11,7 +11,7 @@ Partial Public Class CLDLBMENU
     Public Overridable Function CreaQuery(ByVal dsAggiorna As DataSet, ByRef dsDwarehe As DataSet, ByRef dttPar As DataTable) As Boolean
         Dim dtrTmp() As DataRow, lngCiclo As Integer
         Const NomeFunzione As String = ""
-        Dim strNewfieldname As String = "", strOperator As String = ""
+        Dim strOperator As String = ""
         Dim nTipoScenarioMaxCalcoloReale As Integer = 1000
         Try
             ' Clear every working piece so that nothing from an earlier call leaks into this

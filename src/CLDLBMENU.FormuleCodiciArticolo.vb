@@ -10,7 +10,6 @@ Partial Public Class CLDLBMENU
 
     Public Overridable Function FormulaVal(ByVal strFormula As String, ByVal dMisura1 As Decimal, ByVal dMisura2 As Decimal, ByVal dMisura3 As Decimal, ByVal dNpezzi As Decimal, ByVal dConver As Decimal) As Decimal
 
-        Dim bOldMetodo As Boolean
 
 
         Dim dRisNum As New Decimal

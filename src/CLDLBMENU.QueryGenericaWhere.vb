@@ -21,22 +21,15 @@ Partial Public Class CLDLBMENU
         Dim strCampo As String = ""
         Dim sSQL As String = ""
         Dim sWhere As String = ""
-        Dim sWhereDett As String = ""
         Dim sWhereDettNull As String = ""
         Dim strData As String = ""
         Dim sHaving As String = ""
         Dim dtrDwfilt() As DataRow
         Dim dtrCodDimd As DataRow()
-        Dim DtrDwfiltAnag As DataRow()
-        Dim nodtrDwfiltAnag As DataRow()
         Dim drDwfilt As DataRow
-        Dim drTabdime As DataRow
-        Dim nrecord As Integer
-        Dim nrecord1 As Integer
         Dim nGruppo As Integer = 0
         Dim nDime As Integer = 0
 
-        Dim nColonnadim As Integer
         Dim openpar As Boolean
         Dim scond As String
 
@@ -48,7 +41,6 @@ Partial Public Class CLDLBMENU
             ScrividttPar(dttPar, "strWHERE2", "")
 
             sHaving = ""
-            nColonnadim = 0
             openpar = False
 
             ScrividttPar(dttPar, "strStringaHaving", " HAVING ")
