@@ -244,7 +244,7 @@ Public Class CLD__BASE
   ''' it, in units of the currency for one unit of the company's currency); 0 when there is none.</summary>
   Public Function CercaCambioDiOggi(ByVal nCodvalu As Integer, ByVal strData As String) As Decimal
     Dim dtt As DataTable = Leggi(Nothing, "SELECT ca_cambio FROM cambi WHERE ca_codvalu = @p0 AND ca_data <= @p1 ORDER BY ca_data DESC", _
-                                 nCodvalu, NTSCDate(strData).ToString("yyyy-MM-dd\THH:mm:ss", Globalization.CultureInfo.InvariantCulture))
+                                 nCodvalu, NTSCDate(strData).ToString(IsoFormat, Globalization.CultureInfo.InvariantCulture))
     If dtt.Rows.Count = 0 Then Return 0
     Return NTSCDec(dtt.Rows(0)("ca_cambio"))
   End Function

@@ -13,7 +13,7 @@ Public Module CLN__STD
   ''' <summary>Longest article code (artico.ar_codart).</summary>
   Public Const CodartMaxLen As Integer = 50
 
-  Private ReadOnly IsoFormat As String = "yyyy-MM-dd\THH:mm:ss"
+  Friend ReadOnly IsoFormat As String = "yyyy-MM-dd\THH:mm:ss"
 
 #Region " SQL literals "
   ''' <summary>A quoted text literal; it also serves inside DataTable.Select.</summary>
